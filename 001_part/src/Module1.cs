@@ -1,0 +1,1146 @@
+internal partial class Module1
+{
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bcu(sbyte* fn)
+	{
+		uint num = bck(fn);
+		if (num == uint.MaxValue)
+		{
+			return false;
+		}
+		// Tests bit 4 (0x10) of the value bck returns; uint.MaxValue is treated as failure and
+		// gives false.
+		return (byte)(num >> 4 & 1u) != 0;
+	}
+
+	internal static unsafe void bcw(_FILETIME* dest, _FILETIME* source)
+	{
+		*(int*)((byte*)(nint)dest + 4L) = *(int*)((byte*)(nint)source + 4L);
+		*(int*)dest = *(int*)source;
+	}
+
+	internal static unsafe void bcz(FileTimes* a, _BY_HANDLE_FILE_INFORMATION* bhfi)
+	{
+		*(int*)((byte*)(nint)a + 12L + 4L) = *(int*)((byte*)(nint)bhfi + 4L + 4L);
+		*(int*)((byte*)(nint)a + 12L) = *(int*)((byte*)(nint)bhfi + 4L);
+		*(int*)((byte*)(nint)a + 20L + 4L) = *(int*)((byte*)(nint)bhfi + 20L + 4L);
+		*(int*)((byte*)(nint)a + 20L) = *(int*)((byte*)(nint)bhfi + 20L);
+		*(int*)((byte*)(nint)a + 4L + 4L) = *(int*)((byte*)(nint)bhfi + 12L + 4L);
+		*(int*)((byte*)(nint)a + 4L) = *(int*)((byte*)(nint)bhfi + 12L);
+		*(sbyte*)((byte*)(nint)a + 2L) = 1;
+		*(sbyte*)((byte*)(nint)a + 1L) = 1;
+		*(sbyte*)((byte*)(nint)a + 3L) = 1;
+		*(sbyte*)a = 1;
+	}
+
+	internal static unsafe void bda(DFile* a)
+	{
+		baz(a);
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bdb(DFile* a)
+	{
+		return true;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bdc(DFile* a)
+	{
+		// Bit 3 of the flags word at offset 28.
+		return (byte)(*(int*)((byte*)(nint)a + 28L) >> 3 & 1) != 0;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bdd(DFile* a)
+	{
+		// Bit 4 of the flags word at offset 28.
+		return (byte)(*(int*)((byte*)(nint)a + 28L) >> 4 & 1) != 0;
+	}
+
+	internal static unsafe int bdk(DWString* a)
+	{
+		return *(int*)((byte*)(nint)a + 4L);
+	}
+
+	internal static unsafe void* bdm(DFile* a)
+	{
+		return (void*)(*(int*)((byte*)(nint)a + 8L));
+	}
+
+	internal static unsafe void bdq(DFileException* a, DFileException* other)
+	{
+		*(long*)((byte*)(nint)a + 16L) = *(long*)((byte*)(nint)other + 16L);
+		// Text fields are copied with size limits of 1024 and 512 bytes, matching the fixed
+		// buffers at offsets 24 and 1048.
+		strCopy((sbyte*)((byte*)(nint)a + 24L), (sbyte*)((byte*)(nint)other + 24L), 1024);
+		strCopy((sbyte*)((byte*)(nint)a + 1048L), (sbyte*)((byte*)(nint)other + 1048L), 512);
+		*(long*)a = *(long*)other;
+		*(long*)((byte*)(nint)a + 8L) = *(long*)((byte*)(nint)other + 8L);
+	}
+
+	[System.Runtime.CompilerServices.SpecialName]
+	internal static unsafe DFileException* bdr(DFileException* a, DFileException* other)
+	{
+		// Clears every field before copying, so nothing from the previous contents remains.
+		bdu(a);
+		bdq(a, other);
+		return a;
+	}
+
+	internal static unsafe void bds(DFileException* a, sbyte* s)
+	{
+		// A null message stores an empty string.
+		if (s != null)
+		{
+			strCopy((sbyte*)((byte*)(nint)a + 24L), s, 1024);
+		}
+		else
+		{
+			*(sbyte*)((byte*)(nint)a + 24L) = 0;
+		}
+	}
+
+	internal static unsafe void bdt(DFileException* a, long v)
+	{
+		*(long*)((byte*)(nint)a + 16L) = v;
+	}
+
+	internal static unsafe void bdu(DFileException* a)
+	{
+		*(long*)((byte*)(nint)a + 16L) = 0L;
+		*(sbyte*)((byte*)(nint)a + 24L) = 0;
+		*(sbyte*)((byte*)(nint)a + 1048L) = 0;
+		*(long*)a = 0L;
+		*(long*)((byte*)(nint)a + 8L) = 0L;
+	}
+
+	internal static unsafe void bdv(DFileException* a, sbyte* name)
+	{
+		strCopy((sbyte*)((byte*)(nint)a + 1048L), name, 512);
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bdw(DString* a, sbyte* substr)
+	{
+		return bio(a, substr, 0) >= 0;
+	}
+
+	internal static unsafe sbyte* bdx(DUtf8StringFromUiString* a)
+	{
+		return (sbyte*)(*(int*)((byte*)(nint)a + 12L));
+	}
+
+	internal static unsafe HexNum* beb(HexNum* a, long v)
+	{
+		// Writes the value in base 16 into a 64-byte buffer held inside the HexNum itself.
+		I64_to_A(v, (sbyte*)a, 64, 16);
+		return a;
+	}
+
+	internal static unsafe sbyte* bec(HexNum* a)
+	{
+		return (sbyte*)a;
+	}
+
+	internal static unsafe long bed(long* _Time)
+	{
+		return _time64(_Time);
+	}
+
+	internal static unsafe dtsFileDate* bei(dtsFileDate* a)
+	{
+		*(short*)a = 0;
+		*(sbyte*)((byte*)(nint)a + 2L) = 0;
+		*(sbyte*)((byte*)(nint)a + 3L) = 0;
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)(nint)a + 5L) = 0;
+		*(sbyte*)((byte*)(nint)a + 6L) = 0;
+		return a;
+	}
+
+	internal static unsafe DFileDate* bdl(DFileDate* a)
+	{
+		*(short*)a = 0;
+		*(sbyte*)((byte*)(nint)a + 2L) = 0;
+		*(sbyte*)((byte*)(nint)a + 3L) = 0;
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)(nint)a + 5L) = 0;
+		*(sbyte*)((byte*)(nint)a + 6L) = 0;
+		return a;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bej(dtsFileDate* a)
+	{
+		sbyte b = *(sbyte*)((byte*)(nint)a + 4L);
+		// Accepts hours 0-23, minutes 0-59 and seconds 0-59; leap seconds (60) are rejected.
+		if (b >= 0 && b < 24)
+		{
+			sbyte b2 = *(sbyte*)((byte*)(nint)a + 5L);
+			if (b2 >= 0 && b2 < 60)
+			{
+				sbyte b3 = *(sbyte*)((byte*)(nint)a + 6L);
+				return b3 >= 0 && b3 < 60;
+			}
+		}
+		return false;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bek(dtsFileDate* a)
+	{
+		ushort num = *(ushort*)a;
+		// The year must lie strictly between 1000 and 4000. The month test allows up to 13, and
+		// the day is not checked against the month's length.
+		if (num > 1000u && num < 4000u)
+		{
+			sbyte b = *(sbyte*)((byte*)(nint)a + 2L);
+			if (b >= 1 && b <= 13)
+			{
+				sbyte b2 = *(sbyte*)((byte*)(nint)a + 3L);
+				return b2 >= 1 && b2 <= 31;
+			}
+		}
+		return false;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bel(dtsFileDate* a)
+	{
+		return bej(a) && bek(a);
+	}
+
+	internal static unsafe int bem(tm* _Tm, long* _Time)
+	{
+		return _gmtime64_s(_Tm, _Time);
+	}
+
+	internal static unsafe void beq(DWStringFromUiString* a)
+	{
+		bku((DWString*)a);
+	}
+
+	internal static unsafe char* ber(DWString* a)
+	{
+		return (char*)(*(int*)a);
+	}
+
+	internal static unsafe DString* axc(DString* a, DString* ds)
+	{
+		axa(a, (sbyte*)(*(int*)((byte*)(nint)ds + 12L)), *(int*)((byte*)(nint)ds + 4L));
+		return a;
+	}
+
+	internal static unsafe DInputStreamBase* bfb(void* pData)
+	{
+		// Returns the block only when the int at byte offset 48 equals this tag value; any other
+		// pointer, including null, gives null, so the tag must be written before a block is handed
+		// out as opaque data.
+		if (pData != null && *(int*)((byte*)pData + 48L) == 2004313702L)
+		{
+			return (DInputStreamBase*)pData;
+		}
+		return null;
+	}
+
+	internal static unsafe void bfc(DInputStreamBase* a, int code, sbyte* msg)
+	{
+		*(int*)((byte*)(nint)a + 1836L) = code;
+		bii((DString*)((byte*)(nint)a + 1840L), msg);
+	}
+
+	internal static unsafe void bfd(DInputStreamBase* a, dtsInputStream* dest)
+	{
+		*(int*)((byte*)(nint)dest + 26L) = (int)(nint)a;
+		*(int*)((byte*)(nint)dest + 30L) = rn;
+		*(int*)((byte*)(nint)dest + 94L) = rg;
+		*(int*)((byte*)(nint)dest + 38L) = rh;
+		*(int*)((byte*)(nint)dest + 78L) = rf;
+		*(int*)((byte*)(nint)dest + 34L) = re;
+		// The stream's file info block starts 52 bytes into the stream object.
+		DInputStreamBase* dInputStreamBase = (DInputStreamBase*)((byte*)(nint)a + 52L);
+		*(int*)dest = (int)(nint)dInputStreamBase;
+		*(int*)((byte*)(nint)dest + 42L) = (int)((nint)a + 564L);
+		// A blank name string is passed on as a null pointer, not an empty one.
+		if (!strIsBlank((sbyte*)(*(int*)((byte*)(nint)a + 1828L))))
+		{
+			*(int*)((byte*)(nint)dest + 4L) = *(int*)((byte*)(nint)a + 1828L);
+		}
+		else
+		{
+			*(int*)((byte*)(nint)dest + 4L) = 0;
+		}
+		// The 64-bit size at offset 1606 wins when nonzero; otherwise the 32-bit size at offset
+		// 1024 is used.
+		long num = *(long*)((byte*)(nint)dInputStreamBase + 1606L);
+		long num2;
+		if (num != 0L)
+		{
+			num2 = num;
+		}
+		else
+		{
+			num2 = *(int*)((byte*)(nint)dInputStreamBase + 1024L);
+		}
+		ckw(dest, num2);
+		azw((dtsFileDate*)((byte*)(nint)dest + 12L), (dtsFileDate*)((byte*)(nint)a + 1080L));
+		azw((dtsFileDate*)((byte*)(nint)dest + 19L), (dtsFileDate*)((byte*)(nint)a + 1087L));
+		*(int*)((byte*)(nint)dest + 46L) = (int)bou((DStringSet*)((byte*)(nint)a + 4L));
+		*(int*)((byte*)(nint)dest + 62L) = *(int*)((byte*)(nint)a + 1836L);
+		*(int*)((byte*)(nint)dest + 58L) = *(int*)((byte*)(nint)a + 1852L);
+		*(int*)((byte*)(nint)dest + 50L) = *(int*)((byte*)(nint)a + 1860L);
+	}
+
+	internal static unsafe void bfl(DMemoryInputStream* a, int offset, int bytes)
+	{
+		int num = *(int*)((byte*)(nint)a + 1884L);
+		// Removes a byte range from the buffer. A range starting at or past the used length
+		// changes nothing, and a range running past the end just cuts the length down to offset.
+		if (offset < num)
+		{
+			if (offset + bytes > num)
+			{
+				*(int*)((byte*)(nint)a + 1884L) = offset;
+			}
+			else
+			{
+				int num2 = *(int*)((byte*)(nint)a + 1872L) + offset;
+				// Shifts the tail left over the removed bytes; memmove is needed because source
+				// and destination overlap.
+				memmove((void*)num2, (void*)(num2 + bytes), (uint)(num - offset - bytes));
+				*(int*)((byte*)(nint)a + 1884L) = *(int*)((byte*)(nint)a + 1884L) - bytes;
+			}
+		}
+	}
+
+	internal static unsafe void bfm(DMemoryInputStream* a, void* pData, int bytes)
+	{
+		DMemoryInputStream* ptr = (DMemoryInputStream*)((byte*)(nint)a + 1868L);
+		// Releases the previous buffer, then wraps pData without taking ownership (flag 0).
+		aza((ce*)ptr);
+		*(int*)((byte*)(nint)ptr + 4L) = (int)(nint)pData;
+		*(int*)ptr = bytes;
+		*(sbyte*)((byte*)(nint)ptr + 8L) = 0;
+		bfk(a, bytes);
+	}
+
+	internal static unsafe DMemoryInputStream* bfn(DMemoryInputStream* a)
+	{
+		DMemoryInputStream* ptr2;
+		// The block is 1888 bytes; the constructor result is used below without a null check, so a
+		// failed allocation would be dereferenced.
+		DMemoryInputStream* ptr = (DMemoryInputStream*) @new(1888u);
+		bool constructed = false;
+		try
+		{
+			if (ptr != null)
+			{
+				ptr2 = bff(ptr);
+			}
+			else
+			{
+				ptr2 = null;
+			}
+			constructed = true;
+		}
+		finally
+		{
+			// Frees the raw block only if bff threw before construction was flagged complete.
+			if (!constructed)
+			{
+				delete((void*)ptr);
+			}
+		}
+		cla((dtsFileInfo*)((byte*)(nint)ptr2 + 52L), (dtsFileInfo*)((byte*)(nint)a + 52L));
+		*(int*)((byte*)(nint)ptr2 + 1836L) = *(int*)((byte*)(nint)a + 1836L);
+		bii((DString*)((byte*)(nint)ptr2 + 1840L), (DString*)((byte*)(nint)a + 1840L));
+		bii((DString*)((byte*)(nint)ptr2 + 1816L), (DString*)((byte*)(nint)a + 1816L));
+		// The buffer is sized to the source's used length before the bytes are copied in.
+		azb((ce*)((byte*)(nint)ptr2 + 1868L), *(int*)((byte*)(nint)a + 1884L));
+		bfj(ptr2, (sbyte*)(*(int*)((byte*)(nint)a + 1872L)), *(int*)((byte*)(nint)a + 1884L));
+		return ptr2;
+	}
+
+	internal static unsafe int bfo(DMemoryInputStream* a, void* dest, int bytes)
+	{
+		int num = *(int*)((byte*)(nint)a + 1880L);
+		int num2 = *(int*)((byte*)(nint)a + 1884L);
+		// Clamps the read to the bytes left between the position and the used length. A request
+		// that reaches or passes the end gets exactly what remains, and a position past the end
+		// gives a negative count, so no copy is made.
+		if (num + bytes >= num2)
+		{
+			bytes = num2 - num;
+		}
+		if (bytes > 0)
+		{
+			memmove(dest, (void*)(*(int*)((byte*)(nint)a + 1872L) + num), (uint)bytes);
+		}
+		*(int*)((byte*)(nint)a + 1880L) = *(int*)((byte*)(nint)a + 1880L) + bytes;
+		return bytes;
+	}
+
+	internal static unsafe void bfp(DMemoryInputStream* a, long where)
+	{
+		*(int*)((byte*)(nint)a + 1880L) = (int)where;
+	}
+
+	internal static unsafe void bfw(DFileInputStream* a, long where)
+	{
+		*(long*)((byte*)(nint)a + 2008L) = where;
+	}
+
+	internal static unsafe DDataSourceBase* bgh(void* pData)
+	{
+		// Same tag check as for input streams, but the int sits at byte offset 4; a mismatch or
+		// null pointer returns null.
+		if (pData != null && *(int*)((byte*)pData + 4L) == 33686018L)
+		{
+			return (DDataSourceBase*)pData;
+		}
+		return null;
+	}
+
+	internal static unsafe void bgm(DDataSourceBase2* a, dtsDataSource* dest)
+	{
+		bgi((DDataSourceBase*)a, dest);
+		*(int*)((byte*)(nint)dest + 32L) = rk;
+		*(int*)((byte*)(nint)dest + 36L) = rl;
+		*(int*)((byte*)(nint)dest + 40L) = rm;
+	}
+
+	internal static unsafe DDataSourceBase2* bgn(void* pData)
+	{
+		// A DDataSourceBase2 must pass the base tag at offset 4 and also a second tag at offset
+		// 224, so a plain DDataSourceBase is rejected here.
+		if (pData != null && *(int*)((byte*)pData + 4L) == 33686018L && *(int*)((byte*)pData + 224L) == 50529027L)
+		{
+			return (DDataSourceBase2*)pData;
+		}
+		return null;
+	}
+
+	internal static unsafe void bgo(DDataSourceFileInfo* a, dtsDataSourceFileInfo* other)
+	{
+		cmn((dtsDataSourceFileInfo*)a, other);
+		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)(nint)a + 76L);
+		bhg((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)other + 4L)));
+		awo((DStringProperty*)ptr);
+		DDataSourceFileInfo* ptr2 = (DDataSourceFileInfo*)((byte*)(nint)a + 108L);
+		bhg((DStringProperty*)ptr2, (sbyte*)(*(int*)((byte*)(nint)other + 20L)));
+		awo((DStringProperty*)ptr2);
+	}
+
+	internal static unsafe void bgp(DDataSourceFileInfo* a, dtsInputStream* stream)
+	{
+		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)(nint)a + 76L);
+		bhg((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)stream + 0L)));
+		awo((DStringProperty*)ptr);
+		azw((dtsFileDate*)((byte*)(nint)a + 24L), (dtsFileDate*)((byte*)(nint)stream + 12L));
+		azw((dtsFileDate*)((byte*)(nint)a + 31L), (dtsFileDate*)((byte*)(nint)stream + 19L));
+		// Zero or negative 64-bit sizes fall back to the 32-bit size field.
+		long num = *(long*)((byte*)(nint)stream + 86L);
+		long num2;
+		if (num > 0L)
+		{
+			num2 = num;
+		}
+		else
+		{
+			num2 = *(int*)((byte*)(nint)stream + 8L);
+		}
+		*(long*)((byte*)(nint)a + 8L) = num2;
+	}
+
+	internal static unsafe ce* bgq(ce* a, int aSize)
+	{
+		*(int*)a = 0;
+		*(int*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)(nint)a + 8L) = 0;
+		if (aSize > 0)
+		{
+			azb(a, aSize);
+		}
+		return a;
+	}
+
+	internal static unsafe void bgr(ce* a)
+	{
+		aza(a);
+	}
+
+	internal static unsafe void bgs(ce* a, sbyte* pData, int aCount, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool shouldDelete)
+	{
+		// Releases any current buffer first; shouldDelete records whether this object will free
+		// pData.
+		aza(a);
+		*(int*)((byte*)(nint)a + 4L) = (int)(nint)pData;
+		*(int*)a = aCount;
+		*(bool*)((byte*)(nint)a + 8L) = shouldDelete;
+	}
+
+	internal static unsafe af* bgt(af* a, DFileInputStream* p)
+	{
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(int*)a = 0;
+		// Releases any stream the holder already owns before taking p; the flag at offset 4
+		// records whether it now owns one.
+		awg(a);
+		*(int*)a = (int)(nint)p;
+		int num;
+		if ((long)(nint)p == 0L)
+		{
+			num = 0;
+		}
+		else
+		{
+			num = 1;
+		}
+		int num2 = num;
+		*(sbyte*)((byte*)(nint)a + 4L) = (sbyte)num2;
+		return a;
+	}
+
+	internal static unsafe void bgu(af* a)
+	{
+		awg(a);
+	}
+
+	internal static unsafe DFileInputStream* bgv(af* a)
+	{
+		// Hands back the pointer and clears ownership, so the holder will no longer release it.
+		int num = *(int*)a;
+		*(int*)a = 0;
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		return (DFileInputStream*)num;
+	}
+
+	internal static unsafe ae* bgw(ae* a, DMemoryInputStream* p)
+	{
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(int*)a = 0;
+		// Releases any stream the holder already owns before taking p; the flag at offset 4
+		// records whether it now owns one.
+		awb(a);
+		*(int*)a = (int)(nint)p;
+		int num;
+		if ((long)(nint)p == 0L)
+		{
+			num = 0;
+		}
+		else
+		{
+			num = 1;
+		}
+		int num2 = num;
+		*(sbyte*)((byte*)(nint)a + 4L) = (sbyte)num2;
+		return a;
+	}
+
+	internal static unsafe void bgx(ae* a)
+	{
+		awb(a);
+	}
+
+	internal static unsafe DMemoryInputStream* bgy(ae* a)
+	{
+		// Hands back the pointer and clears ownership, so the holder will no longer release it.
+		int num = *(int*)a;
+		*(int*)a = 0;
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		return (DMemoryInputStream*)num;
+	}
+
+	internal static unsafe void bgz(ce* a)
+	{
+		*(int*)a = 0;
+		*(int*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)(nint)a + 8L) = 0;
+	}
+
+	internal static unsafe void bha(af* a)
+	{
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(int*)a = 0;
+	}
+
+	internal static unsafe void bhb(ae* a)
+	{
+		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(int*)a = 0;
+	}
+
+	internal static unsafe void bhc(DDataSourceBase* a)
+	{
+	}
+
+	internal static unsafe long bhd(DFileInputStream* a)
+	{
+		return *(long*)((byte*)(nint)a + 2008L);
+	}
+
+	internal static unsafe long bhe(DMemoryInputStream* a)
+	{
+		return *(int*)((byte*)(nint)a + 1880L);
+	}
+
+	/// <summary>
+	/// Same rule as in the data source copy: a positive 64-bit size is used, otherwise the 32-bit
+	/// field at offset 8.
+	/// </summary>
+	internal static unsafe long bhf(dtsInputStream* a)
+	{
+		long num = *(long*)((byte*)(nint)a + 86L);
+		if (num > 0L)
+		{
+			return num;
+		}
+		return *(int*)((byte*)(nint)a + 8L);
+	}
+
+	internal static unsafe void bhh(DStringProperty* a, sbyte* s)
+	{
+		bhg(a, s);
+	}
+
+	internal static unsafe DStringProperty* bhi(DStringProperty* a, sbyte* other)
+	{
+		bhg(a, other);
+		awo(a);
+		return a;
+	}
+
+	internal static unsafe void bhj(DInputStreamBase* a, dtsFileInfo* info)
+	{
+		cla(info, (dtsFileInfo*)((byte*)(nint)a + 52L));
+	}
+
+	internal static unsafe int bhm(DMemoryInputStream* a)
+	{
+		return *(int*)((byte*)(nint)a + 1884L);
+	}
+
+	internal static unsafe sbyte* bhn(DStringSetProperty* a)
+	{
+		return (sbyte*)bou((DStringSet*)a);
+	}
+
+	/// <summary>
+	/// Widens each byte to one UTF-16 unit with no code-page mapping, so only ASCII converts
+	/// faithfully. buffSize counts chars including the terminator; returns chars written, not
+	/// counting the terminator. An empty source writes just the terminator if there is room.
+	/// </summary>
+	internal static unsafe int AnsiToUnicode(char* dest, sbyte* aSource, int buffSize)
+	{
+		int num = 0;
+		byte* ptr = (byte*)aSource;
+		if (*(byte*)(nint)aSource != 0)
+		{
+			while (buffSize > 1)
+			{
+				*(short*)dest = (short)(*ptr);
+				dest = dest + 1;
+				ptr++;
+				buffSize--;
+				num++;
+				if (*ptr == 0)
+				{
+					break;
+				}
+			}
+		}
+		if (buffSize > 0)
+		{
+			*(short*)dest = 0;
+		}
+		return num;
+	}
+
+	/// <summary>
+	/// Narrows each UTF-16 unit by truncating it to its low byte, so non-ASCII text is altered.
+	/// Same buffer and return rules as AnsiToUnicode.
+	/// </summary>
+	internal static unsafe int UnicodeToAnsi(sbyte* aDest, char* source, int buffSize)
+	{
+		int num = 0;
+		byte* ptr = (byte*)aDest;
+		ushort num2 = *(ushort*)source;
+		if (num2 != 0)
+		{
+			while (buffSize > 1)
+			{
+				*(sbyte*)ptr = (sbyte)num2;
+				ptr++;
+				source = source + 1;
+				buffSize--;
+				num++;
+				num2 = *(ushort*)source;
+				if (num2 == 0)
+				{
+					break;
+				}
+			}
+		}
+		if (buffSize > 0)
+		{
+			*(sbyte*)ptr = 0;
+		}
+		return num;
+	}
+
+	/// <summary>
+	/// The buffer is emptied first so it holds an empty string if the conversion fails. Returns
+	/// true only when the runtime call reports success.
+	/// </summary>
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool I32_to_A(int v, sbyte* buf, int bufSize, int radix)
+	{
+		*buf = 0;
+		return (byte)((_itoa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool U32_to_A(uint v, sbyte* buf, int bufSize, int radix)
+	{
+		*buf = 0;
+		return (byte)((_ultoa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool U64_to_A(ulong v, sbyte* buf, int bufSize, int radix)
+	{
+		*buf = 0;
+		return (byte)((_ui64toa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool I64_to_A(long v, sbyte* buf, int bufSize, int radix)
+	{
+		*buf = 0;
+		return (byte)((_i64toa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+	}
+
+	/// <summary>
+	/// Case-insensitive search that returns a pointer to the first match. A null or empty input on
+	/// either side gives null.
+	/// </summary>
+	internal static unsafe sbyte* stristr(sbyte* s, sbyte* sub)
+	{
+		if (sub != null && *sub != 0 && s != null && *s != 0)
+		{
+			sbyte* ptr = sub;
+			do
+			{
+				ptr++;
+			}
+			while (*ptr != 0);
+			int num = (int)(ptr - sub);
+			do
+			{
+				// _strnicmp stops at the terminator of s, so a match can never run past the end of
+				// the text.
+				if (_strnicmp(s, sub, (uint)num) == 0)
+				{
+					return s;
+				}
+				s++;
+			}
+			while (*s != 0);
+		}
+		return null;
+	}
+
+	internal static unsafe sbyte* strrstr(sbyte* text, sbyte* sub)
+	{
+		if (sub == null || *sub == 0 || text == null || *text == 0)
+		{
+			return null;
+		}
+		sbyte* ptr = sub;
+		do
+		{
+			ptr++;
+		}
+		while (*ptr != 0);
+		int num = (int)(ptr - sub);
+		ptr = text;
+		do
+		{
+			ptr++;
+		}
+		while (*ptr != 0);
+		// Points at the last place a match can start, the text length minus the substring length
+		// from the start. For text "abcab" and sub "ab" that is index 3. When the substring is
+		// longer, the pointer lies before text and the loop below is skipped.
+		sbyte* ptr2 = ptr - (nint)text - num + (nint)((byte*)text);
+		if ((nuint)(nint)ptr2 >= (nuint)(nint)text)
+		{
+			// Scans backward, so the rightmost match is returned; strncmp makes this
+			// case-sensitive.
+			do
+			{
+				if (strncmp(ptr2, sub, (uint)num) == 0)
+				{
+					return ptr2;
+				}
+				ptr2--;
+			}
+			while ((nuint)(nint)ptr2 >= (nuint)(nint)text);
+		}
+		return null;
+	}
+
+	/// <summary>
+	/// Returns 1 for null, for an empty string, or for a string made only of space, tab, LF, VT, FF
+	/// and CR; any other char gives 0.
+	/// </summary>
+	internal static unsafe int wcsIsBlank(char* p)
+	{
+		if (p == null)
+		{
+			return 1;
+		}
+		ushort num = *(ushort*)p;
+		while (num != 0)
+		{
+			char c = (char)num;
+			if (c > ' ')
+			{
+				return 0;
+			}
+			if (c != ' ' && (c < '\t' || c > '\r'))
+			{
+				return 0;
+			}
+			p = p + 1;
+			num = *(ushort*)p;
+		}
+		return 1;
+	}
+
+	internal static unsafe void wcsmove(char* dest, char* source, int cch)
+	{
+		// cch counts chars; shifting by one converts it to bytes, 2 per char.
+		memmove(dest, source, (uint)(cch << 1));
+	}
+
+	internal static unsafe std.dm* bhs(std.dm* @out, DString* s)
+	{
+		bqw(@out, (sbyte*)(*(int*)((byte*)(nint)s + 12L)));
+		return @out;
+	}
+
+	internal static unsafe std.dm* bhs(std.dm* @out, DWString* ws)
+	{
+		dbw(@out, (char*)(*(int*)ws), (uint)(*(int*)((byte*)(nint)ws + 4L) << 1));
+		return @out;
+	}
+
+	/// <summary>
+	/// Allocates one extra byte for the terminator. On allocation failure the capacity stays 0 and
+	/// the ownership flag is left unset.
+	/// </summary>
+	internal static unsafe void bhu(DString* a, int aSize)
+	{
+		bah(a);
+		*(int*)((byte*)(nint)a + 8L) = 0;
+		void* ptr = dbs((uint)(aSize + 1));
+		*(int*)((byte*)(nint)a + 12L) = (int)(nint)ptr;
+		if (ptr != null)
+		{
+			*(sbyte*)((byte*)(nint)a + 16L) = 1;
+			*(sbyte*)ptr = 0;
+			*(int*)((byte*)(nint)a + 8L) = aSize;
+		}
+	}
+
+	/// <summary>
+	/// Worst-case buffer size estimate: 5 bytes per wide char plus 12 bytes of slack, so 10 wchars
+	/// gives 62.
+	/// </summary>
+	internal static int bhv(int wchars)
+	{
+		return wchars * 5 + 12;
+	}
+
+	/// <summary>
+	/// True only if every byte is in the range 9 to 127. A negative len means s is measured up to
+	/// its terminator.
+	/// </summary>
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bhw(sbyte* s, int len)
+	{
+		if (len < 0)
+		{
+			sbyte* ptr = s;
+			if (*s != 0)
+			{
+				do
+				{
+					ptr++;
+				}
+				while (*ptr != 0);
+			}
+			len = (int)(ptr - s);
+		}
+		byte* ptr2 = (byte*)s;
+		int num = 0;
+		while (num < len)
+		{
+			byte b = *ptr2;
+			ptr2++;
+			if (b > 127)
+			{
+				return false;
+			}
+			if (b < 9)
+			{
+				return false;
+			}
+			num++;
+		}
+		return true;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bhx(DString* a, sbyte* s, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool bSkipSpaces)
+	{
+		sbyte* ptr = (sbyte*)(*(int*)((byte*)(nint)a + 12L));
+		if (bSkipSpaces)
+		{
+			sbyte b = *ptr;
+			while (b != 0)
+			{
+				if (b > 32)
+				{
+					break;
+				}
+				if (b != 32 && (b < 9 || b > 13))
+				{
+					break;
+				}
+				ptr++;
+				b = *ptr;
+			}
+		}
+		sbyte* ptr2 = s;
+		if (*s != 0)
+		{
+			do
+			{
+				ptr2++;
+			}
+			while (*ptr2 != 0);
+		}
+		int num = (int)(ptr2 - s);
+		return (byte)((_strnicmp(ptr, s, (uint)num) != 0) ? 0 : 1) != 0;
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bhy(char* s, char* toFind)
+	{
+		char* ptr = toFind;
+		ushort num = *(ushort*)toFind;
+		if (num != 0)
+		{
+			do
+			{
+				ptr = ptr + 1;
+			}
+			while (*(short*)ptr != 0);
+		}
+		int num2 = (int)(ptr - toFind);
+		char* ptr2 = s;
+		if (*(short*)s != 0)
+		{
+			do
+			{
+				ptr2 = ptr2 + 1;
+			}
+			while (*(short*)ptr2 != 0);
+		}
+		int num3 = (int)(ptr2 - s);
+		if (num2 > num3)
+		{
+			return false;
+		}
+		char* ptr3 = toFind;
+		char* ptr4 = s + (num3 - num2);
+		while (*ptr4 == *ptr3)
+		{
+			if (*ptr4 == '\0')
+			{
+				return true;
+			}
+			ptr3 = ptr3 + 1;
+			ptr4 = ptr4 + 1;
+		}
+		return false;
+	}
+
+	internal static unsafe void bie(DString* a, char* dest, int maxLen)
+	{
+		// The source length passed includes the terminator.
+		dtssUtf8Decode(dest, maxLen, (sbyte*)(*(int*)((byte*)(nint)a + 12L)), *(int*)((byte*)(nint)a + 4L) + 1, 0);
+	}
+
+	/// <summary>
+	/// The caller owns the returned buffer, sized as length + 1 UTF-16 units. The size saturates at
+	/// uint.MaxValue instead of wrapping.
+	/// </summary>
+	internal static unsafe char* bie(DString* a)
+	{
+		uint num = (uint)(*(int*)((byte*)(nint)a + 4L) + 1);
+		uint num2;
+		if (num <= 2147483647u)
+		{
+			num2 = num << 1;
+		}
+		else
+		{
+			num2 = uint.MaxValue;
+		}
+		char* ptr = (char*)dbs(num2);
+		int num3 = *(int*)((byte*)(nint)a + 4L) + 1;
+		dtssUtf8Decode(ptr, num3, (sbyte*)(*(int*)((byte*)(nint)a + 12L)), num3, 0);
+		return ptr;
+	}
+
+	internal static unsafe DString* bii(DString* a, DString* other)
+	{
+		// Copies only when the two buffers differ, so self-assignment is a no-op.
+		if (*(int*)((byte*)(nint)a + 12L) != *(int*)((byte*)(nint)other + 12L))
+		{
+			bij(a, other);
+		}
+		return a;
+	}
+
+	internal static unsafe void bik(DString* a)
+	{
+		_strupr_s((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (uint)(*(int*)((byte*)(nint)a + 8L) + 1));
+	}
+
+	internal static unsafe void bil(DString* a)
+	{
+		// An empty string is skipped; the buffer size passed is capacity + 1.
+		if (*(int*)((byte*)(nint)a + 4L) > 0)
+		{
+			_strlwr_s((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (uint)(*(int*)((byte*)(nint)a + 8L) + 1));
+		}
+	}
+
+	internal static unsafe int bin(DString* a, sbyte* s, int offset)
+	{
+		if (s == null)
+		{
+			return -1;
+		}
+		sbyte* ptr = s;
+		if (*s != 0)
+		{
+			do
+			{
+				ptr++;
+			}
+			while (*ptr != 0);
+		}
+		int num = (int)(ptr - s);
+		if (num == 0)
+		{
+			return -1;
+		}
+		// The last start index is length minus pattern length; a longer pattern gives no
+		// iterations and returns -1.
+		for (int num2 = offset; num2 <= *(int*)((byte*)(nint)a + 4L) - num; num2++)
+		{
+			if (_strnicmp(s, (sbyte*)(*(int*)((byte*)(nint)a + 12L)) + num2, (uint)num) == 0)
+			{
+				return num2;
+			}
+		}
+		return -1;
+	}
+
+	internal static unsafe int bio(DString* a, sbyte c)
+	{
+		// Searching for the terminator is refused with -1 rather than matching the string's end.
+		if (c == 0)
+		{
+			return -1;
+		}
+		sbyte* ptr = dke((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)c);
+		if (ptr != null)
+		{
+			return (int)(ptr - *(int*)((byte*)(nint)a + 12L));
+		}
+		return -1;
+	}
+
+	internal static unsafe int bio(DString* a, sbyte* s, int offset)
+	{
+		if (s == null)
+		{
+			return -1;
+		}
+		sbyte* ptr = s;
+		if (*s != 0)
+		{
+			do
+			{
+				ptr++;
+			}
+			while (*ptr != 0);
+		}
+		int num = (int)(ptr - s);
+		if (num == 0)
+		{
+			return -1;
+		}
+		for (int num2 = offset; num2 <= *(int*)((byte*)(nint)a + 4L) - num; num2++)
+		{
+			if (strncmp(s, (sbyte*)(*(int*)((byte*)(nint)a + 12L)) + num2, (uint)num) == 0)
+			{
+				return num2;
+			}
+		}
+		return -1;
+	}
+
+	internal static unsafe int bip(DString* a, sbyte* s)
+	{
+		sbyte* ptr = strrstr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), s);
+		if (ptr != null)
+		{
+			return (int)(ptr - *(int*)((byte*)(nint)a + 12L));
+		}
+		return -1;
+	}
+
+	internal static unsafe void biu(DString* a, sbyte* s)
+	{
+		sbyte* ptr = dkd((sbyte*)(*(int*)((byte*)(nint)a + 12L)), s);
+		if (ptr != null)
+		{
+			bit(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
+		}
+	}
+
+	internal static unsafe void biv(DString* a, sbyte ch)
+	{
+		sbyte* ptr = dke((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)ch);
+		if (ptr != null)
+		{
+			bit(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
+		}
+	}
+
+	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+	internal static unsafe bool bjm(sbyte* s)
+	{
+		// Tests whether the two bytes 0xC2 0xA0 open the string; this is the UTF-8 encoding of
+		// U+00A0, the no-break space.
+		return (byte)(*s) == 194 && (byte)(*(sbyte*)((byte*)(nint)s + 1L)) == 160;
+	}
+}
