@@ -161,7 +161,7 @@ internal partial class Module1 {
         }
     }
     internal static unsafe void CopyOptions(dtsOptions* a, dtsOptions* other) {
-        bzq(a, other, 6988);
+        CopyOptions(a, other, 6988);
     }
     [return: MarshalAs(UnmanagedType.U1)]
     internal static unsafe bool OptionsEqual(dtsOptions* a, dtsOptions* other) {
@@ -407,7 +407,7 @@ internal partial class Module1 {
         }
     }
     internal static unsafe void CopyOptions2(dtsOptions2* a, dtsOptions2* other) {
-        bzs(a, other, 908);
+        CopyOptions2(a, other, 908);
     }
     [return: MarshalAs(UnmanagedType.U1)]
     internal static unsafe bool Options2Equal(dtsOptions2* a, dtsOptions2* other) {
@@ -662,7 +662,7 @@ internal partial class Module1 {
     /// buffers. Offset 247 is written unaligned.
     /// </summary>
     internal static unsafe void CopyIndexProgressInfo(dtsIndexProgressInfo* a, dtsIndexProgressInfo* other) {
-        caa(a, other, 279);
+        CopyIndexProgressInfo(a, other, 279);
         *(int*)((byte*)a + 8) = 0;
         *(int*)((byte*)a + 12) = 0;
         *(int*)((byte*)a + 16) = 0;
@@ -713,7 +713,7 @@ internal partial class Module1 {
         return *(int*)((byte*)a + 36);
     }
     internal static unsafe void CopySearchResultsItem(dtsSearchResultsItem* a, dtsSearchResultsItem* other) {
-        cad(a, other, 190);
+        CopySearchResultsItem(a, other, 190);
     }
     /// <summary>
     /// Returns 1 for null, empty, or text made only of ASCII whitespace. Any negative byte, such as
@@ -853,22 +853,22 @@ internal partial class Module1 {
         return a;
     }
     internal static unsafe void CopyExtractionOptions(dtsExtractionOptions* a, dtsExtractionOptions* other) {
-        cah(a, other, 52);
+        CopyExtractionOptions(a, other, 52);
     }
     internal static unsafe void CopyOutputInfo(dtsOutputInfo* a, dtsOutputInfo* other) {
-        cak(a, other, 136);
+        CopyOutputInfo(a, other, 136);
     }
     internal static unsafe void CopySearchReportJob(dtsSearchReportJob* a, dtsSearchReportJob* other) {
-        cam(a, other, 152);
+        CopySearchReportJob(a, other, 152);
     }
     internal static unsafe void CopyCrashHandlerInfo(dtsCrashHandlerInfo* a, dtsCrashHandlerInfo* other) {
-        cap(a, other, 368);
+        CopyCrashHandlerInfo(a, other, 368);
     }
     internal static unsafe void CopyIndexInfo(dtsIndexInfo* a, dtsIndexInfo* other) {
-        car(a, other, 452);
+        CopyIndexInfo(a, other, 452);
     }
     internal static unsafe void CopySearchProgressInfo(dtsSearchProgressInfo* a, dtsSearchProgressInfo* other) {
-        cat(a, other, 56);
+        CopySearchProgressInfo(a, other, 56);
     }
     /// <summary>
     /// Copies the smaller of the two declared sizes, with 0 meaning defaultSize, then restores the

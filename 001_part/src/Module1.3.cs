@@ -278,7 +278,7 @@ internal partial class Module1 {
     /// matching string property, and the property offsets are not in source-buffer order.
     /// </summary>
     internal static unsafe void OptionsCopyFrom(DOptions* options, dtsOptions* other) {
-        bwp((dtsOptions*)options, other);
+        CopyOptions((dtsOptions*)options, other);
         bhg((DStringProperty*)((byte*)options + 6988), (sbyte*)other + 268);
         bhg((DStringProperty*)((byte*)options + 7020), (sbyte*)other + 1296);
         bhg((DStringProperty*)((byte*)options + 7052), (sbyte*)other + 784);
@@ -308,7 +308,7 @@ internal partial class Module1 {
     /// Only offset 8 is an inline buffer, as it is in the dtsOptions overload.
     /// </summary>
     internal static unsafe void Options2CopyFrom(DOptions2* options, dtsOptions2* other) {
-        bwu((dtsOptions2*)options, other);
+        CopyOptions2((dtsOptions2*)options, other);
         bhg((DStringProperty*)((byte*)options + 908), (sbyte*)*(int*)((byte*)other + 268));
         bhg((DStringProperty*)((byte*)options + 940), (sbyte*)*(int*)((byte*)other + 280));
         bhg((DStringProperty*)((byte*)options + 972), (sbyte*)*(int*)((byte*)other + 276));
@@ -344,7 +344,7 @@ internal partial class Module1 {
         bhg((DStringProperty*)((byte*)options + 1100), (sbyte*)other + 2848);
         bhg((DStringProperty*)((byte*)options + 1292), (sbyte*)other + 5948);
         bhg((DStringProperty*)((byte*)options + 1324), (sbyte*)other + 6752);
-        bws((dtsOptions2*)options, other);
+        CopyOptionsToOptions2((dtsOptions2*)options, other);
     }
 
     internal static unsafe int Options2GetValue(DOptions2* options) {
@@ -522,7 +522,7 @@ internal partial class Module1 {
     }
 
     internal static unsafe sbyte* GetItemDisplayName(dtsSearchResultsItem* item, int fPdfTitleAsName, int fHtmlTitleAsName) {
-        return byi(item, fPdfTitleAsName, fHtmlTitleAsName);
+        return GetDisplayName(item, fPdfTitleAsName, fHtmlTitleAsName);
     }
 
     internal static unsafe void FieldSetFree(DFieldSet* fieldSet) {
@@ -908,9 +908,9 @@ internal partial class Module1 {
     }
 
     internal static unsafe void CrashHandlerInfoCopyFrom(DCrashHandlerInfo* info, dtsCrashHandlerInfo* other) {
-        byz((dtsCrashHandlerInfo*)info, other);
+        CopyCrashHandlerInfo((dtsCrashHandlerInfo*)info, other);
         // When the pointer string at 348 is blank, the inline buffer at offset 92 is used instead.
-        if (strIsBlank((sbyte*)*(int*)((byte*)other + 348))) {
+        if (IsBlank((sbyte*)*(int*)((byte*)other + 348)) != 0) {
             bhg((DStringProperty*)((byte*)info + 368), (sbyte*)other + 92);
         } else {
             bhg((DStringProperty*)((byte*)info + 368), (sbyte*)*(int*)((byte*)other + 348));

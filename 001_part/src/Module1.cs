@@ -263,7 +263,7 @@ internal partial class Module1
 		*(int*)dest = (int)(nint)dInputStreamBase;
 		*(int*)((byte*)(nint)dest + 42L) = (int)((nint)a + 564L);
 		// A blank name string is passed on as a null pointer, not an empty one.
-		if (!strIsBlank((sbyte*)(*(int*)((byte*)(nint)a + 1828L))))
+		if (IsBlank((sbyte*)(*(int*)((byte*)(nint)a + 1828L))) == 0)
 		{
 			*(int*)((byte*)(nint)dest + 4L) = *(int*)((byte*)(nint)a + 1828L);
 		}
