@@ -480,9 +480,10 @@ internal unsafe partial class Module1 {
 
     /// <summary>
     /// Runs a path request: path (DString at 0) into result (at 20) by swapping a leading root:
-    /// local (40), virtual (60) or UNC (80). Mode 1 local to virtual, 2 virtual to local, 8 local
-    /// to UNC, 48 UNC to local; +64 (registry roots) has no registry here, so the request's roots
-    /// serve. Offset 100 tells whether the root matched; otherwise the path is kept as it is.
+    /// local (40), virtual (60) or UNC (80), the rest taking the new root's separator. Mode 1 local
+    /// to virtual, 2 virtual to local, 8 local to UNC, 48 UNC to local; +64 (registry roots) has no
+    /// registry here, so the request's roots serve. Offset 100 tells whether the root matched;
+    /// otherwise the path is kept as it is.
     /// </summary>
     internal static void cfl(DConvertPathRequest* request) {
         byte* p = (byte*)request;
@@ -503,9 +504,10 @@ internal unsafe partial class Module1 {
         fixed (byte* r = result) {
             memmove(r, (void*)*(int*)(p + to + 12), (uint)toLen);
             memmove(r + toLen, path + rootLen, (uint)rest);
-            for (int i = 0; mode == 1 && i < result.Length; i++) {
-                if (r[i] == '\\') {
-                    r[i] = (byte)'/';
+            byte separator = (byte)(toLen > 0 && dke((sbyte*)*(int*)(p + to + 12), '\\') != null ? '\\' : '/');
+            for (int i = toLen; i < result.Length; i++) {
+                if (r[i] == '\\' || r[i] == '/') {
+                    r[i] = separator;
                 }
             }
             axa((DString*)(p + 20), (sbyte*)r, result.Length);
