@@ -92,8 +92,8 @@ internal unsafe partial class Module1 {
     /// </summary>
     internal static int _strnicmp(sbyte* a, sbyte* b, nuint count) {
         for (nuint i = 0; i < count; i++) {
-            int x = a[i] >= 'A' && a[i] <= 'Z' ? a[i] + 32 : a[i];
-            int y = b[i] >= 'A' && b[i] <= 'Z' ? b[i] + 32 : b[i];
+            int x = (byte)a[i] >= 'A' && (byte)a[i] <= 'Z' ? (byte)a[i] + 32 : (byte)a[i];
+            int y = (byte)b[i] >= 'A' && (byte)b[i] <= 'Z' ? (byte)b[i] + 32 : (byte)b[i];
             if (x != y || x == 0) {
                 return x - y;
             }

@@ -295,6 +295,8 @@ public unsafe class JobTests {
         Put(job, 160, Path.Combine(target, "missing"));
         VerifyJobExecute((DIndexVerifyJob*)job);
         Assert.Equal(1, *(int*)(job + 92));
+        Directory.Delete(source, true);
+        Directory.Delete(target, true);
     }
 
     [Fact]
@@ -372,6 +374,7 @@ public unsafe class JobTests {
         *(int*)(r + 488) = 0;
         SearchResultsMakePdfHighlightFile(results, dest);
         Assert.Equal(new[] { "c:\\d\\a.pdf", "3", "9" }, File.ReadAllLines(T(dest)));
+        File.Delete(T(dest));
         byte* selections = A(16);
         SearchResultsGetSelections(results, (DIntArray*)selections);
         Assert.Equal(new[] { 0, 2 }, new ReadOnlySpan<int>((int*)*(int*)(selections + 8), *(int*)selections).ToArray());
