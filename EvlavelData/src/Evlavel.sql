@@ -130,3 +130,44 @@ CREATE OR REPLACE FUNCTION dbo.ky_NETSPGetHandlerPrivileges(p_handler text)
 RETURNS TABLE("Privileges" integer) LANGUAGE sql AS $$
 	SELECT Privileges FROM dbo.Handlers WHERE Code = p_handler
 $$;
+
+-- 004: the Office add-in (KHOfficeAddin). A case document is a row of dbo.Documents; each version's file is
+-- kept in the DocumentStore folder and recorded in dbo.DocumentVersions.
+CREATE TABLE IF NOT EXISTS dbo.AddinSettings (
+	Name text PRIMARY KEY,
+	Value text);
+
+-- DatabaseVersion: checked by the add-in; DocumentStore: the folder of stored files; UseAzureBlobStorage: Y when
+-- saves go through Evlavel instead of Office's own; SiteGuid: this site, stamped in each case document.
+INSERT INTO dbo.AddinSettings (Name, Value) VALUES ('DatabaseVersion', '1'), ('DocumentStore', '/var/lib/evlavel/store'),
+	('UseAzureBlobStorage', 'N'), ('SiteGuid', gen_random_uuid()::text) ON CONFLICT (Name) DO NOTHING;
+
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPGetAddinSetting(p_name text)
+RETURNS TABLE("Value" text) LANGUAGE sql AS $$
+	SELECT Value FROM dbo.AddinSettings WHERE Name = p_name
+$$;
+
+-- A new case document of an existing matter; no row when there is no such matter.
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPAddCaseDocument(p_matter text, p_document text, p_type text)
+RETURNS TABLE("TrackReference" integer) LANGUAGE sql AS $$
+	INSERT INTO dbo.Documents (Matter, Document, Type, DocumentSource, DocumentDate)
+	SELECT Code, p_document, p_type, 'KHOfficeAddin', now() FROM dbo.Matters WHERE Code = p_matter
+	RETURNING TrackReference
+$$;
+
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPGetCaseDocument(p_trackreference integer)
+RETURNS SETOF dbo.DocumentList LANGUAGE sql AS $$
+	SELECT * FROM dbo.DocumentList WHERE "TrackReference" = p_trackreference
+$$;
+
+-- Records the stored file of a version (a new one, or the current one stored again) as the current version.
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPSaveDocumentVersion(p_trackreference integer, p_version integer, p_filepath text, p_handler text, p_comment text)
+RETURNS TABLE("CurrentVersion" integer) LANGUAGE sql AS $$
+	UPDATE dbo.DocumentVersions SET FilePath = p_filepath, ShortComments = p_comment, Handler = p_handler, Timestamp = now()
+		WHERE TrackReference = p_trackreference AND Version = p_version;
+	INSERT INTO dbo.DocumentVersions (TrackReference, Version, FilePath, ShortComments, Handler)
+		SELECT p_trackreference, p_version, p_filepath, p_comment, p_handler
+		WHERE NOT EXISTS (SELECT 1 FROM dbo.DocumentVersions WHERE TrackReference = p_trackreference AND Version = p_version);
+	UPDATE dbo.Documents SET CurrentVersion = p_version, FilePath = p_filepath WHERE TrackReference = p_trackreference
+		RETURNING CurrentVersion
+$$;

@@ -119,6 +119,10 @@ public class OfficeHost
 		if (oDialog == null || moAnswers.Count == 0) return;
 		string sAnswer = moAnswers.Dequeue();
 		List<Control> oControls = AllControls(oDialog).ToList();
+		// Mono's message box draws its text itself; the labels of other dialogs hold theirs.
+		string sText = oDialog.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(oDialog) as string
+			?? string.Join(" | ", oControls.OfType<Label>().Select(l => l.Text));
+		Console.WriteLine("dialog: " + oDialog.Text + ": " + sText.Replace("\r", "").Replace("\n", " | ") + " -> " + sAnswer);
 		Button oButton = oControls.OfType<Button>().FirstOrDefault(b => string.Equals(b.Text.Replace("&", ""), sAnswer, StringComparison.OrdinalIgnoreCase));
 		if (oButton == null)
 		{
@@ -157,8 +161,25 @@ public class OfficeHost
 		}
 	}
 
+	// Office is no managed program: the add-ins run in an application domain of their own, with no entry assembly.
 	[STAThread]
 	public static int Main(string[] args)
+	{
+		AppDomain oOffice = AppDomain.CreateDomain("Office", null, AppDomain.CurrentDomain.SetupInformation);
+		oOffice.SetData("args", args);
+		oOffice.DoCallBack(Run);
+		return (int)oOffice.GetData("result");
+	}
+
+	private static void Run()
+	{
+		int nResult;
+		try { nResult = Run((string[])AppDomain.CurrentDomain.GetData("args")); }
+		catch (Exception ex) { Console.Error.WriteLine(ex); nResult = 1; }
+		AppDomain.CurrentDomain.SetData("result", nResult);
+	}
+
+	private static int Run(string[] args)
 	{
 		if (args.Length == 2 && (args[0] == "register" || args[0] == "unregister"))
 		{
