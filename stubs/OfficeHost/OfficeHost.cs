@@ -3,8 +3,9 @@
 // COM class of each ProgId), fires ribbon controls or a close the way Office does, and, when told, answers the
 // dialogs they open through the dialogs' own controls. `register`/`unregister` do the installer's (regasm's) part.
 //   mono OfficeHost.exe register|unregister ADDIN.dll
-//   mono OfficeHost.exe word|excel|powerpoint FILE STEP...   STEP: a control's Id or field name, close, or
-//   answer:TEXT (the next dialog: press the button captioned TEXT, else type TEXT and press its accept button)
+//   mono OfficeHost.exe word|excel|powerpoint FILE STEP...   STEP: a control's Id or field name; close; type:TEXT
+//   (the user types TEXT into the document); call:METHOD (a macro calls the add-in's public METHOD); answer:TEXT
+//   (the next dialog: press the button captioned TEXT, else type TEXT and press its accept button)
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -62,6 +63,18 @@ public class OfficeHost
 	public void Fire(string sStep)
 	{
 		if (sStep.StartsWith("answer:")) { Answer(sStep.Substring(7)); return; }
+		if (sStep.StartsWith("type:"))
+		{
+			if (Document is Word.Document oDoc) ((Word.Application)Application).Selection.TypeText(sStep.Substring(5));
+			else { FileOf(Document).Content += sStep.Substring(5); FileOf(Document).Saved = false; }
+			return;
+		}
+		// As a macro reaches an add-in through COMAddIns(ProgId).Object: a public method of the module.
+		if (sStep.StartsWith("call:"))
+		{
+			foreach (ADXAddinModule oModule in Addins) oModule.GetType().GetMethod(sStep.Substring(5), Type.EmptyTypes)?.Invoke(oModule, null);
+			return;
+		}
 		if (sStep == "close")
 		{
 			(Document as Word.Document)?.Close();
@@ -199,7 +212,7 @@ public class OfficeHost
 		{
 			oHost.Fire(sStep);
 			if (sStep.StartsWith("answer:")) continue;
-			oHost.Pump(1000);
+			oHost.Pump(700);
 			Console.WriteLine("after " + sStep + ":");
 			Console.Write(oHost.Describe());
 		}
