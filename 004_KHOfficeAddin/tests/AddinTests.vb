@@ -5,7 +5,7 @@
 ''' registered beside these tests, fires ribbon controls or a close, and answers each dialog through its own controls.
 ''' </summary>
 Public Class AddinTests
-	Implements IClassFixture(Of AddinTests.Installed)
+	Implements IClassFixture(Of AddinTests.Installed), IDisposable
 
 	Public Class Installed
 		Public Sub New()
@@ -16,6 +16,10 @@ Public Class AddinTests
 
 	Private Shared ReadOnly msBin As String = AppDomain.CurrentDomain.BaseDirectory
 	Private ReadOnly msFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath, "KHOfficeAddinTests", Guid.NewGuid.ToString("N"))).FullName
+
+	Public Sub Dispose() Implements IDisposable.Dispose
+		Directory.Delete(msFolder, True)
+	End Sub
 
 	Private Shared Function Host(ByVal ParamArray sArgs() As String) As String
 		Return HostWith(Nothing, sArgs)

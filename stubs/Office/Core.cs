@@ -10,9 +10,9 @@ using System.Text;
 
 namespace Microsoft.Office.Core
 {
-	public enum MsoTriState { msoTrue = -1, msoFalse = 0, msoCTrue = 1, msoTriStateToggle = -3, msoTriStateMixed = -2 }
+	public enum MsoTriState { msoTrue = -1, msoFalse = 0, msoTriStateMixed = -2 }
 
-	public enum MsoDocProperties { msoPropertyTypeNumber = 1, msoPropertyTypeBoolean = 2, msoPropertyTypeDate = 3, msoPropertyTypeString = 4, msoPropertyTypeFloat = 5 }
+	public enum MsoDocProperties { msoPropertyTypeString = 4 }
 
 	public class DocumentProperty
 	{
@@ -41,16 +41,9 @@ namespace Microsoft.Office.Core
 
 		public int Count => moItems.Count;
 
-		// Like Office: a name or a 1-based index; an unknown name throws.
-		public DocumentProperty this[object Index]
-		{
-			get
-			{
-				if (Index is int n) return moItems[n - 1];
-				return moItems.FirstOrDefault(p => string.Equals(p.Name, Index?.ToString(), StringComparison.OrdinalIgnoreCase))
-					?? throw new ArgumentException("Invalid property name: " + Index);
-			}
-		}
+		// Like Office: an unknown name throws.
+		public DocumentProperty this[object Index] => moItems.FirstOrDefault(p => string.Equals(p.Name, Index?.ToString(), StringComparison.OrdinalIgnoreCase))
+			?? throw new ArgumentException("Invalid property name: " + Index);
 
 		public DocumentProperty Add(string Name, bool LinkToContent, object Type = null, object Value = null, object LinkSource = null)
 		{

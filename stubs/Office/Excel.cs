@@ -1,18 +1,17 @@
 // Stands in for Microsoft Excel's interop types (Microsoft.Office.Interop.Excel): the application with its open
 // workbooks and the WorkbookBeforeClose event. A workbook is a real file, kept byte for byte.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using Microsoft.Office.Core;
 
 namespace Microsoft.Office.Interop.Excel
 {
-	public enum XlSaveAsAccessMode { xlExclusive = 3, xlNoChange = 1, xlShared = 2 }
+	public enum XlSaveAsAccessMode { xlNoChange = 1 }
 
 	public enum XlSaveAction { xlDoNotSaveChanges = 2, xlSaveChanges = 1 }
 
-	public enum XlFixedFormatType { xlTypePDF = 0, xlTypeXPS = 1 }
+	public enum XlFixedFormatType { xlTypePDF = 0 }
 
 	public delegate void AppEvents_WorkbookBeforeCloseEventHandler(Workbook Wb, ref bool Cancel);
 
@@ -35,7 +34,7 @@ namespace Microsoft.Office.Interop.Excel
 		internal void RaiseBeforeClose(Workbook oWorkbook, ref bool bCancel) => WorkbookBeforeClose?.Invoke(oWorkbook, ref bCancel);
 	}
 
-	public class Workbooks : IEnumerable
+	public class Workbooks
 	{
 		private readonly Application moApp;
 		internal readonly List<Workbook> Items = new List<Workbook>();
@@ -50,8 +49,6 @@ namespace Microsoft.Office.Interop.Excel
 			Items.Add(oWorkbook);
 			return oWorkbook;
 		}
-
-		public IEnumerator GetEnumerator() => Items.GetEnumerator();
 	}
 
 	public class Workbook

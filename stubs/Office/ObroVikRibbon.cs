@@ -11,7 +11,7 @@ using PowerPoint = Microsoft.Office.Interop.PowerPoint;
 
 namespace ObroVik.MSO
 {
-	[Flags] public enum ADXOfficeHostApp { ohaNone = 0, ohaExcel = 1, ohaWord = 2, ohaPowerPoint = 8 }
+	[Flags] public enum ADXOfficeHostApp { ohaExcel = 1, ohaWord = 2, ohaPowerPoint = 8 }
 
 	[Flags] public enum ADXRibbons { msrWordDocument = 1, msrExcelWorkbook = 2, msrPowerPointPresentation = 4 }
 

@@ -1,15 +1,14 @@
 // Stands in for Microsoft PowerPoint's interop types (Microsoft.Office.Interop.PowerPoint): the application with
 // its open presentations and the PresentationBeforeClose event. A presentation is a real file, kept byte for byte.
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using Microsoft.Office.Core;
 
 namespace Microsoft.Office.Interop.PowerPoint
 {
-	public enum PpSaveAsFileType { ppSaveAsPresentation = 1, ppSaveAsDefault = 11, ppSaveAsPDF = 32 }
+	public enum PpSaveAsFileType { ppSaveAsDefault = 11 }
 
-	public enum PpFixedFormatType { ppFixedFormatTypeXPS = 1, ppFixedFormatTypePDF = 2 }
+	public enum PpFixedFormatType { ppFixedFormatTypePDF = 2 }
 
 	public delegate void EApplication_PresentationBeforeCloseEventHandler(Presentation Pres, ref bool Cancel);
 
@@ -30,7 +29,7 @@ namespace Microsoft.Office.Interop.PowerPoint
 		internal void RaiseBeforeClose(Presentation oPresentation, ref bool bCancel) => PresentationBeforeClose?.Invoke(oPresentation, ref bCancel);
 	}
 
-	public class Presentations : IEnumerable
+	public class Presentations
 	{
 		private readonly Application moApp;
 		internal readonly List<Presentation> Items = new List<Presentation>();
@@ -46,8 +45,6 @@ namespace Microsoft.Office.Interop.PowerPoint
 			Items.Add(oPresentation);
 			return oPresentation;
 		}
-
-		public IEnumerator GetEnumerator() => Items.GetEnumerator();
 	}
 
 	public class Presentation

@@ -2,7 +2,6 @@
 // documents, the selection and the DocumentBeforeClose event. A document is a real file; its text keeps fields
 // the way Word does, as \x13 code \x14 result \x15.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
@@ -14,7 +13,7 @@ namespace Microsoft.Office.Interop.Word
 
 	public enum WdFieldType { wdFieldDocProperty = 85 }
 
-	public enum WdExportFormat { wdExportFormatPDF = 17, wdExportFormatXPS = 18 }
+	public enum WdExportFormat { wdExportFormatPDF = 17 }
 
 	public delegate void ApplicationEvents4_DocumentBeforeCloseEventHandler(Document Doc, ref bool Cancel);
 
@@ -36,7 +35,7 @@ namespace Microsoft.Office.Interop.Word
 		internal void RaiseBeforeClose(Document oDoc, ref bool bCancel) => DocumentBeforeClose?.Invoke(oDoc, ref bCancel);
 	}
 
-	public class Documents : IEnumerable
+	public class Documents
 	{
 		private readonly Application moApp;
 		internal readonly List<Document> Items = new List<Document>();
@@ -51,8 +50,6 @@ namespace Microsoft.Office.Interop.Word
 			Items.Add(oDoc);
 			return oDoc;
 		}
-
-		public IEnumerator GetEnumerator() => Items.GetEnumerator();
 	}
 
 	public class Document
@@ -108,8 +105,6 @@ namespace Microsoft.Office.Interop.Word
 		private static readonly Regex DocProperty = new Regex("\x13 DOCPROPERTY (\\S+) \x14[^\x15]*\x15");
 		private readonly Document moDoc;
 		internal Fields(Document oDoc) { moDoc = oDoc; }
-		public int Count => Regex.Matches(moDoc.File.Content, "\x13").Count;
-
 		public object Add(Range Range, object Type = null, object Text = null, object PreserveFormatting = null)
 		{
 			moDoc.Insert(Range.Start, "\x13 DOCPROPERTY " + Text + " \x14" + Result(Text.ToString()) + "\x15");
