@@ -941,6 +941,7 @@ Public Class AddinModule
 			Else
 				oDocProp.Value = KHNetworkSecurity.NetworkSecurity.SiteGuid
 			End If
+			oDocProp = Nothing
 			Try
 				oDocProp = oDocProps.Item("EvlavelVersionNumber")
 			Catch

@@ -94,7 +94,8 @@ Public Class AddinTests
 
 	<Fact>
 	Public Sub SaveToCaseInWord()
-		Dim sOutput As String = Host("word", NewFile("letter.docx", "Dear Sir"), "answer:T004", "btnWordSaveToCase")
+		File.WriteAllText(NewFile("letter.docx", "Dear Sir") & ".props", "EvlavelSiteID=another site")
+		Dim sOutput As String = Host("word", Path.Combine(msFolder, "letter.docx"), "answer:T004", "btnWordSaveToCase")
 		Assert.Contains("dialog: Save to Evlavel: File this document in matter: -> T004", sOutput)
 		AssertFiled(sOutput, "letter.docx", "DOCX", "Dear Sir")
 	End Sub
