@@ -131,21 +131,22 @@ Namespace EvlavelData
 			Dim sArguments As New List(Of String)
 			For Each oParameter As DbParameter In If(oParameters, New DbParameter() {})
 				sArguments.Add("$" & (sArguments.Count + 1).ToString)
-				Dim oValue As Object = oParameter.Value
-				If oValue Is Nothing OrElse IsDBNull(oValue) Then
-					oCommand.Parameters.Add(New NpgsqlParameter With {.Value = DBNull.Value, .NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown})
-				ElseIf TypeOf oValue Is Byte() Then
-					oCommand.Parameters.Add(New NpgsqlParameter With {.Value = oValue})
-				ElseIf TypeOf oValue Is Date Then
-					oCommand.Parameters.Add(New NpgsqlParameter With {.Value = CDate(oValue).ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF"), .NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown})
-				Else
-					oCommand.Parameters.Add(New NpgsqlParameter With {.Value = Convert.ToString(oValue, Globalization.CultureInfo.InvariantCulture), .NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown})
+				Dim oValue As Object = If(oParameter.Value, DBNull.Value)
+				If TypeOf oValue Is Date Then
+					oValue = CDate(oValue).ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF")
+				ElseIf Not IsDBNull(oValue) AndAlso Not TypeOf oValue Is Byte() Then
+					oValue = Convert.ToString(oValue, Globalization.CultureInfo.InvariantCulture)
 				End If
+				Dim oNpgsqlParameter As New NpgsqlParameter With {.Value = oValue}
+				If Not TypeOf oValue Is Byte() Then oNpgsqlParameter.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown
+				oCommand.Parameters.Add(oNpgsqlParameter)
 			Next
-			Dim oExec As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sText, "^\s*EXEC(?:UTE)?\s+((?:\[?\w+\]?\.)?\[?\w+\]?)(.*)$", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
 			If bStoredProcedure Then
 				oCommand.CommandText = "SELECT * FROM " & sText.Replace("[", "").Replace("]", "") & "(" & String.Join(", ", sArguments) & ")"
-			ElseIf oExec.Success Then
+				Return oCommand
+			End If
+			Dim oExec As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sText, "^\s*EXEC(?:UTE)?\s+((?:\[?\w+\]?\.)?\[?\w+\]?)(.*)$", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
+			If oExec.Success Then
 				oCommand.CommandText = "SELECT * FROM " & oExec.Groups(1).Value.Replace("[", "").Replace("]", "") & "(" & oExec.Groups(2).Value & ")"
 			Else
 				oCommand.CommandText = sText
