@@ -71,6 +71,8 @@ CREATE TABLE IF NOT EXISTS dbo.DocumentVersions (
 	Timestamp timestamp NOT NULL DEFAULT now(),
 	Handler varchar(10));
 
+CREATE UNIQUE INDEX IF NOT EXISTS DocumentVersions_Version ON dbo.DocumentVersions (TrackReference, Version);
+
 CREATE TABLE IF NOT EXISTS dbo.DocumentAccess (
 	ID serial PRIMARY KEY,
 	TrackReference integer NOT NULL,
@@ -163,11 +165,10 @@ $$;
 -- Records the stored file of a version (a new one, or the current one stored again) as the current version.
 CREATE OR REPLACE FUNCTION dbo.ky_NETSPSaveDocumentVersion(p_trackreference integer, p_version integer, p_filepath text, p_handler text, p_comment text)
 RETURNS TABLE("CurrentVersion" integer) LANGUAGE sql AS $$
-	UPDATE dbo.DocumentVersions SET FilePath = p_filepath, ShortComments = p_comment, Handler = p_handler, Timestamp = now()
-		WHERE TrackReference = p_trackreference AND Version = p_version;
 	INSERT INTO dbo.DocumentVersions (TrackReference, Version, FilePath, ShortComments, Handler)
-		SELECT p_trackreference, p_version, p_filepath, p_comment, p_handler
-		WHERE NOT EXISTS (SELECT 1 FROM dbo.DocumentVersions WHERE TrackReference = p_trackreference AND Version = p_version);
+		VALUES (p_trackreference, p_version, p_filepath, p_comment, p_handler)
+		ON CONFLICT (TrackReference, Version) DO UPDATE SET FilePath = EXCLUDED.FilePath, ShortComments = EXCLUDED.ShortComments,
+			Handler = EXCLUDED.Handler, Timestamp = now();
 	UPDATE dbo.Documents SET CurrentVersion = p_version, FilePath = p_filepath WHERE TrackReference = p_trackreference
 		RETURNING CurrentVersion
 $$;
