@@ -49,13 +49,12 @@ namespace ObroVik.MSO
 		}
 
 		// Runs the control of the host's ribbon with this id (or, for a repurposed command, this IdMso); true when
-		// the built-in action is cancelled.
-		public bool OnRibbonAction(string Id)
+		// the built-in action is cancelled, null when this module has no such control.
+		public bool? OnRibbonAction(string Id)
 		{
 			ADXRibbons nRibbon = HostApplication is Word.Application ? ADXRibbons.msrWordDocument : HostApplication is Excel.Application ? ADXRibbons.msrExcelWorkbook : ADXRibbons.msrPowerPointPresentation;
 			ADXRibbonComponent oControl = GetContainer().Components.OfType<ADXRibbonComponent>().FirstOrDefault(c => (c.Ribbons & nRibbon) != 0 && (c.Id == Id || (c as ADXRibbonCommand)?.IdMso == Id));
-			if (oControl == null) throw new ArgumentException("No control " + Id + " on this ribbon");
-			return oControl.Execute();
+			return oControl?.Execute();
 		}
 
 		public static void ADXRegister(Type t)

@@ -89,9 +89,10 @@ public class OfficeHost
 			object oField = (object)oModule.GetType().GetProperty(sStep, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic)?.GetValue(oModule)
 				?? oModule.GetType().GetField(sStep, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic)?.GetValue(oModule);
 			if (oField is ADXRibbonComponent oNamed) sId = (oNamed as ADXRibbonCommand)?.IdMso ?? oNamed.Id;
-			if (!oModule.GetContainer().Components.OfType<ADXRibbonComponent>().Any(c => c.Id == sId || (c as ADXRibbonCommand)?.IdMso == sId)) continue;
+			bool? bModuleCancel = oModule.OnRibbonAction(sId);
+			if (bModuleCancel == null) continue;
 			bFound = true;
-			bCancel |= oModule.OnRibbonAction(sId);
+			bCancel |= bModuleCancel.Value;
 		}
 		if (!bFound && sStep != "FileSave") throw new ArgumentException("No add-in has a control " + sStep);
 		if (!bCancel && sStep == "FileSave") FileOf(ActiveDocument)?.Save();
