@@ -152,10 +152,11 @@ internal unsafe partial class Module1 {
     }
 
     /// <summary>
-    /// Index of the first item equal to name, ignoring case, or -1.
+    /// Index of the first name (the items at even indexes, each followed by its value) equal to name,
+    /// ignoring case, or -1.
     /// </summary>
     internal static int bom(DStringSet* a, sbyte* name) {
-        for (int i = 0; i < *(int*)a; i++) {
+        for (int i = 0; i < *(int*)a; i += 2) {
             if (_stricmp(bot(a, i), name) == 0) {
                 return i;
             }
@@ -480,9 +481,9 @@ internal unsafe partial class Module1 {
 
     /// <summary>
     /// Runs a path request: path (DString at 0) into result (at 20) by swapping a leading root:
-    /// local (40), virtual (60) or UNC (80), the rest taking the new root's separator. Mode 1 local
-    /// to virtual, 2 virtual to local, 8 local to UNC, 48 UNC to local; +64 (registry roots) has no
-    /// registry here, so the request's roots serve. Offset 100 tells whether the root matched;
+    /// local (40), virtual (60) or UNC (80), ending at a separator or at the path's end, the rest
+    /// taking the new root's separator. Mode 1 local to virtual, 2 virtual to local, 8 local to UNC,
+    /// 48 UNC to local; +64 (registry roots) has no registry here, so the request's roots serve. Offset 100 tells whether the root matched;
     /// otherwise the path is kept as it is.
     /// </summary>
     internal static void cfl(DConvertPathRequest* request) {
@@ -492,7 +493,8 @@ internal unsafe partial class Module1 {
         int to = mode == 1 ? 60 : mode == 8 ? 80 : 40;
         sbyte* path = (sbyte*)*(int*)(p + 12);
         int rootLen = *(int*)(p + from + 4);
-        bool match = path != null && rootLen > 0 && _strnicmp(path, (sbyte*)*(int*)(p + from + 12), (uint)rootLen) == 0;
+        bool match = path != null && rootLen > 0 && _strnicmp(path, (sbyte*)*(int*)(p + from + 12), (uint)rootLen) == 0
+            && (path[rootLen] == 0 || path[rootLen] == '\\' || path[rootLen] == '/' || path[rootLen - 1] == '\\' || path[rootLen - 1] == '/');
         *(int*)(p + 100) = match ? 1 : 0;
         if (!match) {
             bii((DString*)(p + 20), path);

@@ -326,8 +326,8 @@ internal partial class Module1 {
     }
 
     /// <summary>
-    /// The string properties are filled from dtsOptions inline buffers before bws copies the
-    /// remaining fields.
+    /// The string properties are filled from dtsOptions inline buffers before CopyOptionsToOptions2
+    /// copies the remaining fields.
     /// </summary>
     internal static unsafe void Options2CopyFrom(DOptions2* options, dtsOptions* other) {
         bhg((DStringProperty*)((byte*)options + 908), (sbyte*)other + 268);

@@ -106,10 +106,11 @@ internal unsafe partial class Module1 {
     }
 
     /// <summary>
-    /// Fills the nine ints of tm (seconds first); a null argument or negative time gives EINVAL.
+    /// Fills the nine ints of tm (seconds first); a null argument, a negative time or one
+    /// after 3000-12-31 23:59:59 gives EINVAL.
     /// </summary>
     internal static int _gmtime64_s(tm* t, long* time) {
-        if (t == null || time == null || *time < 0) {
+        if (t == null || time == null || *time < 0 || *time > 32535215999) {
             return 22;
         }
         System.DateTime d = System.DateTimeOffset.FromUnixTimeSeconds(*time).UtcDateTime;

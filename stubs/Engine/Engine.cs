@@ -58,9 +58,12 @@ internal static unsafe class Engine {
     private static List<string> Packed(sbyte* s) {
         var list = new List<string>();
         while (s != null && *s != 0) {
-            string item = new string(s);
-            list.Add(item);
-            s += Encoding.UTF8.GetByteCount(item) + 1;
+            int n = 0;
+            while (s[n] != 0) {
+                n++;
+            }
+            list.Add(Encoding.UTF8.GetString((byte*)s, n));
+            s += n + 1;
         }
         return list;
     }
@@ -160,27 +163,45 @@ internal static unsafe class Engine {
     }
 
     /// <summary>
-    /// Record: +4 index folders (packed), +40 target, +48 clear target first, +52 failed. The other
-    /// folders' documents are copied into the target.
+    /// Hands a failure's message to the job that owns the record, through Module1's error handler.
+    /// </summary>
+    private static void Report(byte* owner, Exception e) {
+        byte* info = stackalloc byte[48];
+        new Span<byte>(info, 48).Clear();
+        *(int*)(info + 4) = (int)owner;
+        *(int*)(info + 8) = (int)Text(null, e.Message);
+        Module1.HandleJobError((dtsErrorInfo*)info);
+        Module1.dbv((void*)*(int*)(info + 8));
+    }
+
+    /// <summary>
+    /// Record (at 168 in Module1's merge job): +4 index folders (packed), +40 target, +48 clear target
+    /// first, +52 failed. The other folders' documents are copied into the target.
     /// </summary>
     internal static void dtssMergeIndexes(dtsIndexMergeJob* job) {
         byte* p = (byte*)job;
         List<string> folders = Packed((sbyte*)*(int*)(p + 4));
         int target = *(int*)(p + 40);
         bool ok = target >= 0 && target < folders.Count && folders.TrueForAll(Directory.Exists);
-        if (ok && *(int*)(p + 48) != 0) {
-            Array.ForEach(Directory.GetFiles(folders[target]), File.Delete);
-        }
-        for (int i = 0; ok && i < folders.Count; i++) {
-            foreach (string f in i == target ? new string[0] : Directory.GetFiles(folders[i])) {
-                File.Copy(f, Path.Combine(folders[target], Path.GetFileName(f)), true);
+        try {
+            if (ok && *(int*)(p + 48) != 0) {
+                Array.ForEach(Directory.GetFiles(folders[target]), File.Delete);
             }
+            for (int i = 0; ok && i < folders.Count; i++) {
+                foreach (string f in i == target ? new string[0] : Directory.GetFiles(folders[i])) {
+                    File.Copy(f, Path.Combine(folders[target], Path.GetFileName(f)), true);
+                }
+            }
+        } catch (Exception e) {
+            ok = false;
+            Report(p - 168, e);
         }
         *(int*)(p + 52) = ok ? 0 : 1;
     }
 
     /// <summary>
-    /// Record: +4 index folder, +40 failed: the folder must exist and each document in it be readable.
+    /// Record (at 156 in Module1's verify job): +4 index folder, +40 failed: the folder must exist and
+    /// each document in it be readable.
     /// </summary>
     internal static void dtssVerifyIndex(dtsIndexVerifyJob* job) {
         string folder = new string((sbyte*)*(int*)((byte*)job + 4));
@@ -189,8 +210,9 @@ internal static unsafe class Engine {
             foreach (string f in Directory.GetFiles(folder)) {
                 File.OpenRead(f).Dispose();
             }
-        } catch (Exception) {
+        } catch (Exception e) {
             failed = 1;
+            Report((byte*)job - 156, e);
         }
         *(int*)((byte*)job + 40) = failed;
     }
