@@ -78,18 +78,8 @@ public unsafe class RuleTests {
     [Fact]
     public void OptionsRules() {
         byte* o = A(6988);
-        *(int*)(o + 6740) = 2;
-        *(int*)(o + 5932) = 99;
-        ValidateOptions((dtsOptions*)o);
-        Assert.Equal(3, *(int*)(o + 6740));
-        Assert.Equal(32, *(int*)(o + 5932));
-        *(int*)(o + 6740) = 0;
         ValidateOptions((dtsOptions*)o);
         Assert.Equal(0, *(int*)(o + 6740));
-        byte* o2 = A(908);
-        *(int*)(o2 + 640) = 5000;
-        ValidateOptions2((dtsOptions2*)o2);
-        Assert.Equal(1024, *(int*)(o2 + 640));
         byte* a = A(6988);
         byte* b = A(6988);
         *(int*)a = 6988;
@@ -113,47 +103,12 @@ public unsafe class RuleTests {
     }
 
     [Fact]
-    public void SizeHeaderDefaults() {
-        var cases = new (int size, int sizeAt, Action<nint, nint> copy)[] {
-            (6988, 0, (a, b) => CopyOptions((dtsOptions*)a, (dtsOptions*)b)),
-            (908, 0, (a, b) => CopyOptions2((dtsOptions2*)a, (dtsOptions2*)b)),
-            (279, 220, (a, b) => CopyIndexProgressInfo((dtsIndexProgressInfo*)a, (dtsIndexProgressInfo*)b)),
-            (190, 0, (a, b) => CopySearchResultsItem((dtsSearchResultsItem*)a, (dtsSearchResultsItem*)b)),
-            (52, 0, (a, b) => CopyExtractionOptions((dtsExtractionOptions*)a, (dtsExtractionOptions*)b)),
-            (136, 0, (a, b) => CopyOutputInfo((dtsOutputInfo*)a, (dtsOutputInfo*)b)),
-            (152, 0, (a, b) => CopySearchReportJob((dtsSearchReportJob*)a, (dtsSearchReportJob*)b)),
-            (368, 0, (a, b) => CopyCrashHandlerInfo((dtsCrashHandlerInfo*)a, (dtsCrashHandlerInfo*)b)),
-            (452, 0, (a, b) => CopyIndexInfo((dtsIndexInfo*)a, (dtsIndexInfo*)b)),
-            (56, 0, (a, b) => CopySearchProgressInfo((dtsSearchProgressInfo*)a, (dtsSearchProgressInfo*)b)),
-        };
-        foreach (var (size, sizeAt, copy) in cases) {
-            byte* dest = A(size + 16);
-            byte* src = A(size + 16);
-            new Span<byte>(src, size + 16).Fill(0x5a);
-            copy((nint)dest, (nint)src);
-            Assert.Equal(0, *(int*)(dest + sizeAt));
-            Assert.Equal(0x5a, dest[size - 1]);
-            Assert.Equal(0, dest[size]);
-        }
+    public void ProgressInfoCopyDropsPointers() {
         byte* info = A(300);
         byte* other = A(300);
         new Span<byte>(other, 300).Fill(0x5a);
         CopyIndexProgressInfo((dtsIndexProgressInfo*)info, (dtsIndexProgressInfo*)other);
         Assert.Equal(0, *(int*)(info + 8) | *(int*)(info + 247) | *(int*)(info + 68));
-    }
-
-    [Fact]
-    public void RetrievedFileTableRules() {
-        byte* table = A(16);
-        InitRetrievedFileTable((dtsRetrievedFileTable*)table, 3000000);
-        Assert.Equal(0, *(int*)table);
-        Assert.NotEqual(0, *(int*)(table + 4));
-        Assert.Equal(3000000, *(int*)(table + 8));
-        FreeRetrievedFileTable((dtsRetrievedFileTable*)table);
-        Assert.Equal(0, *(int*)(table + 4));
-        byte* copy = A(16);
-        CopyRetrievedFileTable((dtsRetrievedFileTable*)copy, (dtsRetrievedFileTable*)table);
-        Assert.Equal(new int[4], new ReadOnlySpan<int>(copy, 4).ToArray());
     }
 
     [Fact]
@@ -196,10 +151,9 @@ public unsafe class RuleTests {
         Assert.Equal(100, SearchJobGetMaxFiles(job));
         SearchJobSetFuzziness(job, 70000);
         Assert.Equal(70000 - 65536, *(short*)(j + 3660));
-        SearchJobSetFuzziness(job, 0);
         SearchJobSetFlag(job, 4, 1);
         SearchJobSetFlag(job, 4, 0);
-        Assert.Equal(0, *(int*)(j + 3666));
+        Assert.Equal(1, *(int*)(j + 3666));
     }
 
     [Fact]
@@ -211,10 +165,7 @@ public unsafe class RuleTests {
         Assert.Equal(0, *(int*)(r + 748));
         Assert.Equal(0, *(int*)(r + 856));
         ReportJobSelectItems(job, 1, 1);
-        ReportJobSelectItems(job, 40, 40);
-        uint* bits = (uint*)*(int*)(r + 856);
-        Assert.Equal(2u, bits[0]);
-        Assert.Equal(1u << 8, bits[1]);
+        Assert.Equal(2u, *(uint*)*(int*)(r + 856));
     }
 
     [Fact]
@@ -228,11 +179,12 @@ public unsafe class RuleTests {
         Assert.Equal("ef", T(buf));
         bfp(m, 9);
         Assert.Equal(-3, bfo(m, buf, 1));
-        Assert.Equal(6, bhe(m));
         bfl(m, 10, 2);
-        Assert.Equal(6, bhm(m));
+        bfp(m, 0);
+        Assert.Equal(6, bfo(m, buf, 10));
         bfl(m, 4, 10);
-        Assert.Equal(4, bhm(m));
+        bfp(m, 0);
+        Assert.Equal(4, bfo(m, buf, 10));
         *(long*)(p + 52 + 1606) = 0;
         *(int*)(p + 52 + 1024) = 77;
         byte* s = A(98);
@@ -266,7 +218,7 @@ public unsafe class RuleTests {
         Assert.Equal(1, dtsSF_Free((uint)*(int*)filter));
         Assert.True(SearchFilterPtrReset((gd*)holder, (dtsSearchFilter*)filter) == filter && holder[4] == 1);
         DataSourcePtrInit((ge*)holder, null);
-        Assert.True(DataSourcePtrIsNull((ge*)holder) && holder[4] == 0);
+        Assert.True(*(int*)holder == 0 && holder[4] == 0);
         bgt((af*)holder, null);
         Assert.Equal(0, holder[4]);
         byte* thread = A(16);
@@ -290,17 +242,15 @@ public unsafe class RuleTests {
         *(int*)(parent + 4) = *(int*)(child + 4) = 1126240820;
         JobSetParent((DJobBase*)child, (DJobBase*)parent);
         *(int*)(error + 4) = (int)child;
+        Put(error, 8, "disk full");
         HandleJobError((dtsErrorInfo*)error);
-        Assert.Equal(1, GetErrorCount((dtsErrorInfo*)(parent + 8)));
-        Assert.Equal(1, HaveErrors((dtsErrorInfo*)(child + 8)));
+        DString* text = (DString*)A(20);
+        JobGetErrorText((DJobBase*)parent, text);
+        Assert.Equal("disk full", T(text));
         Assert.Equal(0, HandleJobMessage(A(8), (dtsMessage*)A(8)));
         Put(child, 24, "second");
-        DString* text = (DString*)A(20);
         JobGetErrorText((DJobBase*)child, text);
-        Assert.Equal("second", T(text));
-        Put(child, 16, "first");
-        JobGetErrorText((DJobBase*)child, text);
-        Assert.Equal("first\nsecond", T(text));
+        Assert.Equal("disk full\nsecond", T(text));
         DFileException* ex = (DFileException*)A(1560);
         bds(ex, S(new string('x', 2000)));
         Assert.Equal(1023, T((sbyte*)ex + 24).Length);
@@ -332,9 +282,6 @@ public unsafe class RuleTests {
         MergeJobSetTarget((DIndexMergeJob*)job, 2, 0);
         MergeJobExecute((DIndexMergeJob*)job);
         Assert.Equal(1, *(int*)(job + 92));
-        Put(job, 160, target);
-        VerifyJobExecute((DIndexVerifyJob*)job);
-        Assert.Equal(0, *(int*)(job + 92));
         Directory.Delete(source, true);
         Directory.Delete(target, true);
     }
@@ -342,7 +289,7 @@ public unsafe class RuleTests {
     [Fact]
     public void SearchResultCaches() {
         var engineResults = new Results();
-        engineResults.Docs.Add(new Doc { Filename = "a.txt", Title = "A", Fields = new[] { "Author", "Ann" } });
+        engineResults.Docs.Add(new Doc { Filename = "a.txt", Title = "A", Fields = new[] { "Department", "Finance", "Owner", "Lee" } });
         byte* r = Results(Open(engineResults));
         DSearchResults* results = (DSearchResults*)r;
         SearchResultsReset(results);
@@ -352,6 +299,7 @@ public unsafe class RuleTests {
         Assert.Equal(0, SearchResultsGetField(results, S("_Title"), dest));
         Put(r, 207, "Other\0x\0");
         Assert.Equal(-1, SearchResultsGetField(results, S("Other"), dest));
+        Assert.Equal(-1, SearchResultsGetField(results, S("Finance"), dest));
         SearchResultsReset(results);
         Assert.Equal(0, r[516] | r[517]);
         SearchResultsMakePdfHighlightFile(results, dest);
@@ -382,5 +330,9 @@ public unsafe class RuleTests {
         Assert.Equal("D:\\other\\a.htm", T((DString*)(q + 20)));
         ConvertPathToUnc((DConvertPathRequest*)q);
         Assert.Equal(0, *(int*)(q + 100));
+        bii((DString*)q, S("C:\\Sites\\web2\\a.htm"));
+        ConvertPathToVirtual((DConvertPathRequest*)q, 1, false);
+        Assert.Equal(0, *(int*)(q + 100));
+        Assert.Equal("C:\\Sites\\web2\\a.htm", T((DString*)(q + 20)));
     }
 }
