@@ -105,7 +105,8 @@ Namespace KHCaseDocs
 
 		''' <summary>
 		''' Files the active document (or, with bAsPDF, a PDF of it) as a new case document of the matter the user
-		''' gives: 0 and its track reference, -3999 when the user cancels, else a negative code and sKHDErrorString.
+		''' gives: 0 and its track reference (none for a PDF, which is not the active document), -3999 when the user
+		''' cancels, else a negative code and sKHDErrorString.
 		''' </summary>
 		Public Function SaveToCase(ByVal bAsPDF As Boolean, ByRef nNewTrackReference As Integer) As Integer
 			Dim oDoc As Object = ActiveDocument()
@@ -134,7 +135,7 @@ Namespace KHCaseDocs
 					Return -2
 				End If
 				StoreVersion(CInt(oTable.Rows(0)("TrackReference")), 1, sFile, String.Empty)
-				nNewTrackReference = CInt(oTable.Rows(0)("TrackReference"))
+				nNewTrackReference = If(bAsPDF, 0, CInt(oTable.Rows(0)("TrackReference")))
 				Return 0
 			Catch ex As Exception
 				sKHDErrorString = ex.Message
