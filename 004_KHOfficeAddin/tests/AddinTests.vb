@@ -8,9 +8,25 @@ Public Class AddinTests
 	Implements IClassFixture(Of AddinTests.Installed), IDisposable
 
 	Public Class Installed
+		Implements IDisposable
+
 		Public Sub New()
 			Host("register", Path.Combine(msBin, "KHOfficeAddin.dll"))
-			Query("INSERT INTO dbo.Matters (Code, ClientName, Description) VALUES ('T004', 'Test client', 'Add-in tests') ON CONFLICT DO NOTHING")
+			Query("INSERT INTO dbo.Matters (Code, ClientName, Description) VALUES ($1, $2, $3) ON CONFLICT DO NOTHING", "T004", "Test client", "Add-in tests")
+		End Sub
+
+		''' <summary>
+		''' Unregisters the add-in and removes what the tests filed: T004's documents, their versions, stored files and
+		''' access rows, the matter and the signed-in handler.
+		''' </summary>
+		Public Sub Dispose() Implements IDisposable.Dispose
+			Host("unregister", Path.Combine(msBin, "KHOfficeAddin.dll"))
+			Dim sStore As String = Query("SELECT Value FROM dbo.AddinSettings WHERE Name = $1", "DocumentStore").Rows(0)(0).ToString
+			For Each oRow As DataRow In Query("WITH d AS (DELETE FROM dbo.Documents WHERE Matter = $1 RETURNING TrackReference), " &
+				"v AS (DELETE FROM dbo.DocumentVersions WHERE TrackReference IN (SELECT TrackReference FROM d)), a AS (DELETE FROM dbo.DocumentAccess WHERE TrackReference IN (SELECT TrackReference FROM d)), " &
+				"m AS (DELETE FROM dbo.Matters WHERE Code = $1), h AS (DELETE FROM dbo.Handlers WHERE Code = $2) SELECT TrackReference FROM d", "T004", "T4H").Rows
+				If Directory.Exists(Path.Combine(sStore, oRow(0).ToString)) Then Directory.Delete(Path.Combine(sStore, oRow(0).ToString), True)
+			Next
 		End Sub
 	End Class
 
@@ -74,7 +90,7 @@ Public Class AddinTests
 		Dim nTrackReference As Integer = TrackReference(sOutput)
 		Assert.Contains("path: " & Path.Combine(msFolder, Path.GetFileNameWithoutExtension(sName) & "_" & nTrackReference & Path.GetExtension(sName)) & vbLf & "saved: True", sOutput)
 		Assert.Contains("property EvlavelVersionNumber=1", sOutput)
-		Assert.Contains("property EvlavelSiteID=" & Query("SELECT Value FROM dbo.AddinSettings WHERE Name = 'SiteGuid'").Rows(0)(0).ToString, sOutput)
+		Assert.Contains("property EvlavelSiteID=" & Query("SELECT Value FROM dbo.AddinSettings WHERE Name = $1", "SiteGuid").Rows(0)(0).ToString, sOutput)
 		Dim oVersion As DataRow = Version(nTrackReference, 1)
 		Assert.Equal({"T004", sType}, {oVersion("Matter").ToString, oVersion("Type").ToString})
 		Assert.Contains(sStored, File.ReadAllText(oVersion("FilePath").ToString))
@@ -113,10 +129,24 @@ Public Class AddinTests
 		Assert.Equal(3, Regex.Matches(sOutput, "dialog: ").Count)
 	End Sub
 
+	''' <summary>
+	''' The PDF filed last under that name: in T004, its version 1 a PDF of the document's text.
+	''' </summary>
+	Private Shared Sub AssertPdfFiled(ByVal sName As String, ByVal sText As String)
+		Dim oVersion As DataRow = Version(CInt(Query("SELECT max(TrackReference) FROM dbo.Documents WHERE Document = $1", sName).Rows(0)(0)), 1)
+		Assert.Equal({"T004", "PDF"}, {oVersion("Matter").ToString, oVersion("Type").ToString})
+		Assert.Matches("^%PDF-1\.4(.|\n)*" & Regex.Escape("(" & sText & ") '"), File.ReadAllText(oVersion("FilePath").ToString))
+	End Sub
+
 	<Fact>
-	Public Sub SaveAsPDF()
-		Dim sOutput As String = Host("word", NewFile("memo.docx", "Note (1)"), "answer:T004", "btnWordSaveAsPDF")
-		Assert.StartsWith("%PDF-1.4", File.ReadAllText(Version(AssertFiled(sOutput, "memo.docx", "PDF", "(Note \(1\)) '"), 1)("FilePath").ToString))
+	Public Sub SaveAsPDFFilesAPdfAndLeavesTheDocumentAsItIs()
+		Dim sFile As String = NewFile("opinion.docx", "Note")
+		Assert.Equal("path: " & sFile & vbLf & "saved: True" & vbLf & "text: Note" & vbLf, After(Host("word", sFile, "answer:T004", "btnWordSaveAsPDF"), "btnWordSaveAsPDF"))
+		AssertPdfFiled("opinion.pdf", "Note")
+		Dim sOutput As String = Host("word", NewFile("letter.docx", "Dear Sir"), "answer:T004", "btnWordSaveToCase", "answer:T004", "btnWordSaveAsPDF")
+		Dim nTrackReference As Integer = TrackReference(sOutput)
+		Assert.Equal(After(sOutput, "btnWordSaveToCase"), After(sOutput, "btnWordSaveAsPDF"))
+		AssertPdfFiled("letter_" & nTrackReference & ".pdf", "Dear Sir")
 	End Sub
 
 	<Fact>
@@ -186,11 +216,11 @@ Public Class AddinTests
 		Dim sOutput As String = Host("word", NewFile("plain.docx", "A"), "type:B", "FileSave")
 		Assert.Equal("path: " & Path.Combine(msFolder, "plain.docx") & vbLf & "saved: True" & vbLf & "text: BA" & vbLf, After(sOutput, "FileSave"))
 		Assert.Equal("BA", File.ReadAllText(Path.Combine(msFolder, "plain.docx")))
-		Query("UPDATE dbo.AddinSettings SET Value = 'Y' WHERE Name = 'UseAzureBlobStorage'")
+		Query("UPDATE dbo.AddinSettings SET Value = $1 WHERE Name = $2", "Y", "UseAzureBlobStorage")
 		Try
 			AssertFiled(Host("word", NewFile("blob.docx", "A"), "type:B", "answer:T004", "FileSave"), "blob.docx", "DOCX", "BA")
 		Finally
-			Query("UPDATE dbo.AddinSettings SET Value = 'N' WHERE Name = 'UseAzureBlobStorage'")
+			Query("UPDATE dbo.AddinSettings SET Value = $1 WHERE Name = $2", "N", "UseAzureBlobStorage")
 		End Try
 	End Sub
 
@@ -254,7 +284,7 @@ Public Class AddinTests
 	<Fact>
 	Public Sub StoredCredentialsSignInToTheDatabase()
 		Dim oLocal As New Npgsql.NpgsqlConnectionStringBuilder(EvlavelData.KHData.GetDataValue("AllTogetherNow", EvlavelData.KHData.ConnectionInfo.ConnectionString))
-		Query("INSERT INTO dbo.Handlers (Code, Name, EmailAddress) VALUES ('T4H', 'Add-in tester', 'addin.tester@example.com') ON CONFLICT DO NOTHING")
+		Query("INSERT INTO dbo.Handlers (Code, Name, EmailAddress) VALUES ($1, $2, $3) ON CONFLICT DO NOTHING", "T4H", "Add-in tester", "addin.tester@example.com")
 		Dim sRP As String = Guid.NewGuid.ToString
 		Using oKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Evlavel\KHFramework")
 			oKey.SetValue("RP", Encrypt(sRP, "<RP_PASSPHRASE>"))
