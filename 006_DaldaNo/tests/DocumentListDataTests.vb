@@ -3,33 +3,40 @@
 ''' it runs them, against the functions of Evlavel.sql. WPF types are not loaded (Mono lacks them).
 ''' </summary>
 Public Class DocumentListDataTests
+    Implements IDisposable
 
     Private ReadOnly msMatter As String = "T6'" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly msHandler As String = "T6" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly mnLetter, mnBooked, mnSheet As Integer
 
-    Private Shared Function Q(ByVal sValue As String) As String
-        Return "'" & sValue.Replace("'", "''") & "'"
-    End Function
-
-    Private Shared Function Run(ByVal sSQL As String) As DataTable
+    Private Shared Function Run(ByVal sSQL As String, ByVal ParamArray oValues() As Object) As DataTable
         Using oData As New KHData
-            Return oData.FillDataSetFromStatementWithoutTransaction(sSQL, False).Tables(0)
+            Return oData.FillDataSet(sSQL, oValues.Select(Function(o) CType(New SqlParameter("p", o), Common.DbParameter)).ToArray, False).Tables.Cast(Of DataTable).FirstOrDefault
         End Using
     End Function
 
     Private Function AddDocument(ByVal nAction As Integer, ByVal nFolder As Integer, ByVal sIMDocID As String, ByVal sType As String, ByVal sDocument As String, ByVal sDiaryDate As String) As Integer
-        Return CInt(Run("INSERT INTO dbo.Documents (Matter, ActionID, DocFolderID, DocClass, IMDocID, FilePath, DocumentSource, Type, Attachments, Document, DiaryDate) VALUES (" &
-            Q(msMatter) & ", " & nAction & ", " & nFolder & ", 'T6LET', " & If(sIMDocID Is Nothing, "NULL", Q(sIMDocID)) & ", " & Q("/case/" & sDocument & "." & sType) & ", 'Case', " & Q(sType) & ", 'Y', " & Q(sDocument) & ", " & Q(sDiaryDate) & ") RETURNING TrackReference").Rows(0)(0))
+        Return CInt(Run("INSERT INTO dbo.Documents (Matter, ActionID, DocFolderID, DocClass, IMDocID, FilePath, DocumentSource, Type, Attachments, Document, DiaryDate) VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11) RETURNING TrackReference",
+            msMatter, nAction, nFolder, "T6LET", sIMDocID, "/case/" & sDocument & "." & sType, "Case", sType, "Y", sDocument, sDiaryDate).Rows(0)(0))
     End Function
 
     Public Sub New()
-        Run("INSERT INTO dbo.Matters VALUES (" & Q(msMatter) & ", 'O''Neill & Co', 'Lease') RETURNING Code")
-        Run("INSERT INTO dbo.DocumentClasses VALUES ('T6LET', 'Letter') ON CONFLICT DO NOTHING RETURNING Code")
-        Run("INSERT INTO dbo.Handlers (Code, Name, Privileges) VALUES (" & Q(msHandler) & ", 'Ann Smith', 7) RETURNING Code")
+        Run("INSERT INTO dbo.Matters VALUES ($1, $2, $3)", msMatter, "O'Neill & Co", "Lease")
+        Run("INSERT INTO dbo.DocumentClasses VALUES ($1, $2) ON CONFLICT DO NOTHING", "T6LET", "Letter")
+        Run("INSERT INTO dbo.Handlers (Code, Name, Privileges) VALUES ($1, $2, $3)", msHandler, "Ann Smith", 7)
         mnLetter = AddDocument(5, 0, Nothing, "DOCX", "Letter", "2024-01-02 10:30:00")
         mnBooked = AddDocument(6, 3, "store'1.docx", "DOCX", "Booked", "2024-02-01")
         mnSheet = AddDocument(5, 0, "", "XLSX", "Sheet", "2024-03-01")
+    End Sub
+
+    ''' <summary>
+    ''' Removes the rows the test added: its matter's documents with their versions and access rows, the matter,
+    ''' the handler and the document class.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Run("WITH d AS (DELETE FROM dbo.Documents WHERE Matter = $1 RETURNING TrackReference), " &
+            "v AS (DELETE FROM dbo.DocumentVersions WHERE TrackReference IN (SELECT TrackReference FROM d)), a AS (DELETE FROM dbo.DocumentAccess WHERE TrackReference IN (SELECT TrackReference FROM d)), " &
+            "m AS (DELETE FROM dbo.Matters WHERE Code = $1), h AS (DELETE FROM dbo.Handlers WHERE Code = $2) DELETE FROM dbo.DocumentClasses WHERE Code = $3", msMatter, msHandler, "T6LET")
     End Sub
 
     ''' <summary>
@@ -91,9 +98,9 @@ Public Class DocumentListDataTests
     <Fact>
     Public Sub VersionsComeBackForATrackReference()
         For Each sVersion As String In {"1", "2"}
-            Run("INSERT INTO dbo.DocumentVersions (TrackReference, IMDocID, Version, FilePath, Comments, Handler) VALUES (" & mnBooked & ", 'store''1.docx', " & sVersion & ", '/v" & sVersion & "', 'Version " & sVersion & "', " & Q(msHandler) & ") RETURNING DAVID")
+            Run("INSERT INTO dbo.DocumentVersions (TrackReference, IMDocID, Version, FilePath, Comments, Handler) VALUES ($1, $2, $3, $4, $5, $6)", mnBooked, "store'1.docx", sVersion, "/v" & sVersion, "Version " & sVersion, msHandler)
         Next
-        Run("INSERT INTO dbo.DocumentVersions (TrackReference, Version) VALUES (" & mnLetter & ", 1) RETURNING DAVID")
+        Run("INSERT INTO dbo.DocumentVersions (TrackReference, Version) VALUES ($1, $2)", mnLetter, 1)
 
         ' The statement as DocumentVersioningItem.GetDocumentHistory builds it.
         Dim oTable As DataTable = SharedGlobals.GetDataSet("EXEC [dbo].[ky_NETSPGetDocumentVersioning] '" & mnBooked.ToString & "', '" & "store'1.docx".Replace("'", "''") & "'").Tables(0)
@@ -114,7 +121,7 @@ Public Class DocumentListDataTests
             oData.ExecuteNonQuery("[dbo].[ky_NETSPDocumentAccess]", {New SqlParameter("TrackReference", mnLetter), New SqlParameter("Handler", msHandler), New SqlParameter("Comment", sComment)}, True)
         End Using
 
-        Dim oRow As DataRow = Run("SELECT Handler, Comment FROM dbo.DocumentAccess WHERE TrackReference = " & mnLetter).Rows(0)
+        Dim oRow As DataRow = Run("SELECT Handler, Comment FROM dbo.DocumentAccess WHERE TrackReference = $1", mnLetter).Rows(0)
         Assert.Equal(msHandler, oRow("Handler"))
         Assert.Equal(New String("x"c, 499), oRow("Comment"))
     End Sub
