@@ -1,11 +1,23 @@
 ' The program run as a user runs it: dotnet KHDoEvveVan.dll HANDLER, against the database stand-in.
 Public Class RunRequestTests
+    Implements IDisposable
+
     Private ReadOnly msIndex As String = Directory.CreateTempSubdirectory("evvevan").FullName
 
     Public Sub New()
         File.WriteAllText(Path.Combine(msIndex, "a.txt"), "Lease" & vbLf & "The tenant pays the rent.")
         File.WriteAllText(Path.Combine(msIndex, "b.txt"), "Memo" & vbLf & "Rent review with the TENANT.")
         File.WriteAllText(Path.Combine(msIndex, "c.txt"), "Other" & vbLf & "The tenant moved.")
+    End Sub
+
+    ''' <summary>
+    ''' Removes the tests' requests and their index folder.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Using oData As New EvlavelData.KHData
+            oData.ExecuteNonQuery("DELETE FROM dbo.EvveVanRequests WHERE Handler IN ($1, $2, $3, $4)", {New OleDbParameter("@A", "T5MAX"), New OleDbParameter("@B", "T5ALL"), New OleDbParameter("@C", "T5NOARG"), New OleDbParameter("@D", "T5NOREQ")}, False)
+        End Using
+        Directory.Delete(msIndex, True)
     End Sub
 
     Private Shared Function Run(ByVal ParamArray sArgs As String()) As Integer

@@ -1,10 +1,21 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class KHDataTests
+	Implements IDisposable
+
+	''' <summary>
+	''' Removes the rows the tests add.
+	''' </summary>
+	Public Sub Dispose() Implements IDisposable.Dispose
+		Using oData As New KHData
+			oData.ExecuteNonQuery("WITH r AS (DELETE FROM dbo.EvveVanRequests WHERE Handler IN ($1, $2)) DELETE FROM dbo.Handlers WHERE Code = $3", {New OleDbParameter("@A", "T2ORDER"), New OleDbParameter("@B", "O'Hare"), New OleDbParameter("@C", "T2AZ")}, False)
+		End Using
+	End Sub
+
 	<Fact>
 	Public Sub ParametersReachTheFunctionInOrder()
 		Using oData As New KHData
-			oData.ExecuteNonQuery("INSERT INTO dbo.EvveVanRequests (Handler) VALUES ('T2ORDER') ON CONFLICT DO NOTHING", Nothing, False)
+			oData.ExecuteNonQuery("INSERT INTO dbo.EvveVanRequests (Handler) VALUES ($1) ON CONFLICT DO NOTHING", {New OleDbParameter("@H", "T2ORDER")}, False)
 			oData.ExecuteNonQuery("[dbo].[ky_NETSPSetEvveVanRequestResult]", {New OleDbParameter("@Handler", "T2ORDER"), New OleDbParameter("@Result", "<r/>"), New OleDbParameter("@MaxResultExceeded", 1)}, True)
 			Dim oRow As DataRow = oData.FillDataSet("SELECT Result, MaxResultExceeded FROM dbo.EvveVanRequests WHERE Handler = $1", {New OleDbParameter("@H", "T2ORDER")}, False).Tables(0).Rows(0)
 			Assert.Equal("<r/>", oRow("Result").ToString)
@@ -15,7 +26,7 @@ Public Class KHDataTests
 	<Fact>
 	Public Sub GivenExecStatementRunsWithItsLiterals()
 		Using oData As New KHData
-			oData.ExecuteNonQuery("INSERT INTO dbo.EvveVanRequests (Handler, IndexLocation, SearchRequest) VALUES ('O''Hare', '/x', 'a') ON CONFLICT DO NOTHING", Nothing, False)
+			oData.ExecuteNonQuery("INSERT INTO dbo.EvveVanRequests (Handler, IndexLocation, SearchRequest) VALUES ($1, $2, $3) ON CONFLICT DO NOTHING", {New OleDbParameter("@H", "O'Hare"), New OleDbParameter("@I", "/x"), New OleDbParameter("@S", "a")}, False)
 			Dim oTable As DataTable = oData.FillDataSetFromStatementWithoutTransaction("EXEC [dbo].[ky_NETSPGetEvveVanRequest] 'O''Hare'", False).Tables(0)
 			Assert.Equal("/x", oTable.Rows(0)("IndexLocation").ToString)
 			Assert.Equal({"IndexLocation", "SearchRequest", "MaxResult"}, oTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
@@ -51,7 +62,7 @@ Public Class KHDataTests
 	<Fact>
 	Public Sub AzureSqlSignsInBeforeConnecting()
 		Using oData As New KHData
-			oData.ExecuteNonQuery("INSERT INTO dbo.Handlers (Code, EmailAddress) VALUES ('T2AZ', 'signed.in@example.com') ON CONFLICT DO NOTHING", Nothing, False)
+			oData.ExecuteNonQuery("INSERT INTO dbo.Handlers (Code, EmailAddress) VALUES ($1, $2) ON CONFLICT DO NOTHING", {New OleDbParameter("@C", "T2AZ"), New OleDbParameter("@E", "signed.in@example.com")}, False)
 		End Using
 		Dim sConfig As String = Directory.CreateTempSubdirectory("khdata").FullName
 		Directory.CreateDirectory(Path.Combine(sConfig, "Evlavel", "KHFramework"))
