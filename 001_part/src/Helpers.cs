@@ -483,8 +483,8 @@ internal unsafe partial class Module1 {
     /// Runs a path request: path (DString at 0) into result (at 20) by swapping a leading root:
     /// local (40), virtual (60) or UNC (80), ending at a separator or at the path's end, the rest
     /// taking the new root's separator. Mode 1 local to virtual, 2 virtual to local, 8 local to UNC,
-    /// 48 UNC to local; +64 (registry roots) has no registry here, so the request's roots serve. Offset 100 tells whether the root matched;
-    /// otherwise the path is kept as it is.
+    /// 48 UNC to local; +64 (registry roots) has no registry here, so the request's roots serve.
+    /// Offset 100 tells whether the root matched; otherwise the path is kept as it is.
     /// </summary>
     internal static void cfl(DConvertPathRequest* request) {
         byte* p = (byte*)request;

@@ -6,6 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Runtime.InteropServices;
 using System.Text;
 
 internal static unsafe class Engine {
@@ -58,12 +59,9 @@ internal static unsafe class Engine {
     private static List<string> Packed(sbyte* s) {
         var list = new List<string>();
         while (s != null && *s != 0) {
-            int n = 0;
-            while (s[n] != 0) {
-                n++;
-            }
-            list.Add(Encoding.UTF8.GetString((byte*)s, n));
-            s += n + 1;
+            ReadOnlySpan<byte> item = MemoryMarshal.CreateReadOnlySpanFromNullTerminated((byte*)s);
+            list.Add(Encoding.UTF8.GetString(item));
+            s += item.Length + 1;
         }
         return list;
     }
