@@ -25,7 +25,8 @@ Public Class AddinTests
 			For Each oRow As DataRow In Query("WITH d AS (DELETE FROM dbo.Documents WHERE Matter = $1 RETURNING TrackReference), " &
 				"v AS (DELETE FROM dbo.DocumentVersions WHERE TrackReference IN (SELECT TrackReference FROM d)), a AS (DELETE FROM dbo.DocumentAccess WHERE TrackReference IN (SELECT TrackReference FROM d)), " &
 				"m AS (DELETE FROM dbo.Matters WHERE Code = $1), h AS (DELETE FROM dbo.Handlers WHERE Code = $2) SELECT TrackReference FROM d", "T004", "T4H").Rows
-				If Directory.Exists(Path.Combine(sStore, oRow(0).ToString)) Then Directory.Delete(Path.Combine(sStore, oRow(0).ToString), True)
+				Dim sStored As String = Path.Combine(sStore, oRow(0).ToString)
+				If Directory.Exists(sStored) Then Directory.Delete(sStored, True)
 			Next
 		End Sub
 	End Class
