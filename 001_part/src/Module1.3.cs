@@ -459,12 +459,14 @@ internal partial class Module1 {
     }
 
     /// <summary>
-    /// The current native handle is freed before it is replaced by a copy of other's handle. Reset
-    /// then refreshes the request text and cached state for the new handle.
+    /// Other's handle is copied before the current native handle is freed and replaced by the copy,
+    /// so assigning a record to itself keeps a live handle. Reset then refreshes the request text
+    /// and cached state for the new handle.
     /// </summary>
     internal static unsafe DSearchResults* SearchResultsAssign(DSearchResults* results, DSearchResults* other) {
+        int copy = dtsSR_Copy(*(int*)((byte*)other + 4));
         dtsSR_Free(*(int*)((byte*)results + 4));
-        *(int*)((byte*)results + 4) = dtsSR_Copy(*(int*)((byte*)other + 4));
+        *(int*)((byte*)results + 4) = copy;
         SearchResultsReset(results);
         return results;
     }
@@ -878,9 +880,9 @@ internal partial class Module1 {
     }
 
     internal static unsafe void JobThreadExit(DJobThread* thread) {
-        _endthreadex(0u);
         *((byte*)thread + 5) = 1;
         *((byte*)thread + 4) = 1;
+        _endthreadex(0u);
     }
 
     internal static unsafe uint JobThreadProc(void* pData) {

@@ -191,12 +191,12 @@ internal partial class Module1
 	internal static unsafe bool bek(dtsFileDate* a)
 	{
 		ushort num = *(ushort*)a;
-		// The year must lie strictly between 1000 and 4000. The month test allows up to 13, and
-		// the day is not checked against the month's length.
+		// The year must lie strictly between 1000 and 4000 and the month between 1 and 12; the
+		// day is not checked against the month's length.
 		if (num > 1000u && num < 4000u)
 		{
 			sbyte b = *(sbyte*)((byte*)(nint)a + 2L);
-			if (b >= 1 && b <= 13)
+			if (b >= 1 && b <= 12)
 			{
 				sbyte b2 = *(sbyte*)((byte*)(nint)a + 3L);
 				return b2 >= 1 && b2 <= 31;

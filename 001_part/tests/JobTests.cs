@@ -251,6 +251,8 @@ public unsafe class JobTests {
         byte* thread = A(16);
         JobThreadInit((DJobThread*)thread, (DJobBase*)job);
         Assert.True(JobThreadFromData(thread) == thread);
+        Assert.Throws<Engine.ThreadExit>(() => JobThreadExit((DJobThread*)thread));
+        Assert.True(thread[4] == 1 && thread[5] == 1);
         int handle = Open(new object());
         *(int*)(thread + 8) = handle;
         JobThreadDestroy((DJobThread*)thread);
@@ -360,6 +362,8 @@ public unsafe class JobTests {
         Assert.Equal(0, CloseHandle((uint)otherHandle));
         Assert.NotEqual(handle, *(int*)(other + 4));
         Assert.Equal("alpha AND beta", T((DString*)(other + 452)));
+        SearchResultsAssign(results, results);
+        Assert.NotEqual(0, *(int*)(r + 4));
     }
 
     [Fact]

@@ -70,7 +70,7 @@ public unsafe class RuleTests {
         Assert.False(bej(Date(2000, 1, 1, 24, 0, 0)) || bej(Date(2000, 1, 1, 0, 60, 0)) || bej(Date(2000, 1, 1, 0, 0, 60)));
         Assert.False(bek(Date(1000, 1, 1, 0, 0, 0)) || bek(Date(4000, 1, 1, 0, 0, 0)));
         Assert.False(bek(Date(2000, 0, 1, 0, 0, 0)) || bek(Date(2000, 1, 32, 0, 0, 0)));
-        Assert.True(bel(Date(1001, 13, 31, 0, 0, 0)));
+        Assert.True(bel(Date(1001, 12, 31, 0, 0, 0)) && !bel(Date(1001, 13, 31, 0, 0, 0)));
         Assert.True(IsFileDateGreater(Date(2001, 1, 1, 0, 0, 0), Date(2000, 12, 31, 23, 59, 59)));
         Assert.False(IsFileDateGreater(Date(2000, 200, 1, 0, 0, 0), Date(2000, 1, 1, 0, 0, 0)));
     }

@@ -26,7 +26,6 @@ internal static unsafe class Engine {
 
     private static readonly Dictionary<int, object> handles = new Dictionary<int, object>();
     private static int lastHandle;
-    [ThreadStatic] internal static uint ThreadExitCode;
 
     internal static int Open(object state) {
         lock (handles) {
@@ -70,8 +69,15 @@ internal static unsafe class Engine {
         return Take((int)handle) != null ? 1 : 0;
     }
 
+    /// <summary>
+    /// Ends the calling thread, as the Windows call does: it never returns, but unwinds the thread with ThreadExit.
+    /// </summary>
     internal static void _endthreadex(uint code) {
-        ThreadExitCode = code;
+        throw new ThreadExit(code);
+    }
+
+    internal sealed class ThreadExit : Exception {
+        public ThreadExit(uint code) : base("thread ended with code " + code) { }
     }
 
     internal static int dtsSF_Free(uint handle) {
