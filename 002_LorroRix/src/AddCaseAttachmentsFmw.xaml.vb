@@ -927,17 +927,16 @@ Public Class AddCaseAttachmentsFmw
 
         End Try
 
-        If Not Me.poClass.IsOpen Then
-            Select Case Me.msSorting
-                Case "7"    'Date up
-                    Me.msSorting = "8"
-                Case "8"    'Date down
-                    Me.msSorting = "0"
-                Case Else
-                    Me.msSorting = "7"
-            End Select
-            SetSortButtonVisibility()
-        End If
+        ' This header holds no popup, so its click always changes the sort.
+        Select Case Me.msSorting
+            Case "7"    'Date up
+                Me.msSorting = "8"
+            Case "8"    'Date down
+                Me.msSorting = "0"
+            Case Else
+                Me.msSorting = "7"
+        End Select
+        SetSortButtonVisibility()
 
         RaiseEvent CriteriaChanged()
     End Sub
@@ -961,17 +960,16 @@ Public Class AddCaseAttachmentsFmw
 
         End Try
 
-        If Not Me.poClass.IsOpen Then
-            Select Case Me.msSorting
-                Case "9"    'Entered up
-                    Me.msSorting = "10"
-                Case "10"    'Entered down
-                    Me.msSorting = "0"
-                Case Else
-                    Me.msSorting = "9"
-            End Select
-            SetSortButtonVisibility()
-        End If
+        ' This header holds no popup, so its click always changes the sort.
+        Select Case Me.msSorting
+            Case "9"    'Entered up
+                Me.msSorting = "10"
+            Case "10"    'Entered down
+                Me.msSorting = "0"
+            Case Else
+                Me.msSorting = "9"
+        End Select
+        SetSortButtonVisibility()
 
         RaiseEvent CriteriaChanged()
     End Sub

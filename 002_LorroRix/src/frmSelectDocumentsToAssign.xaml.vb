@@ -208,7 +208,8 @@ Partial Public Class frmSelectDocumentsToAssign
     Private Sub btnOk_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnOk.Click
         Me.DiaryDescription = Me.txtDiaryDescription.Text
         Me.UseFileDate = Me.chkUseFileDate.IsChecked
-        Me.SelectedDate = Me.dpDiaryDate.SelectedDate
+        ' A cleared date picker gives today, as Cancel does.
+        Me.SelectedDate = If(Me.dpDiaryDate.SelectedDate, Date.Today)
         Me.SingleAction = Me.chkSingleAction.IsChecked
         Me.StripEmailChain = Me.chkStripEmailChain.IsChecked
         Me.SetComplete = Me.chkComplete.IsChecked
