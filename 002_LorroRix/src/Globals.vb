@@ -52,6 +52,7 @@ Public Module Globals
                 End Try
             End If
             If oSubKey Is Nothing Then Return Nothing
+            If oKey IsNot Registry.CurrentUser Then oKey.Close()
             oKey = oSubKey
         Next
         Return oKey

@@ -152,6 +152,7 @@ Public Class AddinModule
 		End If
 
 		If oRKeyEvlavel Is Nothing Then Return Nothing
+		oRKeySoftware.Close()
 		oRkeyApp = Nothing
 		Try
 			oRkeyApp = oRKeyEvlavel.OpenSubKey(sApplicationName, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -167,6 +168,7 @@ Public Class AddinModule
 		End If
 
 		If oRkeyApp Is Nothing Then Return Nothing
+		oRKeyEvlavel.Close()
 		Return oRkeyApp
 	End Function
 
@@ -306,6 +308,7 @@ Public Class AddinModule
 		Catch ex As Exception
 			sAzureEmailAddress = String.Empty
 		End Try
+		If oAppRegKey IsNot Nothing Then oAppRegKey.Close()
 		If Not String.IsNullOrEmpty(sAzureEmailAddress) Then
 			Try
 				sAzureEmailAddress = Encryption.Decrypt(sAzureEmailAddress, sRP, Format(DateTime.Now, "yyyyMMdd"))
@@ -764,10 +767,14 @@ Public Class AddinModule
 						Dim sNewFileName As String = String.Empty
 						Dim sSuffix As String = String.Empty
 
-						' PowerPoint has no suffix check, so "_<reference>" is appended on every
-						' call.
+						' As in Word and Excel, "_<reference>" is appended unless the name already
+						' ends with it, and then the presentation is just saved in place.
 						sNewFileName = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oPresentation.FullName), System.IO.Path.GetFileNameWithoutExtension(oPresentation.FullName) & "_" + nNewAzureTrackReference.ToString.Trim + System.IO.Path.GetExtension(oPresentation.FullName))
-						oPresentation.SaveAs(sNewFileName, PowerPoint.PpSaveAsFileType.ppSaveAsDefault, MsoTriState.msoTriStateMixed)
+						If System.IO.Path.GetFileNameWithoutExtension(oPresentation.FullName).EndsWith("_" + nNewAzureTrackReference.ToString.Trim) Then
+							oPresentation.Save()
+						Else
+							oPresentation.SaveAs(sNewFileName, PowerPoint.PpSaveAsFileType.ppSaveAsDefault, MsoTriState.msoTriStateMixed)
+						End If
 
 					Catch ex As Exception
 					End Try
@@ -1203,10 +1210,11 @@ Public Class AddinModule
 				bTempFolder = True
 			End If
 		End If
-		' The authentication check runs only when bTempFolder is False. For example,
-		' "<LocalApplicationData>\Evlavel\WINWORD\a.docx" is checked, and a file on a network
-		' share is not.
-		If Not bTempFolder Then
+		' The authentication check runs when bTempFolder is False, and for every file with blob
+		' storage, where the case document does the save. For example,
+		' "<LocalApplicationData>\Evlavel\WINWORD\a.docx" is checked, and without blob storage a
+		' file on a network share is not.
+		If Not bTempFolder OrElse KHCaseDocs.CaseDoc.UseAzureBlobStorage Then
 			CheckAzureAuthentication(moCaseDoc, HostApplication)
 			If Not CheckConnectionValid() Then
 				e.Cancel = True

@@ -43,11 +43,13 @@ Public Class AddinTests
 	End Function
 
 	''' <summary>
-	''' Runs OfficeHost (with sConfig as the application-data folder when given) and returns what it printed.
+	''' Runs OfficeHost (with sConfig as the application-data folder when given) and returns what it printed. A Windows
+	''' path (one with a backslash) reaches the add-in as it is only without MONO_IOMAP.
 	''' </summary>
 	Private Shared Function HostWith(ByVal sConfig As String, ByVal ParamArray sArgs() As String) As String
 		Dim oStart As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(msBin, "OfficeHost.exe")}.Concat(sArgs).Select(Function(s) """" & s & """"))) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
 		If sConfig IsNot Nothing Then oStart.EnvironmentVariables("XDG_CONFIG_HOME") = sConfig
+		If sArgs.Any(Function(s) s.Contains("\")) Then oStart.EnvironmentVariables.Remove("MONO_IOMAP")
 		Using oProcess As Process = Process.Start(oStart)
 			Dim oOutput As Task(Of String) = oProcess.StandardOutput.ReadToEndAsync, oError As Task(Of String) = oProcess.StandardError.ReadToEndAsync
 			If Not oProcess.WaitForExit(60000) Then oProcess.Kill()
@@ -218,10 +220,14 @@ Public Class AddinTests
 		Assert.Equal("path: " & Path.Combine(msFolder, "plain.docx") & vbLf & "saved: True" & vbLf & "text: BA" & vbLf, After(sOutput, "FileSave"))
 		Assert.Equal("BA", File.ReadAllText(Path.Combine(msFolder, "plain.docx")))
 		Query("UPDATE dbo.AddinSettings SET Value = $1 WHERE Name = $2", "Y", "UseAzureBlobStorage")
+		' A file outside the add-in's folders (here a drive path) is saved through the case document as well.
+		Dim sOutside As String = Path.Combine(msFolder, "Q:\outside.docx")
 		Try
 			AssertFiled(Host("word", NewFile("blob.docx", "A"), "type:B", "answer:T004", "FileSave"), "blob.docx", "DOCX", "BA")
+			Assert.Contains("dialog: Save to Evlavel: File this document in matter: -> Cancel", Host("word", sOutside, "answer:Cancel", "FileSave"))
 		Finally
 			Query("UPDATE dbo.AddinSettings SET Value = $1 WHERE Name = $2", "N", "UseAzureBlobStorage")
+			Process.Start("rm", "-f """ & sOutside & """").WaitForExit()
 		End Try
 	End Sub
 
