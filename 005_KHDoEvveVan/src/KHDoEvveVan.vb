@@ -15,10 +15,11 @@ Module KHDoEvveVan
         Dim parameters As OleDbParameter() = New OleDbParameter() {New OleDbParameter("@Handler", strHandler)}
 
         Try
-            ' A failed fetch leaves dataSet as Nothing.
+            ' A failed fetch leaves dataSet as Nothing; its error is reported and the run ends with exit code 1.
             dataSet = kData.FillDataSet("[dbo].[ky_NETSPGetEvveVanRequest]", parameters, True)
         Catch ex As Exception
-
+            Console.Error.WriteLine(ex.Message)
+            Environment.ExitCode = 1
         End Try
 
         Dim strIndexLocation As String = ""

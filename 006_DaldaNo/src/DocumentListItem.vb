@@ -431,8 +431,9 @@ Friend Class DocumentListItem
 
     ''' <summary>
     ''' Returns Nothing when the matter check reports False. Returns an empty list when the
-    ''' query or its table fails or has no rows. Callers must handle both. oSelectedItem is only
-    ''' assigned when a match is added, and is otherwise left as passed in.
+    ''' document store's listing, the query or its table fails or has no rows. Callers must
+    ''' handle both. oSelectedItem is only assigned when a match is added, and is otherwise left
+    ''' as passed in.
     ''' </summary>
     Public Shared Function GetDocumentList(ByVal oMatter As MatterItem, ByVal nDocFolderID As Integer, ByVal nSelectedActionId As Integer, ByVal nSelectedTrackReference As Integer, ByRef oSelectedItem As DocumentListItem, ByVal nListDocumentType As ListDocumentType, ByVal sSearch As String) As List(Of DocumentListItem)
         Dim oResults As System.Xml.XmlDocument = Nothing
@@ -448,7 +449,7 @@ Friend Class DocumentListItem
         Try
             oResults = IManageHandler.ListIMDocs(oMatter.Code, sHandler)
         Catch ex As Exception
-
+            Return New List(Of DocumentListItem)
         End Try
 
         Dim addIt As Boolean
