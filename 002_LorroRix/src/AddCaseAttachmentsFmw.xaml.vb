@@ -80,6 +80,7 @@ Public Class AddCaseAttachmentsFmw
         If oKHOUTLKey.GetValue("AddCaseAttachments_maximized", "no") = "yes" Then
             Me.WindowState = Windows.WindowState.Maximized
         End If
+        oKHOUTLKey.Close()
         Me.lblCaseCode.Text = Me.CaseRef
         Me.lblCaseDesc.Text = Me.CaseDesc
 
@@ -106,6 +107,7 @@ Public Class AddCaseAttachmentsFmw
         Else
             oKHOUTLKey.SetValue("AddCaseAttachments_maximized", "no", Microsoft.Win32.RegistryValueKind.String)
         End If
+        oKHOUTLKey.Close()
 
     End Sub
     ''' <summary>

@@ -112,6 +112,7 @@ Partial Public Class frmSelectDocumentsToAssign
         Else
             that.SetValue("frmSelectDocumentsToAssign_maximized", "no", Microsoft.Win32.RegistryValueKind.String)
         End If
+        that.Close()
 
     End Sub
 
@@ -124,6 +125,7 @@ Partial Public Class frmSelectDocumentsToAssign
         If that.GetValue("frmSelectDocumentsToAssign_maximized", "no") = "yes" Then
             Me.WindowState = Windows.WindowState.Maximized
         End If
+        that.Close()
 
         Me.lblCaseCode.Text = Me.CaseCode
         Me.lblCaseDesc.Text = Me.CaseDesc
