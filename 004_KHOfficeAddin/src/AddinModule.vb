@@ -769,8 +769,9 @@ Public Class AddinModule
 
 						' As in Word and Excel, "_<reference>" is appended unless the name already
 						' ends with it, and then the presentation is just saved in place.
-						sNewFileName = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oPresentation.FullName), System.IO.Path.GetFileNameWithoutExtension(oPresentation.FullName) & "_" + nNewAzureTrackReference.ToString.Trim + System.IO.Path.GetExtension(oPresentation.FullName))
-						If System.IO.Path.GetFileNameWithoutExtension(oPresentation.FullName).EndsWith("_" + nNewAzureTrackReference.ToString.Trim) Then
+						sSuffix = "_" + nNewAzureTrackReference.ToString.Trim
+						sNewFileName = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oPresentation.FullName), System.IO.Path.GetFileNameWithoutExtension(oPresentation.FullName) & sSuffix + System.IO.Path.GetExtension(oPresentation.FullName))
+						If System.IO.Path.GetFileNameWithoutExtension(oPresentation.FullName).EndsWith(sSuffix) Then
 							oPresentation.Save()
 						Else
 							oPresentation.SaveAs(sNewFileName, PowerPoint.PpSaveAsFileType.ppSaveAsDefault, MsoTriState.msoTriStateMixed)
