@@ -891,24 +891,24 @@ Friend Class DocumentListItem
     ''' </summary>
     Public Shared Function GetDocument(ByVal nTrackReference As Integer) As DocumentListItem
         ' Fudge
-        Dim ndoc As New XmlDocument
-        Dim ele As XmlElement
-        Dim iele As XmlElement
-        Dim trele As XmlElement
+        Dim oResults As New XmlDocument
+        Dim oItem As XmlElement
+        Dim oUserFields As XmlElement
+        Dim oTrackReference As XmlElement
 
-        Dim root As XmlElement = ndoc.CreateElement("evveVanResults")
-        ndoc.AppendChild(root)
-        ele = ndoc.CreateElement("Item")
-        root.AppendChild(ele)
-        iele = ndoc.CreateElement("UserFields")
-        ele.AppendChild(iele)
-        trele = ndoc.CreateElement("TrackReference")
-        iele.AppendChild(trele)
-        trele.InnerText = nTrackReference.ToString
+        Dim oRoot As XmlElement = oResults.CreateElement("evveVanResults")
+        oResults.AppendChild(oRoot)
+        oItem = oResults.CreateElement("Item")
+        oRoot.AppendChild(oItem)
+        oUserFields = oResults.CreateElement("UserFields")
+        oItem.AppendChild(oUserFields)
+        oTrackReference = oResults.CreateElement("TrackReference")
+        oUserFields.AppendChild(oTrackReference)
+        oTrackReference.InnerText = nTrackReference.ToString
 
         Dim oDocs As List(Of DocumentListItem) = Nothing
         Try
-            oDocs = GetDocumentList(ndoc)
+            oDocs = GetDocumentList(oResults)
         Catch
 
         End Try
