@@ -675,8 +675,7 @@ Friend Class DocumentListItem
         Dim oResNode As System.Xml.XmlElement
         Dim oDocNoAttrib As System.Xml.XmlAttribute
 
-        Dim vDocs As List(Of DocumentListItem) = New List(Of DocumentListItem)
-        Dim vImported As New Collection
+        Dim oIndexDocs As List(Of DocumentListItem) = New List(Of DocumentListItem)
         Dim idx As Integer = 0
         Dim oDoc As DocumentListItem
 
@@ -702,30 +701,30 @@ Friend Class DocumentListItem
                 oDoc.RowDocClass = "n/a"
                 oDoc.RowIMDocID = "n/a"
                 oDoc.TrackReference = 0
-                Dim el As XmlElement = oResNode.SelectSingleNode("Filename")
-                Dim sFil As String = el.InnerText
-                oDoc.FilePath = sFil
+                Dim oField As XmlElement = oResNode.SelectSingleNode("Filename")
+                Dim sFileName As String = oField.InnerText
+                oDoc.FilePath = sFileName
                 Dim sType As String
                 ' The type is the text after the last dot, upper-cased. For example
                 ' "report.final.docx" gives "DOCX". No dot gives "", which maps to "Unknown".
-                If sFil.LastIndexOf(".") < 0 Then
+                If sFileName.LastIndexOf(".") < 0 Then
                     sType = ""
                 Else
-                    sType = sFil.Substring(sFil.LastIndexOf(".") + 1).ToUpper
+                    sType = sFileName.Substring(sFileName.LastIndexOf(".") + 1).ToUpper
                 End If
                 oDoc.Source = "Search Index"
                 oDoc.RowFileType = sType
                 oDoc.RowSubject = "n/a"
-                el = oResNode.SelectSingleNode("Title")
-                If Not el Is Nothing Then
-                    oDoc.RowDocument = el.InnerText
+                oField = oResNode.SelectSingleNode("Title")
+                If Not oField Is Nothing Then
+                    oDoc.RowDocument = oField.InnerText
                 Else
                     oDoc.RowDocument = ""
                 End If
                 oDoc.DocumentName = oDoc.RowDocument
-                el = oResNode.SelectSingleNode("ShortName")
-                If Not el Is Nothing Then
-                    oDoc.RowShortText = el.InnerText
+                oField = oResNode.SelectSingleNode("ShortName")
+                If Not oField Is Nothing Then
+                    oDoc.RowShortText = oField.InnerText
                 Else
                     oDoc.RowShortText = ""
                 End If
@@ -733,8 +732,8 @@ Friend Class DocumentListItem
                 oDoc.ActionID = 0
                 oDoc.DocumentType = DocumentListItem.GetDocumentTypeFromFileType(oDoc.RowFileType)
 
-                el = oResNode.SelectSingleNode("Date")
-                If el Is Nothing Then
+                oField = oResNode.SelectSingleNode("Date")
+                If oField Is Nothing Then
                     oDoc.DiaryDate = Date.MinValue
                     oDoc.DocumentDate = Date.MinValue
                     oDoc.DiaryTime = ""
@@ -743,15 +742,15 @@ Friend Class DocumentListItem
                     ' A date containing "0000-" is treated as missing and stored as
                     ' Date.MinValue with empty times. Other text is parsed by CDate under the
                     ' current culture, and a parse failure leaves that field at its default.
-                    If el.InnerText.IndexOf("0000-") < 0 Then
+                    If oField.InnerText.IndexOf("0000-") < 0 Then
                         Try
-                            oDoc.DiaryDate = CDate(el.InnerText)
-                            oDoc.DiaryTime = CDate(el.InnerText).ToString("HH:mm:ss")
+                            oDoc.DiaryDate = CDate(oField.InnerText)
+                            oDoc.DiaryTime = CDate(oField.InnerText).ToString("HH:mm:ss")
                         Catch
                         End Try
                         Try
-                            oDoc.DocumentDate = CDate(el.InnerText)
-                            oDoc.DocumentTime = CDate(el.InnerText).ToString("HH:mm:ss")
+                            oDoc.DocumentDate = CDate(oField.InnerText)
+                            oDoc.DocumentTime = CDate(oField.InnerText).ToString("HH:mm:ss")
                         Catch
                         End Try
                     Else
@@ -767,7 +766,7 @@ Friend Class DocumentListItem
                 oDoc.EmailTo = ""
                 oDoc.CurrentVersion = 1
                 oDoc.SetSubject()
-                vDocs.Add(oDoc)
+                oIndexDocs.Add(oDoc)
             End If
 
         Next
@@ -876,9 +875,9 @@ Friend Class DocumentListItem
         End If
 
         ' Index-only items always come after the database rows.
-        Dim oRe As DocumentListItem
-        For Each oRe In vDocs
-            oDocs.Add(oRe)
+        Dim oIndexDoc As DocumentListItem
+        For Each oIndexDoc In oIndexDocs
+            oDocs.Add(oIndexDoc)
         Next
 
         Return oDocs
