@@ -924,7 +924,7 @@ Friend Class DocumentListItem
     ''' </summary>
     Public Shared Function GetDocumentTypeFromFileType(ByVal sFileType As String) As String
         If sFileType Is Nothing Then Return "Unknown"
-        Select Case sFileType.ToString.ToUpper
+        Select Case sFileType.ToUpper
             Case "BMP", "GIF", "G3N", "JPG", "JPEG", "JPE", "PNG", "TIF", "TIFF"
                 Return "Image"
             Case "MOV", "MP4", "MPG", "MPEG", "AVI", "WMV", "SWF"
@@ -994,11 +994,11 @@ Friend Class DocumentListItem
         If nSelectedCount = 0 Then Exit Sub
 
         Dim oResults As New System.Xml.XmlDocument
-        Dim oList As Xml.XmlElement
+        Dim oDocElement As Xml.XmlElement
         Dim oAttrib As Xml.XmlAttribute
 
-        Dim root As XmlElement = oResults.CreateElement("copydocs")
-        oResults.AppendChild(root)
+        Dim oRoot As XmlElement = oResults.CreateElement("copydocs")
+        oResults.AppendChild(oRoot)
 
         Dim oDoc As DocumentListItem
         Dim idx As Integer
@@ -1009,17 +1009,17 @@ Friend Class DocumentListItem
             Catch
             End Try
 
-            oList = oResults.CreateElement("doc")
-            root.AppendChild(oList)
+            oDocElement = oResults.CreateElement("doc")
+            oRoot.AppendChild(oDocElement)
             oAttrib = oResults.CreateAttribute("imdocid")
             oAttrib.Value = oDoc.RowIMDocID
-            oList.Attributes.SetNamedItem(oAttrib)
+            oDocElement.Attributes.SetNamedItem(oAttrib)
             oAttrib = oResults.CreateAttribute("trackreference")
             oAttrib.Value = oDoc.TrackReference.ToString
-            oList.Attributes.SetNamedItem(oAttrib)
+            oDocElement.Attributes.SetNamedItem(oAttrib)
             oAttrib = oResults.CreateAttribute("filepath")
             oAttrib.Value = oDoc.FilePath
-            oList.Attributes.SetNamedItem(oAttrib)
+            oDocElement.Attributes.SetNamedItem(oAttrib)
         Next
 
         ' WPF clipboard calls need an STA thread.
