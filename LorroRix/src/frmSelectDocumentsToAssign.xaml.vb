@@ -7,9 +7,9 @@ Partial Public Class frmSelectDocumentsToAssign
     Inherits Window
 
     ''' <summary>
-    ''' Holds the tick time of the last left press on the header or window, not of a release.
+    ''' Holds the tick time of the last left press on the header or window.
     ''' </summary>
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
     Public Property CaseCode As String
     Public Property CaseDesc As String
@@ -46,8 +46,8 @@ Partial Public Class frmSelectDocumentsToAssign
 
             ' If the clock has gone backwards since the last press, only the stored time is reset;
             ' this press neither drags nor counts as a double-click.
-            If nNow < Me.mnLastHeaderLeftButtonUp Then
-                Me.mnLastHeaderLeftButtonUp = nNow
+            If nNow < Me.mnLastHeaderLeftButtonDown Then
+                Me.mnLastHeaderLeftButtonDown = nNow
                 Exit Sub
             End If
 
@@ -55,13 +55,13 @@ Partial Public Class frmSelectDocumentsToAssign
 
             ' Ticks are 100 ns each, so 2000000 ticks is 0.2 s. Two left presses closer together
             ' than that count as a double-click.
-            If nNow - Me.mnLastHeaderLeftButtonUp < 2000000 Then
+            If nNow - Me.mnLastHeaderLeftButtonDown < 2000000 Then
                 bIsDoubleClick = True
             Else
                 bIsDoubleClick = False
             End If
 
-            Me.mnLastHeaderLeftButtonUp = nNow
+            Me.mnLastHeaderLeftButtonDown = nNow
 
             ' DragMove only runs while the left button is down and does not return until it is
             ' released. On a double-click it is skipped so that MouseUp can toggle the window
@@ -100,32 +100,28 @@ Partial Public Class frmSelectDocumentsToAssign
 
     End Sub
     Private Sub SaveWindowState()
-        Dim HKCU_KHOUTL_Key As Microsoft.Win32.RegistryKey
-        Dim that As Microsoft.Win32.RegistryKey
-        HKCU_KHOUTL_Key = GetKHOUTLRegistryKey()
-        that = HKCU_KHOUTL_Key
+        Dim oKHOUTLKey As Microsoft.Win32.RegistryKey
+        oKHOUTLKey = GetKHOUTLRegistryKey()
 
         If Me.WindowState = Windows.WindowState.Maximized Then
             ' The flag is stored as the string "yes" or "no". Loaded treats a missing value as
             ' "no".
-            that.SetValue("frmSelectDocumentsToAssign_maximized", "yes", Microsoft.Win32.RegistryValueKind.String)
+            oKHOUTLKey.SetValue("frmSelectDocumentsToAssign_maximized", "yes", Microsoft.Win32.RegistryValueKind.String)
         Else
-            that.SetValue("frmSelectDocumentsToAssign_maximized", "no", Microsoft.Win32.RegistryValueKind.String)
+            oKHOUTLKey.SetValue("frmSelectDocumentsToAssign_maximized", "no", Microsoft.Win32.RegistryValueKind.String)
         End If
-        that.Close()
+        oKHOUTLKey.Close()
 
     End Sub
 
     Private Sub frmSelectDocumentsToAssign_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        Dim HKCU_KHOUTL_Key As Microsoft.Win32.RegistryKey
-        Dim that As Microsoft.Win32.RegistryKey
+        Dim oKHOUTLKey As Microsoft.Win32.RegistryKey
 
-        HKCU_KHOUTL_Key = GetKHOUTLRegistryKey()
-        that = HKCU_KHOUTL_Key
-        If that.GetValue("frmSelectDocumentsToAssign_maximized", "no") = "yes" Then
+        oKHOUTLKey = GetKHOUTLRegistryKey()
+        If oKHOUTLKey.GetValue("frmSelectDocumentsToAssign_maximized", "no") = "yes" Then
             Me.WindowState = Windows.WindowState.Maximized
         End If
-        that.Close()
+        oKHOUTLKey.Close()
 
         Me.lblCaseCode.Text = Me.CaseCode
         Me.lblCaseDesc.Text = Me.CaseDesc
@@ -169,20 +165,20 @@ Partial Public Class frmSelectDocumentsToAssign
 
             Dim nNow As Long = Now().Ticks
 
-            If nNow < Me.mnLastHeaderLeftButtonUp Then
-                Me.mnLastHeaderLeftButtonUp = nNow
+            If nNow < Me.mnLastHeaderLeftButtonDown Then
+                Me.mnLastHeaderLeftButtonDown = nNow
                 Exit Sub
             End If
 
             Dim bIsDoubleClick As Boolean
 
-            If nNow - Me.mnLastHeaderLeftButtonUp < 2000000 Then
+            If nNow - Me.mnLastHeaderLeftButtonDown < 2000000 Then
                 bIsDoubleClick = True
             Else
                 bIsDoubleClick = False
             End If
 
-            Me.mnLastHeaderLeftButtonUp = nNow
+            Me.mnLastHeaderLeftButtonDown = nNow
 
             If bIsDoubleClick = False Then
                 Me.DragMove()
