@@ -15,9 +15,9 @@ Class DocumentVersioningItem
     ''' Always returns a list, never Nothing; any failure or an empty result gives an empty list.
     ''' </summary>
     Public Shared Function GetDocumentHistory(oDLI As DocumentListItem) As List(Of DocumentVersioningItem)
-        Dim DocumentVersions As New List(Of DocumentVersioningItem)
+        Dim oVersions As New List(Of DocumentVersioningItem)
         Dim oDS As DataSet = Nothing
-        Dim oDT_Documents As DataTable
+        Dim oDT_Versions As DataTable
 
         ' Single quotes in the document ID are doubled so the value stays inside its SQL string
         ' literal.
@@ -30,47 +30,47 @@ Class DocumentVersioningItem
         Catch
         End Try
 
-        oDT_Documents = Nothing
+        oDT_Versions = Nothing
 
         If Not oDS Is Nothing Then
             Try
                 ' Tables(0) throws when the result set has no tables, so that case also returns an
                 ' empty list.
-                oDT_Documents = oDS.Tables(0)
+                oDT_Versions = oDS.Tables(0)
             Catch ex As Exception
                 Try
                     oDS.Dispose()
                 Catch
                 End Try
 
-                Return DocumentVersions
+                Return oVersions
             End Try
         End If
 
-        If oDT_Documents Is Nothing Then
+        If oDT_Versions Is Nothing Then
             Try
                 If Not oDS Is Nothing Then oDS.Dispose()
             Catch
             End Try
 
-            Return DocumentVersions
+            Return oVersions
         End If
 
 
-        If oDT_Documents.Rows.Count = 0 Then
-            oDT_Documents.Dispose()
-            oDT_Documents = Nothing
+        If oDT_Versions.Rows.Count = 0 Then
+            oDT_Versions.Dispose()
+            oDT_Versions = Nothing
             Try
                 oDS.Dispose()
             Catch
             End Try
 
-            Return DocumentVersions
+            Return oVersions
         End If
 
 
 
-        For Each oRow As DataRow In oDT_Documents.Rows
+        For Each oRow As DataRow In oDT_Versions.Rows
             Dim oDVI As New DocumentVersioningItem
 
             ' Rows with a null DAVID are skipped entirely, not added with a zero ID.
@@ -101,24 +101,24 @@ Class DocumentVersioningItem
                 oDVI.HandlerName = oRow("HandlerName").ToString
                 oDVI.oDLI = oDLI
 
-                DocumentVersions.Add(oDVI)
+                oVersions.Add(oDVI)
             End If
 
         Next
 
         Try
-            oDT_Documents.Dispose()
+            oDT_Versions.Dispose()
         Catch
         End Try
 
-        oDT_Documents = Nothing
+        oDT_Versions = Nothing
 
         Try
             oDS.Dispose()
         Catch
         End Try
 
-        Return DocumentVersions
+        Return oVersions
 
     End Function
 End Class
