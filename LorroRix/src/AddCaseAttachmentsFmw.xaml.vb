@@ -175,8 +175,8 @@ Public Class AddCaseAttachmentsFmw
     ''' </summary>
     Private Sub ProcessClassFilter()
         Dim bActiveFilter As Boolean = False
-        For Each DocumentClass As DocumentClass In colDocumentClasses
-            If DocumentClass.Selected = True Then
+        For Each oDocumentClass As DocumentClass In colDocumentClasses
+            If oDocumentClass.Selected = True Then
                 bActiveFilter = True
             End If
         Next
@@ -197,8 +197,8 @@ Public Class AddCaseAttachmentsFmw
     ''' </summary>
     Private Sub ProcessTypeFilter()
         Dim bActiveFilter As Boolean = False
-        For Each DocumentType As CaseDocumentType In colDocumentTypes
-            If DocumentType.Selected = True Then
+        For Each oDocumentType As CaseDocumentType In colDocumentTypes
+            If oDocumentType.Selected = True Then
                 bActiveFilter = True
             End If
         Next
@@ -337,11 +337,11 @@ Public Class AddCaseAttachmentsFmw
         Me.txtSearch.Text = ""
         Me.Search = ""
 
-        For Each DocumentClass As DocumentClass In Me.colDocumentClasses
-            DocumentClass.Selected = False
+        For Each oDocumentClass As DocumentClass In Me.colDocumentClasses
+            oDocumentClass.Selected = False
         Next
-        For Each DocumentType As CaseDocumentType In Me.colDocumentTypes
-            DocumentType.Selected = False
+        For Each oDocumentType As CaseDocumentType In Me.colDocumentTypes
+            oDocumentType.Selected = False
         Next
 
         ' Resetting ItemsSource to Nothing and back makes the list rebuild its rows, so the
@@ -645,16 +645,13 @@ Public Class AddCaseAttachmentsFmw
         End Try
 
         Dim lvi As ListViewItem
-        Dim oOriginalSource As Object
         ' A double-click on cell text attaches directly. For any other source, its templated
         ' parent must be a ListViewItem; a failed cast leaves lvi as Nothing and nothing is
         ' attached. A double-click on blank space or the scroll bar therefore does nothing.
         If oTextBlock Is Nothing Then
-            oOriginalSource = Nothing
             lvi = Nothing
             Try
-                oOriginalSource = e.OriginalSource
-                lvi = oOriginalSource.TemplatedParent
+                lvi = e.OriginalSource.TemplatedParent
             Catch ex As Exception
 
             End Try
@@ -735,11 +732,10 @@ Public Class AddCaseAttachmentsFmw
                 End If
 
 
-                Dim oInt As Integer = 0
                 ' Flags are rebuilt so that only the current selection is marked before the next
                 ' change.
-                For Each oSelectedItem As CaseAttachment In Me.lvCaseDocuments.Items
-                    oSelectedItem.AlreadyClicked = False
+                For Each oAttachment As CaseAttachment In Me.lvCaseDocuments.Items
+                    oAttachment.AlreadyClicked = False
                 Next
 
                 For Each oCaseAttachment As CaseAttachment In lvCaseDocuments.SelectedItems
