@@ -5,14 +5,13 @@ Public Class frmSaveEmailQuestion
     Public oQ As AssignToCaseQuestion = Nothing
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOk.Click
-        Dim olocalQ As New AssignToCaseQuestion With {.AssignAsCompleteAction = chkActionCompleted.IsChecked,
+        ' A new object replaces oQ, so any object the caller passed in to pre-fill is left
+        ' unchanged.
+        oQ = New AssignToCaseQuestion With {.AssignAsCompleteAction = chkActionCompleted.IsChecked,
                      .SaveAsSingleAction = chkSingleAction.IsChecked, .StripEmailChain = chkStripEmailChain.IsChecked,
                                         .ApplyEmailDateToAllAttachments = chkUseEmailDateForAtts.IsChecked,
                                         .SetActionsGenerated = chkSetActionsGenerated.IsChecked,
                                         .ShouldDeleteEmail = chkDelEmail.IsChecked, .RetainAnswers=chkRetain.IsChecked,.DoNotAskAgain=chkDontAsk.IsChecked}
-        ' A new object replaces oQ, so any object the caller passed in to pre-fill is left
-        ' unchanged.
-        oQ = olocalQ
         Me.DialogResult = True
     End Sub
 
@@ -27,8 +26,7 @@ Public Class frmSaveEmailQuestion
     Public Overloads Function ShowDialog() As Boolean
         Try
 
-            Dim bret As Boolean = MyBase.ShowDialog
-            If bret = True Then
+            If MyBase.ShowDialog = True Then
                 Return True
             Else
                 oQ = Nothing
