@@ -45,9 +45,9 @@ Public Class AssociateNameListview
 		For iPtr = 0 To iItemCount - 1
 			' Rows with no container yet come back as Nothing and are skipped; the next
 			' StatusChanged covers them.
-			Dim oFileItem As ListViewItem = CType(lvItems.ItemContainerGenerator.ContainerFromIndex(iPtr), ListViewItem)
-			If oFileItem IsNot Nothing Then
-				ProcessSearchBlocks(oFileItem)
+			Dim oRowItem As ListViewItem = CType(lvItems.ItemContainerGenerator.ContainerFromIndex(iPtr), ListViewItem)
+			If oRowItem IsNot Nothing Then
+				ProcessSearchBlocks(oRowItem)
 			End If
 		Next
 	End Sub
@@ -65,11 +65,11 @@ Public Class AssociateNameListview
 			If oG.Name.IndexOf("gsb") = 0 Then
 				If oG.Children IsNot Nothing Then
 					If oG.Children.Count >= 3 Then
-						Dim oTB1 As System.Windows.Controls.TextBlock = TryCast(oG.Children.Item(1), System.Windows.Controls.TextBlock)
-						Dim oTB2 As System.Windows.Controls.TextBlock = TryCast(oG.Children.Item(2), System.Windows.Controls.TextBlock)
-						Dim oG1 As System.Windows.Controls.Grid = TryCast(oG.Children.Item(0), System.Windows.Controls.Grid)
-						If (oTB1 IsNot Nothing) And (oTB2 IsNot Nothing) And (oG1 IsNot Nothing) Then
-							SetSearchBlocks(oTB1, oTB2, oG1)
+						Dim oValueBlock As System.Windows.Controls.TextBlock = TryCast(oG.Children.Item(1), System.Windows.Controls.TextBlock)
+						Dim oSearchBlock As System.Windows.Controls.TextBlock = TryCast(oG.Children.Item(2), System.Windows.Controls.TextBlock)
+						Dim oHighlightGrid As System.Windows.Controls.Grid = TryCast(oG.Children.Item(0), System.Windows.Controls.Grid)
+						If (oValueBlock IsNot Nothing) And (oSearchBlock IsNot Nothing) And (oHighlightGrid IsNot Nothing) Then
+							SetSearchBlocks(oValueBlock, oSearchBlock, oHighlightGrid)
 							Exit Sub
 						End If
 					End If
@@ -84,12 +84,12 @@ Public Class AssociateNameListview
 		Next
 	End Sub
 
-	Private Sub SetSearchBlocks(ByVal oValue As System.Windows.Controls.TextBlock, ByVal oSearch As System.Windows.Controls.TextBlock, ByVal oG As Grid)
-		If oG Is Nothing Then Exit Sub
+	Private Sub SetSearchBlocks(ByVal oValue As System.Windows.Controls.TextBlock, ByVal oSearch As System.Windows.Controls.TextBlock, ByVal oHighlightGrid As Grid)
+		If oHighlightGrid Is Nothing Then Exit Sub
 		' Clears earlier highlight pieces so repeated passes do not stack them. An empty search
 		' leaves the target empty.
-		Do While oG.Children.Count > 0
-			oG.Children.RemoveAt(0)
+		Do While oHighlightGrid.Children.Count > 0
+			oHighlightGrid.Children.RemoveAt(0)
 		Loop
 		If oValue Is Nothing Then Exit Sub
 		If oSearch Is Nothing Then Exit Sub
@@ -101,7 +101,7 @@ Public Class AssociateNameListview
 		Dim oSp As New System.Windows.Controls.StackPanel
 		oSp.Orientation = System.Windows.Controls.Orientation.Horizontal
 		oSp.HorizontalAlignment = System.Windows.HorizontalAlignment.Left
-		oG.Children.Add(oSp)
+		oHighlightGrid.Children.Add(oSp)
 		' Each match adds the text before it, then the match on a yellow background. The match
 		' keeps the value's own case. Searching resumes after the match, so "aaa" searched for
 		' "aa" gives one match.
