@@ -167,17 +167,17 @@ Public Class AboutThisAddin
         ' the rest, so "120px" gives 120 and "abc" gives 0; 12.5 rounds to 13. A value too large
         ' for Integer throws on assignment and is swallowed, leaving 0. Negative input is kept.
         Me.IIMinWidth = 0
-        Dim iTempVal As Double
+        Dim dRoundedPixels As Double
         Try
-            iTempVal = Math.Round(Val(txtMinPixelsWidth.Text), 0, MidpointRounding.AwayFromZero)
-            Me.IIMinWidth = iTempVal
+            dRoundedPixels = Math.Round(Val(txtMinPixelsWidth.Text), 0, MidpointRounding.AwayFromZero)
+            Me.IIMinWidth = dRoundedPixels
         Catch ex As Exception
 
         End Try
         Me.IIMinHeight = 0
         Try
-            iTempVal = Math.Round(Val(txtMinPixelsHeight.Text), 0, MidpointRounding.AwayFromZero)
-            Me.IIMinHeight = iTempVal
+            dRoundedPixels = Math.Round(Val(txtMinPixelsHeight.Text), 0, MidpointRounding.AwayFromZero)
+            Me.IIMinHeight = dRoundedPixels
         Catch ex As Exception
 
         End Try
@@ -331,12 +331,12 @@ Public Class AboutThisAddin
                 bButtonCloseClick = True
                 Me.Close()
             Catch ex As Exception
-                GoTo hell
+                GoTo CannotUninstall
             End Try
             Exit Sub
         End If
 ' Reached when Close throws or no folder was found.
-hell:
+CannotUninstall:
         MsgBox("Could not find the Uninstaller. Uninstall cannot proceed. You can still uninstall this product through your Control Panel.", MsgBoxStyle.Exclamation, "Cannot uninstall")
     End Sub
 
