@@ -4,8 +4,9 @@ using System.Runtime.InteropServices;
 // Module1's own helpers, written from their callers. Layouts used here:
 // DString: +4 length, +8 capacity, +12 buffer, +16 owns buffer. DWString: +0 buffer, +4 length, +8 capacity.
 // DStringProperty (32): a DString, +20 assigned. DStringSet: +0 count, +4 packed items (NUL after each, one
-// more at the end), +8 packed size. Holders (ae, af, gc, gd, ge): +0 pointer, +4 owns. ce: +0 capacity,
-// +4 data, +8 owns. k/DIntArray: +0 count, +4 capacity, +8 data, +12 owns. DBitVector: +0 words, +4 word count.
+// more at the end), +8 packed size. Holders (MemoryStreamPtr, FileStreamPtr, SearchResultsPtr,
+// SearchFilterPtr, DataSourcePtr): +0 pointer, +4 owns. ByteBuffer: +0 capacity, +4 data, +8 owns.
+// IntArrayBase/DIntArray: +0 count, +4 capacity, +8 data, +12 owns. DBitVector: +0 words, +4 word count.
 internal unsafe partial class Module1 {
     // Callback entry points handed to the engine in dtsInputStream / dtsDataSource records.
     internal static int rn, rg, rh, rf, re, rk, rl, rm;
@@ -15,10 +16,10 @@ internal unsafe partial class Module1 {
         Marshal.StringToHGlobalAnsi("PDF"), Marshal.StringToHGlobalAnsi("Archive member")
     };
 
-    internal static void bah(DString* a) {
+    internal static void StringFreeBuffer(DString* a) {
         byte* p = (byte*)a;
         if (p[16] != 0) {
-            dbv((void*)*(int*)(p + 12));
+            free((void*)*(int*)(p + 12));
         }
         *(int*)(p + 4) = 0;
         *(int*)(p + 8) = 0;
@@ -29,13 +30,13 @@ internal unsafe partial class Module1 {
     /// <summary>
     /// Assigns n bytes; s may point into the string's own buffer.
     /// </summary>
-    internal static void axa(DString* a, sbyte* s, int n) {
+    internal static void StringAssignBytes(DString* a, sbyte* s, int n) {
         byte* p = (byte*)a;
         void* old = (void*)*(int*)(p + 12);
         bool owned = p[16] != 0;
         if (old == null || n > *(int*)(p + 8)) {
             p[16] = 0;
-            bhu(a, n);
+            StringAllocate(a, n);
         } else {
             owned = false;
         }
@@ -49,62 +50,62 @@ internal unsafe partial class Module1 {
         buf[n] = 0;
         *(int*)(p + 4) = n;
         if (owned) {
-            dbv(old);
+            free(old);
         }
     }
 
-    internal static void bij(DString* a, DString* other) {
-        axa(a, (sbyte*)*(int*)((byte*)other + 12), *(int*)((byte*)other + 4));
+    internal static void StringCopy(DString* a, DString* other) {
+        StringAssignBytes(a, (sbyte*)*(int*)((byte*)other + 12), *(int*)((byte*)other + 4));
     }
 
-    internal static DString* bii(DString* a, sbyte* s) {
-        axa(a, s, s == null ? 0 : (int)strlen(s));
+    internal static DString* StringAssign(DString* a, sbyte* s) {
+        StringAssignBytes(a, s, s == null ? 0 : (int)strlen(s));
         return a;
     }
 
-    internal static void bit(DString* a, int index) {
+    internal static void StringTruncate(DString* a, int index) {
         if (index >= 0 && index < *(int*)((byte*)a + 4)) {
             ((sbyte*)*(int*)((byte*)a + 12))[index] = 0;
             *(int*)((byte*)a + 4) = index;
         }
     }
 
-    internal static void bku(DWString* a) {
-        dbv((void*)*(int*)a);
+    internal static void WStringFree(DWString* a) {
+        free((void*)*(int*)a);
         *(int*)a = 0;
         *(int*)((byte*)a + 4) = 0;
         *(int*)((byte*)a + 8) = 0;
     }
 
     /// <summary>
-    /// std.dm holds +0 buffer and +4 length; dbw takes a byte count.
+    /// std.dm holds +0 buffer and +4 length; StdStringAssignBytes takes a byte count.
     /// </summary>
-    internal static void dbw(std.dm* a, char* s, uint bytes) {
-        sbyte* buf = (sbyte*)dbs(bytes + 1);
+    internal static void StdStringAssignBytes(std.dm* a, char* s, uint bytes) {
+        sbyte* buf = (sbyte*)malloc(bytes + 1);
         memmove(buf, s, bytes);
         buf[bytes] = 0;
         *(int*)a = (int)buf;
         *(int*)((byte*)a + 4) = (int)bytes;
     }
 
-    internal static void bqw(std.dm* a, sbyte* s) {
-        dbw(a, (char*)s, (uint)strlen(s));
+    internal static void StdStringAssign(std.dm* a, sbyte* s) {
+        StdStringAssignBytes(a, (char*)s, (uint)strlen(s));
     }
 
-    internal static void bhg(DStringProperty* a, sbyte* s) {
-        bii((DString*)a, s);
+    internal static void StringPropertySetText(DStringProperty* a, sbyte* s) {
+        StringAssign((DString*)a, s);
     }
 
-    internal static void awo(DStringProperty* a) {
+    internal static void StringPropertyMarkAssigned(DStringProperty* a) {
         *((byte*)a + 20) = 1;
     }
 
-    internal static sbyte* bou(DStringSet* a) {
+    internal static sbyte* StringSetGetPacked(DStringSet* a) {
         return (sbyte*)*(int*)((byte*)a + 4);
     }
 
-    internal static void bog(DStringSet* a) {
-        dbv((void*)*(int*)((byte*)a + 4));
+    internal static void StringSetClear(DStringSet* a) {
+        free((void*)*(int*)((byte*)a + 4));
         *(int*)a = 0;
         *(int*)((byte*)a + 4) = 0;
         *(int*)((byte*)a + 8) = 0;
@@ -114,8 +115,8 @@ internal unsafe partial class Module1 {
     /// Loads packed items (each NUL-terminated, a final NUL after the last); a negative size means
     /// the packed text is measured up to that final NUL.
     /// </summary>
-    internal static void bnz(DStringSet* a, int items, int size) {
-        bog(a);
+    internal static void StringSetLoadPacked(DStringSet* a, int items, int size) {
+        StringSetClear(a);
         sbyte* s = (sbyte*)items;
         if (s == null) {
             return;
@@ -127,7 +128,7 @@ internal unsafe partial class Module1 {
             }
             size++;
         }
-        sbyte* buf = (sbyte*)dbs((uint)size + 2);
+        sbyte* buf = (sbyte*)malloc((uint)size + 2);
         memmove(buf, s, (uint)size);
         buf[size] = 0;
         buf[size + 1] = 0;
@@ -140,11 +141,11 @@ internal unsafe partial class Module1 {
         *(int*)((byte*)a + 8) = size;
     }
 
-    internal static sbyte* bot(DStringSet* a, int index) {
+    internal static sbyte* StringSetGetItem(DStringSet* a, int index) {
         if (index < 0 || index >= *(int*)a) {
             return null;
         }
-        sbyte* q = bou(a);
+        sbyte* q = StringSetGetPacked(a);
         while (index-- > 0) {
             q += strlen(q) + 1;
         }
@@ -155,45 +156,45 @@ internal unsafe partial class Module1 {
     /// Index of the first name (the items at even indexes, each followed by its value) equal to name,
     /// ignoring case, or -1.
     /// </summary>
-    internal static int bom(DStringSet* a, sbyte* name) {
+    internal static int StringSetFindName(DStringSet* a, sbyte* name) {
         for (int i = 0; i < *(int*)a; i += 2) {
-            if (_stricmp(bot(a, i), name) == 0) {
+            if (_stricmp(StringSetGetItem(a, i), name) == 0) {
                 return i;
             }
         }
         return -1;
     }
 
-    internal static int cje(DStringSetProperty* a, sbyte* name) {
-        return bom((DStringSet*)a, name);
+    internal static int StringSetPropertyFindName(DStringSetProperty* a, sbyte* name) {
+        return StringSetFindName((DStringSet*)a, name);
     }
 
-    internal static void aza(ce* a) {
+    internal static void ByteBufferFree(ByteBuffer* a) {
         if (*((byte*)a + 8) != 0) {
-            dbv((void*)*(int*)((byte*)a + 4));
+            free((void*)*(int*)((byte*)a + 4));
         }
-        bgz(a);
+        ByteBufferClear(a);
     }
 
-    internal static void azb(ce* a, int size) {
-        aza(a);
-        void* p = dbs((uint)size);
-        bgs(a, (sbyte*)p, p == null ? 0 : size, true);
+    internal static void ByteBufferAllocate(ByteBuffer* a, int size) {
+        ByteBufferFree(a);
+        void* p = malloc((uint)size);
+        ByteBufferSetData(a, (sbyte*)p, p == null ? 0 : size, true);
     }
 
-    internal static void cjf(k* a) {
+    internal static void ArrayClear(IntArrayBase* a) {
         *(int*)a = 0;
     }
 
-    internal static void chb(k* a, int* v) {
+    internal static void ArrayAppend(IntArrayBase* a, int* v) {
         byte* p = (byte*)a;
         int n = *(int*)p;
         if (n >= *(int*)(p + 4)) {
             int cap = n < 8 ? 16 : n * 2;
-            int* data = (int*)dbs((uint)cap * 4);
+            int* data = (int*)malloc((uint)cap * 4);
             memmove(data, (void*)*(int*)(p + 8), (uint)n * 4);
             if (p[12] != 0) {
-                dbv((void*)*(int*)(p + 8));
+                free((void*)*(int*)(p + 8));
             }
             *(int*)(p + 8) = (int)data;
             *(int*)(p + 4) = cap;
@@ -203,15 +204,15 @@ internal unsafe partial class Module1 {
         *(int*)p = n + 1;
     }
 
-    internal static void chh(DBitVector* a, int bit) {
+    internal static void BitVectorSet(DBitVector* a, int bit) {
         byte* p = (byte*)a;
         int words = *(int*)(p + 4);
         if (bit >> 5 >= words) {
             int size = (bit >> 5) + 1 > words * 2 ? (bit >> 5) + 1 : words * 2;
-            uint* data = (uint*)dbs((uint)size * 4);
+            uint* data = (uint*)malloc((uint)size * 4);
             new System.Span<uint>(data, size).Clear();
             memmove(data, (void*)*(int*)p, (uint)words * 4);
-            dbv((void*)*(int*)p);
+            free((void*)*(int*)p);
             *(int*)p = (int)data;
             *(int*)(p + 4) = size;
         }
@@ -221,10 +222,10 @@ internal unsafe partial class Module1 {
     /// <summary>
     /// Takes an engine array of ints ended by -1; fTake makes the array own it.
     /// </summary>
-    internal static void cjm(DIntArray* a, void* data, int fTake) {
+    internal static void IntArrayTake(DIntArray* a, void* data, int fTake) {
         byte* p = (byte*)a;
         if (p[12] != 0) {
-            dbv((void*)*(int*)(p + 8));
+            free((void*)*(int*)(p + 8));
         }
         int n = 0;
         while (((int*)data)[n] != -1) {
@@ -236,12 +237,12 @@ internal unsafe partial class Module1 {
         p[12] = (byte)(fTake != 0 ? 1 : 0);
     }
 
-    internal static void cjt(DString* a, void* s, int fTake) {
+    internal static void StringTake(DString* a, void* s, int fTake) {
         if (s == null) {
-            bii(a, (sbyte*)null);
+            StringAssign(a, (sbyte*)null);
             return;
         }
-        bah(a);
+        StringFreeBuffer(a);
         int n = (int)strlen((sbyte*)s);
         *(int*)((byte*)a + 4) = n;
         *(int*)((byte*)a + 8) = n;
@@ -249,51 +250,51 @@ internal unsafe partial class Module1 {
         *((byte*)a + 16) = (byte)(fTake != 0 ? 1 : 0);
     }
 
-    internal static void awb(ae* a) {
+    internal static void MemoryStreamPtrFree(MemoryStreamPtr* a) {
         byte* p = (byte*)*(int*)a;
         if (*((byte*)a + 4) != 0 && p != null) {
-            bog((DStringSet*)(p + 4));
-            bah((DString*)(p + 1816));
-            bah((DString*)(p + 1840));
-            aza((ce*)(p + 1868));
+            StringSetClear((DStringSet*)(p + 4));
+            StringFreeBuffer((DString*)(p + 1816));
+            StringFreeBuffer((DString*)(p + 1840));
+            ByteBufferFree((ByteBuffer*)(p + 1868));
             delete(p);
         }
-        bhb(a);
+        MemoryStreamPtrClear(a);
     }
 
     /// <summary>
     /// A file stream keeps its DFile at 1868, after the input-stream base.
     /// </summary>
-    internal static void awg(af* a) {
+    internal static void FileStreamPtrFree(FileStreamPtr* a) {
         byte* p = (byte*)*(int*)a;
         if (*((byte*)a + 4) != 0 && p != null) {
-            bog((DStringSet*)(p + 4));
-            bah((DString*)(p + 1816));
-            bah((DString*)(p + 1840));
-            baz((DFile*)(p + 1868));
+            StringSetClear((DStringSet*)(p + 4));
+            StringFreeBuffer((DString*)(p + 1816));
+            StringFreeBuffer((DString*)(p + 1840));
+            FileClose((DFile*)(p + 1868));
             delete(p);
         }
-        bha(a);
+        FileStreamPtrClear(a);
     }
 
-    internal static void cgi(gc* a) {
+    internal static void SearchResultsPtrFree(SearchResultsPtr* a) {
         byte* p = (byte*)*(int*)a;
         if (*((byte*)a + 4) != 0 && p != null) {
             dtsSR_Free(*(int*)(p + 4));
-            bah((DString*)(p + 452));
-            bog((DStringSet*)(p + 520));
-            bog((DStringSet*)(p + 560));
-            dbv((void*)*(int*)(p + 508));
+            StringFreeBuffer((DString*)(p + 452));
+            StringSetClear((DStringSet*)(p + 520));
+            StringSetClear((DStringSet*)(p + 560));
+            free((void*)*(int*)(p + 508));
             delete(p);
         }
         *(int*)a = 0;
         *((byte*)a + 4) = 0;
     }
 
-    internal static void cih(ge* a) {
+    internal static void DataSourcePtrFree(DataSourcePtr* a) {
         DDataSourceBase* p = (DDataSourceBase*)*(int*)a;
         if (*((byte*)a + 4) != 0 && p != null) {
-            bhc(p);
+            DataSourceDestroy(p);
             delete(p);
         }
         *(int*)a = 0;
@@ -303,44 +304,44 @@ internal unsafe partial class Module1 {
     /// <summary>
     /// Constructs a memory stream in a raw 1888-byte block: all fields cleared, tag at 48.
     /// </summary>
-    internal static DMemoryInputStream* bff(DMemoryInputStream* a) {
+    internal static DMemoryInputStream* MemoryStreamInit(DMemoryInputStream* a) {
         new System.Span<byte>(a, 1888).Clear();
         *(int*)((byte*)a + 48) = 2004313702;
         return a;
     }
 
-    internal static void bfj(DMemoryInputStream* a, sbyte* data, int bytes) {
+    internal static void MemoryStreamAppend(DMemoryInputStream* a, sbyte* data, int bytes) {
         byte* p = (byte*)a;
-        ce* buffer = (ce*)(p + 1868);
+        ByteBuffer* buffer = (ByteBuffer*)(p + 1868);
         int used = *(int*)(p + 1884);
         if (used + bytes > *(int*)buffer) {
             int size = used + bytes > *(int*)buffer * 2 ? used + bytes : *(int*)buffer * 2;
-            sbyte* grown = (sbyte*)dbs((uint)size);
+            sbyte* grown = (sbyte*)malloc((uint)size);
             memmove(grown, (void*)*(int*)(p + 1872), (uint)used);
-            bgs(buffer, grown, size, true);
+            ByteBufferSetData(buffer, grown, size, true);
         }
         memmove((void*)(*(int*)(p + 1872) + used), data, (uint)bytes);
-        bfk(a, used + bytes);
+        MemoryStreamSetSize(a, used + bytes);
     }
 
     /// <summary>
     /// Sets the used length and the sizes in the stream's file info.
     /// </summary>
-    internal static void bfk(DMemoryInputStream* a, int size) {
+    internal static void MemoryStreamSetSize(DMemoryInputStream* a, int size) {
         *(int*)((byte*)a + 1884) = size;
         *(int*)((byte*)a + 52 + 1024) = size;
         *(long*)((byte*)a + 52 + 1606) = size;
     }
 
-    internal static void cla(dtsFileInfo* dest, dtsFileInfo* source) {
+    internal static void CopyFileInfo(dtsFileInfo* dest, dtsFileInfo* source) {
         memmove(dest, source, 1614);
     }
 
-    internal static void azw(dtsFileDate* dest, dtsFileDate* source) {
+    internal static void CopyFileDate(dtsFileDate* dest, dtsFileDate* source) {
         memmove(dest, source, 7);
     }
 
-    internal static void ckw(dtsInputStream* a, long size) {
+    internal static void SetInputStreamSize(dtsInputStream* a, long size) {
         *(long*)((byte*)a + 86) = size;
         *(int*)((byte*)a + 8) = (int)size;
     }
@@ -348,16 +349,16 @@ internal unsafe partial class Module1 {
     /// <summary>
     /// The base keeps its dtsDataSource (44 bytes) at 8; the copy names the object as its pData.
     /// </summary>
-    internal static void bgi(DDataSourceBase* a, dtsDataSource* dest) {
+    internal static void DataSourceFillRecord(DDataSourceBase* a, dtsDataSource* dest) {
         memmove(dest, (byte*)a + 8, 44);
         *(int*)((byte*)dest + 4) = (int)a;
     }
 
-    internal static void cmn(dtsDataSourceFileInfo* dest, dtsDataSourceFileInfo* source) {
+    internal static void CopyDataSourceFileInfo(dtsDataSourceFileInfo* dest, dtsDataSourceFileInfo* source) {
         memmove(dest, source, 76);
     }
 
-    internal static uint bck(sbyte* fn) {
+    internal static uint GetFileAttributes(sbyte* fn) {
         try {
             return (uint)System.IO.File.GetAttributes(Marshal.PtrToStringUTF8((nint)fn));
         } catch (System.Exception) {
@@ -365,7 +366,7 @@ internal unsafe partial class Module1 {
         }
     }
 
-    internal static void baz(DFile* a) {
+    internal static void FileClose(DFile* a) {
         uint handle = (uint)*(int*)((byte*)a + 8);
         if (handle != 0) {
             *(int*)((byte*)a + 8) = 0;
@@ -373,14 +374,14 @@ internal unsafe partial class Module1 {
         }
     }
 
-    internal static sbyte* byk(int typeId) {
+    internal static sbyte* GetTypeIdName(int typeId) {
         return (sbyte*)typeNames[typeId == 212 ? 1 : typeId == 226 ? 2 : typeId == 227 ? 3 : typeId == 232 ? 4 : 0];
     }
 
     /// <summary>
     /// Starts a job: cleared error record naming the job as its user data, running set.
     /// </summary>
-    internal static void cbt(DJobBase* job) {
+    internal static void JobStart(DJobBase* job) {
         ClearErrorInfo((dtsErrorInfo*)((byte*)job + 8));
         *(int*)((byte*)job + 12) = (int)job;
         *(int*)((byte*)job + 92) = 0;
@@ -388,7 +389,7 @@ internal unsafe partial class Module1 {
         *(int*)((byte*)job + 96) = 1;
     }
 
-    internal static void cbq(DJobBase* job) {
+    internal static void JobDestroy(DJobBase* job) {
         FreeErrorInfoStrings((dtsErrorInfo*)((byte*)job + 8));
         new System.Span<byte>((byte*)job + 8, 48).Clear();
         *(int*)((byte*)job + 4) = 0;
@@ -398,35 +399,35 @@ internal unsafe partial class Module1 {
     /// Records an error in the job's own error record (count, flag, latest message) and passes
     /// it on to the parent job. Returns 0 so the engine goes on.
     /// </summary>
-    internal static int cbm(DJobBase* job, dtsErrorInfo* info) {
+    internal static int JobOnError(DJobBase* job, dtsErrorInfo* info) {
         byte* own = (byte*)job + 8;
         if ((byte*)info != own) {
             *(int*)(own + 36) += 1;
-            dbv((void*)*(int*)(own + 8));
+            free((void*)*(int*)(own + 8));
             sbyte* msg = (sbyte*)*(int*)((byte*)info + 8);
             sbyte* copy = null;
             if (msg != null) {
-                copy = (sbyte*)dbs((uint)strlen(msg) + 1);
+                copy = (sbyte*)malloc((uint)strlen(msg) + 1);
                 strCopy(copy, msg, (int)strlen(msg) + 1);
             }
             *(int*)(own + 8) = (int)copy;
         }
         *(int*)(own + 44) = 1;
         DJobBase* parent = JobFromData((void*)*(int*)((byte*)job + 120));
-        return parent != null ? cbm(parent, info) : 0;
+        return parent != null ? JobOnError(parent, info) : 0;
     }
 
     /// <summary>
     /// Answers the engine's messages: nonzero (abort) once the job is no longer running.
     /// </summary>
-    internal static int cbn(DJobBase* job, dtsMessage* msg) {
+    internal static int JobOnMessage(DJobBase* job, dtsMessage* msg) {
         return JobIsRunning(job) == 0 ? 1 : 0;
     }
 
     /// <summary>
     /// The non-blank texts at 8..24 of the error record, one per line, cut at maxLen bytes.
     /// </summary>
-    internal static void cbx(DString* dest, dtsErrorInfo* info, int maxLen) {
+    internal static void GetErrorInfoText(DString* dest, dtsErrorInfo* info, int maxLen) {
         var text = new List<byte>();
         for (int offset = 8; offset <= 24; offset += 4) {
             sbyte* s = (sbyte*)*(int*)((byte*)info + offset);
@@ -439,30 +440,30 @@ internal unsafe partial class Module1 {
         }
         byte[] bytes = text.ToArray();
         fixed (byte* b = bytes) {
-            axa(dest, (sbyte*)b, bytes.Length < maxLen ? bytes.Length : maxLen);
+            StringAssignBytes(dest, (sbyte*)b, bytes.Length < maxLen ? bytes.Length : maxLen);
         }
     }
 
     /// <summary>
     /// The output info (at 400) takes the length limit at its offset 28: maxLen in mode 1, else none.
     /// </summary>
-    internal static void cec(DOutputBase* output) {
+    internal static void OutputBaseApplyMaxLength(DOutputBase* output) {
         *(int*)((byte*)output + 428) = *(int*)((byte*)output + 536) == 1 ? *(int*)((byte*)output + 540) : 0;
     }
 
     /// <summary>
     /// Frees the output text (+4) and clears its length (+8).
     /// </summary>
-    internal static void byt(dtsOutputInfo* info) {
-        dbv((void*)*(int*)((byte*)info + 4));
+    internal static void FreeOutputInfo(dtsOutputInfo* info) {
+        free((void*)*(int*)((byte*)info + 4));
         *(int*)((byte*)info + 4) = 0;
         *(int*)((byte*)info + 8) = 0;
     }
 
     /// <summary>
-    /// Hands the hit list (k at 3116) to the convert record: pointer at 3132, count at 3136.
+    /// Hands the hit list (IntArrayBase at 3116) to the convert record: pointer at 3132, count at 3136.
     /// </summary>
-    internal static void ces(DFileConvertJob* job) {
+    internal static void FileConvertUpdateHits(DFileConvertJob* job) {
         *(int*)((byte*)job + 3132) = *(int*)((byte*)job + 3116 + 8);
         *(int*)((byte*)job + 3136) = *(int*)((byte*)job + 3116);
     }
@@ -470,13 +471,13 @@ internal unsafe partial class Module1 {
     /// <summary>
     /// The text becomes a memory stream named fn with that type id, owned through the holder at 3140.
     /// </summary>
-    internal static void ceq(DFileConvertJob* job, sbyte* text, int size, sbyte* fn, int typeId) {
-        DMemoryInputStream* stream = bff((DMemoryInputStream*)@new(1888));
-        bfj(stream, text, size);
+    internal static void FileConvertSetInput(DFileConvertJob* job, sbyte* text, int size, sbyte* fn, int typeId) {
+        DMemoryInputStream* stream = MemoryStreamInit((DMemoryInputStream*)@new(1888));
+        MemoryStreamAppend(stream, text, size);
         strCopy((sbyte*)stream + 52, fn, 512);
         *(int*)((byte*)stream + 1860) = typeId;
-        awb((ae*)((byte*)job + 3140));
-        bgw((ae*)((byte*)job + 3140), stream);
+        MemoryStreamPtrFree((MemoryStreamPtr*)((byte*)job + 3140));
+        MemoryStreamPtrInit((MemoryStreamPtr*)((byte*)job + 3140), stream);
     }
 
     /// <summary>
@@ -486,7 +487,7 @@ internal unsafe partial class Module1 {
     /// 48 UNC to local; +64 (registry roots) has no registry here, so the request's roots serve.
     /// Offset 100 tells whether the root matched; otherwise the path is kept as it is.
     /// </summary>
-    internal static void cfl(DConvertPathRequest* request) {
+    internal static void ConvertPathExecute(DConvertPathRequest* request) {
         byte* p = (byte*)request;
         int mode = *(int*)(p + 104) & 63;
         int from = mode == 2 ? 60 : mode == 48 ? 80 : 40;
@@ -497,7 +498,7 @@ internal unsafe partial class Module1 {
             && (path[rootLen] == 0 || path[rootLen] == '\\' || path[rootLen] == '/' || path[rootLen - 1] == '\\' || path[rootLen - 1] == '/');
         *(int*)(p + 100) = match ? 1 : 0;
         if (!match) {
-            bii((DString*)(p + 20), path);
+            StringAssign((DString*)(p + 20), path);
             return;
         }
         int toLen = *(int*)(p + to + 4);
@@ -506,13 +507,13 @@ internal unsafe partial class Module1 {
         fixed (byte* r = result) {
             memmove(r, (void*)*(int*)(p + to + 12), (uint)toLen);
             memmove(r + toLen, path + rootLen, (uint)rest);
-            byte separator = (byte)(toLen > 0 && dke((sbyte*)*(int*)(p + to + 12), '\\') != null ? '\\' : '/');
+            byte separator = (byte)(toLen > 0 && strchr((sbyte*)*(int*)(p + to + 12), '\\') != null ? '\\' : '/');
             for (int i = toLen; i < result.Length; i++) {
                 if (r[i] == '\\' || r[i] == '/') {
                     r[i] = separator;
                 }
             }
-            axa((DString*)(p + 20), (sbyte*)r, result.Length);
+            StringAssignBytes((DString*)(p + 20), (sbyte*)r, result.Length);
         }
     }
 
@@ -520,7 +521,7 @@ internal unsafe partial class Module1 {
     /// Thread body: runs the job through the first slot of its table (a low-memory table of
     /// function pointers named by the int at offset 0 of the job), then cleans up.
     /// </summary>
-    internal static void cfz(void* pData) {
+    internal static void JobThreadRun(void* pData) {
         DJobThread* thread = JobThreadFromData(pData);
         if (thread == null) {
             return;
@@ -531,13 +532,13 @@ internal unsafe partial class Module1 {
         if (table != null) {
             table[0](job);
         }
-        cfw(thread, 0);
+        JobThreadFinish(thread, 0);
     }
 
     /// <summary>
     /// State bytes: 4 done, 5 left through JobThreadExit, 6 running. The handle is closed.
     /// </summary>
-    internal static void cfw(DJobThread* thread, int fExited) {
+    internal static void JobThreadFinish(DJobThread* thread, int fExited) {
         *((byte*)thread + 4) = 1;
         *((byte*)thread + 5) = (byte)fExited;
         *((byte*)thread + 6) = 0;
@@ -548,7 +549,7 @@ internal unsafe partial class Module1 {
     /// Fills the internal set at 560 once per reset (byte 516) with _Filename, _Title, _Name, _Type
     /// and _Request of the current item (at 24) as name/value pairs.
     /// </summary>
-    internal static void ccf(DSearchResults* results) {
+    internal static void SearchResultsEnsureInternalFields(DSearchResults* results) {
         byte* r = (byte*)results;
         if (r[516] != 0) {
             return;
@@ -563,17 +564,17 @@ internal unsafe partial class Module1 {
             packed.Add(0);
         }
         packed.Add(0);
-        byte* temp = (byte*)dbs((uint)packed.Count);
+        byte* temp = (byte*)malloc((uint)packed.Count);
         CollectionsMarshal.AsSpan(packed).CopyTo(new System.Span<byte>(temp, packed.Count));
-        bnz((DStringSet*)(r + 560), (int)temp, packed.Count);
-        dbv(temp);
+        StringSetLoadPacked((DStringSet*)(r + 560), (int)temp, packed.Count);
+        free(temp);
         r[516] = 1;
     }
 
     /// <summary>
     /// Loads item iItem of the engine results into the record's current item at 24.
     /// </summary>
-    internal static void cjw(dtsSearchResults* results, int iItem) {
+    internal static void LoadSearchResultsItem(dtsSearchResults* results, int iItem) {
         int handle = *(int*)((byte*)results + 4);
         if (handle != 0) {
             dtsSR_GetDocInfo(handle, iItem, (dtsSearchResultsItem*)((byte*)results + 24));

@@ -565,12 +565,12 @@ internal partial class Module1 {
     internal static unsafe void AllocRetrievedFileTable(dtsRetrievedFileTable* a, int aMaxSize) {
         uint files = (uint)(*(int*)a);
         if (files != 0) {
-            dbv((void*)files);
+            free((void*)files);
             *(int*)a = 0;
         }
         uint fileNames = (uint)(*(int*)((byte*)a + 4));
         if (fileNames != 0) {
-            dbv((void*)fileNames);
+            free((void*)fileNames);
             *(int*)((byte*)a + 4) = 0;
         }
         if (aMaxSize != 0)
@@ -586,7 +586,7 @@ internal partial class Module1 {
             {
                 byteCount = -1;
             }
-            byte* allocated = (byte*)dbs((uint)byteCount);
+            byte* allocated = (byte*)malloc((uint)byteCount);
             byte* table;
             bool constructed = false;
             try
@@ -618,7 +618,7 @@ internal partial class Module1 {
                 // Frees the raw block if the setup loop exits early, so the block is not lost.
                 if (!constructed)
                 {
-                    dbv((void*)allocated);
+                    free((void*)allocated);
                 }
             }
             *(int*)a = (int)table;
@@ -631,7 +631,7 @@ internal partial class Module1 {
             else {
                 namesSize = uint.MaxValue;
             }
-            *(int*)((byte*)a + 4) = (int)dbs(namesSize);
+            *(int*)((byte*)a + 4) = (int)malloc(namesSize);
         }
         *(int*)((byte*)a + 8) = aMaxSize;
     }
@@ -677,7 +677,7 @@ internal partial class Module1 {
     /// frees null.
     /// </summary>
     internal static unsafe void FreeMapHitsJobHits(dtsMapHitsJob* a) {
-        dbv((void*)*(int*)((byte*)a + 40));
+        free((void*)*(int*)((byte*)a + 40));
         *(int*)((byte*)a + 40) = 0;
         *(int*)((byte*)a + 44) = 0;
     }
@@ -690,11 +690,11 @@ internal partial class Module1 {
         *(int*)((byte*)a + 44) = 0;
     }
     internal static unsafe void FreeErrorInfoStrings(dtsErrorInfo* a) {
-        dbv((void*)*(int*)((byte*)a + 8));
-        dbv((void*)*(int*)((byte*)a + 12));
-        dbv((void*)*(int*)((byte*)a + 16));
-        dbv((void*)*(int*)((byte*)a + 20));
-        dbv((void*)*(int*)((byte*)a + 24));
+        free((void*)*(int*)((byte*)a + 8));
+        free((void*)*(int*)((byte*)a + 12));
+        free((void*)*(int*)((byte*)a + 16));
+        free((void*)*(int*)((byte*)a + 20));
+        free((void*)*(int*)((byte*)a + 24));
     }
     /// <summary>
     /// Reports errors based on the field at offset 44, not on the count returned by GetErrorCount.
@@ -779,7 +779,7 @@ internal partial class Module1 {
             return filename;
         }
         // A name containing both '>' and '|' is trimmed to the text after the last '|'.
-        if (dke(name, 62) != null && dke(name, 124) != null) {
+        if (strchr(name, 62) != null && strchr(name, 124) != null) {
             name = (sbyte*)strrchr(name, 124) + 1;
         }
         bool hasTitle;
@@ -827,7 +827,7 @@ internal partial class Module1 {
         int typeId = *(int*)((byte*)a + 67);
         if (typeId == 212) {
             int mappedType;
-            if (dke((sbyte*)*(int*)((byte*)a + 8), 124) == null) {
+            if (strchr((sbyte*)*(int*)((byte*)a + 8), 124) == null) {
                 mappedType = typeId;
             }
             else {
@@ -835,7 +835,7 @@ internal partial class Module1 {
             }
             typeId = mappedType;
         }
-        return byk(typeId);
+        return GetTypeIdName(typeId);
     }
     /// <summary>
     /// Only the first 4 bytes are compared; the rest of the 32-byte entry is ignored.

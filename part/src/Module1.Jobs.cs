@@ -279,20 +279,20 @@ internal partial class Module1 {
     /// </summary>
     internal static unsafe void OptionsCopyFrom(DOptions* options, dtsOptions* other) {
         CopyOptions((dtsOptions*)options, other);
-        bhg((DStringProperty*)((byte*)options + 6988), (sbyte*)other + 268);
-        bhg((DStringProperty*)((byte*)options + 7020), (sbyte*)other + 1296);
-        bhg((DStringProperty*)((byte*)options + 7052), (sbyte*)other + 784);
-        bhg((DStringProperty*)((byte*)options + 7084), (sbyte*)other + 1820);
-        bhg((DStringProperty*)((byte*)options + 7116), (sbyte*)other + 8);
-        bhg((DStringProperty*)((byte*)options + 7244), (sbyte*)other + 3880);
-        bhg((DStringProperty*)((byte*)options + 7276), (sbyte*)other + 4392);
-        bhg((DStringProperty*)((byte*)options + 7340), (sbyte*)other + 4904);
-        bhg((DStringProperty*)((byte*)options + 7308), (sbyte*)other + 5416);
-        bhg((DStringProperty*)((byte*)options + 7212), (sbyte*)other + 3360);
-        bhg((DStringProperty*)((byte*)options + 7148), (sbyte*)other + 2336);
-        bhg((DStringProperty*)((byte*)options + 7180), (sbyte*)other + 2848);
-        bhg((DStringProperty*)((byte*)options + 7372), (sbyte*)other + 5948);
-        bhg((DStringProperty*)((byte*)options + 7404), (sbyte*)other + 6752);
+        StringPropertySetText((DStringProperty*)((byte*)options + 6988), (sbyte*)other + 268);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7020), (sbyte*)other + 1296);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7052), (sbyte*)other + 784);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7084), (sbyte*)other + 1820);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7116), (sbyte*)other + 8);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7244), (sbyte*)other + 3880);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7276), (sbyte*)other + 4392);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7340), (sbyte*)other + 4904);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7308), (sbyte*)other + 5416);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7212), (sbyte*)other + 3360);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7148), (sbyte*)other + 2336);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7180), (sbyte*)other + 2848);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7372), (sbyte*)other + 5948);
+        StringPropertySetText((DStringProperty*)((byte*)options + 7404), (sbyte*)other + 6752);
     }
 
     internal static unsafe int OptionsGetValue(DOptions* options) {
@@ -309,20 +309,20 @@ internal partial class Module1 {
     /// </summary>
     internal static unsafe void Options2CopyFrom(DOptions2* options, dtsOptions2* other) {
         CopyOptions2((dtsOptions2*)options, other);
-        bhg((DStringProperty*)((byte*)options + 908), (sbyte*)*(int*)((byte*)other + 268));
-        bhg((DStringProperty*)((byte*)options + 940), (sbyte*)*(int*)((byte*)other + 280));
-        bhg((DStringProperty*)((byte*)options + 972), (sbyte*)*(int*)((byte*)other + 276));
-        bhg((DStringProperty*)((byte*)options + 1004), (sbyte*)*(int*)((byte*)other + 296));
-        bhg((DStringProperty*)((byte*)options + 1036), (sbyte*)other + 8);
-        bhg((DStringProperty*)((byte*)options + 1164), (sbyte*)*(int*)((byte*)other + 320));
-        bhg((DStringProperty*)((byte*)options + 1196), (sbyte*)*(int*)((byte*)other + 324));
-        bhg((DStringProperty*)((byte*)options + 1260), (sbyte*)*(int*)((byte*)other + 332));
-        bhg((DStringProperty*)((byte*)options + 1228), (sbyte*)*(int*)((byte*)other + 336));
-        bhg((DStringProperty*)((byte*)options + 1132), (sbyte*)*(int*)((byte*)other + 312));
-        bhg((DStringProperty*)((byte*)options + 1068), (sbyte*)*(int*)((byte*)other + 304));
-        bhg((DStringProperty*)((byte*)options + 1100), (sbyte*)*(int*)((byte*)other + 308));
-        bhg((DStringProperty*)((byte*)options + 1292), (sbyte*)*(int*)((byte*)other + 356));
-        bhg((DStringProperty*)((byte*)options + 1324), (sbyte*)*(int*)((byte*)other + 328));
+        StringPropertySetText((DStringProperty*)((byte*)options + 908), (sbyte*)*(int*)((byte*)other + 268));
+        StringPropertySetText((DStringProperty*)((byte*)options + 940), (sbyte*)*(int*)((byte*)other + 280));
+        StringPropertySetText((DStringProperty*)((byte*)options + 972), (sbyte*)*(int*)((byte*)other + 276));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1004), (sbyte*)*(int*)((byte*)other + 296));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1036), (sbyte*)other + 8);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1164), (sbyte*)*(int*)((byte*)other + 320));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1196), (sbyte*)*(int*)((byte*)other + 324));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1260), (sbyte*)*(int*)((byte*)other + 332));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1228), (sbyte*)*(int*)((byte*)other + 336));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1132), (sbyte*)*(int*)((byte*)other + 312));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1068), (sbyte*)*(int*)((byte*)other + 304));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1100), (sbyte*)*(int*)((byte*)other + 308));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1292), (sbyte*)*(int*)((byte*)other + 356));
+        StringPropertySetText((DStringProperty*)((byte*)options + 1324), (sbyte*)*(int*)((byte*)other + 328));
     }
 
     /// <summary>
@@ -330,20 +330,20 @@ internal partial class Module1 {
     /// copies the remaining fields.
     /// </summary>
     internal static unsafe void Options2CopyFrom(DOptions2* options, dtsOptions* other) {
-        bhg((DStringProperty*)((byte*)options + 908), (sbyte*)other + 268);
-        bhg((DStringProperty*)((byte*)options + 940), (sbyte*)other + 1296);
-        bhg((DStringProperty*)((byte*)options + 972), (sbyte*)other + 784);
-        bhg((DStringProperty*)((byte*)options + 1004), (sbyte*)other + 1820);
-        bhg((DStringProperty*)((byte*)options + 1036), (sbyte*)other + 8);
-        bhg((DStringProperty*)((byte*)options + 1164), (sbyte*)other + 3880);
-        bhg((DStringProperty*)((byte*)options + 1196), (sbyte*)other + 4392);
-        bhg((DStringProperty*)((byte*)options + 1260), (sbyte*)other + 4904);
-        bhg((DStringProperty*)((byte*)options + 1228), (sbyte*)other + 5416);
-        bhg((DStringProperty*)((byte*)options + 1132), (sbyte*)other + 3360);
-        bhg((DStringProperty*)((byte*)options + 1068), (sbyte*)other + 2336);
-        bhg((DStringProperty*)((byte*)options + 1100), (sbyte*)other + 2848);
-        bhg((DStringProperty*)((byte*)options + 1292), (sbyte*)other + 5948);
-        bhg((DStringProperty*)((byte*)options + 1324), (sbyte*)other + 6752);
+        StringPropertySetText((DStringProperty*)((byte*)options + 908), (sbyte*)other + 268);
+        StringPropertySetText((DStringProperty*)((byte*)options + 940), (sbyte*)other + 1296);
+        StringPropertySetText((DStringProperty*)((byte*)options + 972), (sbyte*)other + 784);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1004), (sbyte*)other + 1820);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1036), (sbyte*)other + 8);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1164), (sbyte*)other + 3880);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1196), (sbyte*)other + 4392);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1260), (sbyte*)other + 4904);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1228), (sbyte*)other + 5416);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1132), (sbyte*)other + 3360);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1068), (sbyte*)other + 2336);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1100), (sbyte*)other + 2848);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1292), (sbyte*)other + 5948);
+        StringPropertySetText((DStringProperty*)((byte*)options + 1324), (sbyte*)other + 6752);
         CopyOptionsToOptions2((dtsOptions2*)options, other);
     }
 
@@ -385,7 +385,7 @@ internal partial class Module1 {
             }
             fRet = 0;
             if (job != null) {
-                fRet = cbm(job, pErrorInfo);
+                fRet = JobOnError(job, pErrorInfo);
             }
         }
         return fRet;
@@ -410,7 +410,7 @@ internal partial class Module1 {
         }
         int fRet = 0;
         if (job != null) {
-            fRet = cbn(job, msg);
+            fRet = JobOnMessage(job, msg);
         }
         return fRet;
     }
@@ -436,7 +436,7 @@ internal partial class Module1 {
     internal static unsafe void JobGetErrorText(DJobBase* job, DString* dest) {
         // The error text is limited to 65536 characters and read from the error record embedded at
         // offset 8.
-        cbx(dest, (dtsErrorInfo*)((byte*)job + 8), 65536);
+        GetErrorInfoText(dest, (dtsErrorInfo*)((byte*)job + 8), 65536);
     }
 
     /// <summary>
@@ -448,9 +448,9 @@ internal partial class Module1 {
         uint handle = (uint)*(int*)((byte*)results + 4);
         if (handle != 0) {
             dtsSR_GetSearchRequest(handle, *(int*)((byte*)results + 508), *(int*)((byte*)results + 504));
-            bhg((DStringProperty*)((byte*)results + 452), (sbyte*)*(int*)((byte*)results + 508));
+            StringPropertySetText((DStringProperty*)((byte*)results + 452), (sbyte*)*(int*)((byte*)results + 508));
             *(int*)((byte*)results + 24) = 0;
-            cjw((dtsSearchResults*)results, 0);
+            LoadSearchResultsItem((dtsSearchResults*)results, 0);
         }
         *(int*)((byte*)results + 488) = -1;
         *((byte*)results + 516) = 0;
@@ -474,16 +474,16 @@ internal partial class Module1 {
     internal static unsafe void SearchResultsMakePdfHighlightFile(DSearchResults* results, DString* dest) {
         // The highlight file is built for the item index stored at offset 488.
         void* highlightFile = dtsSR_MakePdfWebHighlightFile(*(int*)((byte*)results + 4), *(int*)((byte*)results + 488), 0);
-        cjt(dest, highlightFile, 1);
+        StringTake(dest, highlightFile, 1);
     }
 
     internal static unsafe void SearchResultsGetSelections(DSearchResults* results, DIntArray* dest) {
         // When no selection list is returned, dest is cleared instead of left holding old values.
         void* selections = dtsSR_GetSelections(*(int*)((byte*)results + 4));
         if (selections != null) {
-            cjm(dest, selections, 1);
+            IntArrayTake(dest, selections, 1);
         } else {
-            cjf((k*)dest);
+            ArrayClear((IntArrayBase*)dest);
         }
     }
 
@@ -493,7 +493,7 @@ internal partial class Module1 {
     /// </summary>
     internal static unsafe void SearchResultsEnsureFields(DSearchResults* results) {
         if (*((byte*)results + 517) == 0) {
-            bnz((DStringSet*)((byte*)results + 520), *(int*)((byte*)results + 207), -1);
+            StringSetLoadPacked((DStringSet*)((byte*)results + 520), *(int*)((byte*)results + 207), -1);
             *((byte*)results + 517) = 1;
         }
     }
@@ -505,19 +505,19 @@ internal partial class Module1 {
     /// </summary>
     internal static unsafe int SearchResultsGetField(DSearchResults* results, sbyte* fieldName, DString* dest) {
         if (*fieldName == (sbyte)'_') {
-            ccf(results);
-            int internalIndex = cje((DStringSetProperty*)((byte*)results + 560), fieldName);
+            SearchResultsEnsureInternalFields(results);
+            int internalIndex = StringSetPropertyFindName((DStringSetProperty*)((byte*)results + 560), fieldName);
             if (internalIndex > -1) {
-                bii(dest, bot((DStringSet*)((byte*)results + 560), internalIndex + 1));
+                StringAssign(dest, StringSetGetItem((DStringSet*)((byte*)results + 560), internalIndex + 1));
                 return 0;
             }
             return -1;
         }
         SearchResultsEnsureFields(results);
         DStringSet* fields = (DStringSet*)((byte*)results + 520);
-        int fieldIndex = bom(fields, fieldName);
+        int fieldIndex = StringSetFindName(fields, fieldName);
         if (fieldIndex > -1) {
-            bii(dest, bot(fields, fieldIndex + 1));
+            StringAssign(dest, StringSetGetItem(fields, fieldIndex + 1));
             return 0;
         }
         return -1;
@@ -528,7 +528,7 @@ internal partial class Module1 {
     }
 
     internal static unsafe void FieldSetFree(DFieldSet* fieldSet) {
-        bog((DStringSet*)fieldSet);
+        StringSetClear((DStringSet*)fieldSet);
     }
 
     /// <summary>
@@ -679,7 +679,7 @@ internal partial class Module1 {
     /// is cleared.
     /// </summary>
     internal static unsafe void MergeJobExecute(DIndexMergeJob* mergeJob) {
-        cbt((DJobBase*)mergeJob);
+        JobStart((DJobBase*)mergeJob);
         dtssMergeIndexes((dtsIndexMergeJob*)((byte*)mergeJob + 168));
         *(int*)((byte*)mergeJob + 96) = 0;
         *(int*)((byte*)mergeJob + 100) = 1;
@@ -690,7 +690,7 @@ internal partial class Module1 {
     /// The verify job runs synchronously, and its result at 196 becomes the job's failure value.
     /// </summary>
     internal static unsafe void VerifyJobExecute(DIndexVerifyJob* verifyJob) {
-        cbt((DJobBase*)verifyJob);
+        JobStart((DJobBase*)verifyJob);
         dtssVerifyIndex((dtsIndexVerifyJob*)((byte*)verifyJob + 156));
         *(int*)((byte*)verifyJob + 96) = 0;
         *(int*)((byte*)verifyJob + 100) = 1;
@@ -699,19 +699,19 @@ internal partial class Module1 {
 
     internal static unsafe void OutputBaseDestroy(DOutputBase* output) {
         // The output info is released before the base job is destroyed.
-        byt((dtsOutputInfo*)((byte*)output + 400));
-        cbq((DJobBase*)output);
+        FreeOutputInfo((dtsOutputInfo*)((byte*)output + 400));
+        JobDestroy((DJobBase*)output);
     }
 
     internal static unsafe void OutputBaseSetUnlimited(DOutputBase* output) {
         *(int*)((byte*)output + 536) = 2;
-        cec(output);
+        OutputBaseApplyMaxLength(output);
     }
 
     internal static unsafe void OutputBaseSetMaxLength(DOutputBase* output, int aMaxLen) {
         *(int*)((byte*)output + 540) = aMaxLen;
         *(int*)((byte*)output + 536) = 1;
-        cec(output);
+        OutputBaseApplyMaxLength(output);
     }
 
     internal static unsafe void OutputBaseSetFormat(DOutputBase* output, int fmtId) {
@@ -736,18 +736,18 @@ internal partial class Module1 {
     /// ints are appended in order.
     /// </summary>
     internal static unsafe void FileConvertSetHits(DFileConvertJob* convertJob, int* hits, int ct) {
-        k* hitArray = (k*)((byte*)convertJob + 3116);
-        cjf(hitArray);
+        IntArrayBase* hitArray = (IntArrayBase*)((byte*)convertJob + 3116);
+        ArrayClear(hitArray);
         if (0 < ct) {
             int* hit = hits;
             int remaining = ct;
             do {
-                chb(hitArray, hit);
+                ArrayAppend(hitArray, hit);
                 hit += 1;
                 remaining -= 1;
             } while (remaining > 0);
         }
-        ces(convertJob);
+        FileConvertUpdateHits(convertJob);
     }
 
     internal static unsafe void FileConvertSetInputText(DFileConvertJob* convertJob, sbyte* text, sbyte* aFn, int aTypeId) {
@@ -760,11 +760,11 @@ internal partial class Module1 {
             } while (*end != 0);
         }
         int textSize = (int)(end - text);
-        ceq(convertJob, text, textSize, aFn, aTypeId);
+        FileConvertSetInput(convertJob, text, textSize, aFn, aTypeId);
     }
 
     internal static unsafe void ReportJobPrepare(DSearchReportJob* reportJob) {
-        cec((DOutputBase*)reportJob);
+        OutputBaseApplyMaxLength((DOutputBase*)reportJob);
         *(int*)((byte*)reportJob + 744) = (int)((byte*)reportJob + 400);
     }
 
@@ -802,7 +802,7 @@ internal partial class Module1 {
         if (nFirst <= nLast) {
             DBitVector* selection = (DBitVector*)((byte*)reportJob + 856);
             do {
-                chh(selection, item);
+                BitVectorSet(selection, item);
                 item += 1;
             } while (item <= nLast);
         }
@@ -810,7 +810,7 @@ internal partial class Module1 {
 
     internal static unsafe void ConvertPathResolveMapped(DConvertPathRequest* request) {
         *(int*)((byte*)request + 104) = 48;
-        cfl(request);
+        ConvertPathExecute(request);
     }
 
     /// <summary>
@@ -823,7 +823,7 @@ internal partial class Module1 {
             *(int*)((byte*)request + 104) = 66;
         }
         *(int*)((byte*)request + 120) = siteId;
-        cfl(request);
+        ConvertPathExecute(request);
     }
 
     internal static unsafe void ConvertPathToVirtual(DConvertPathRequest* request, int siteId, bool readFromRegistry) {
@@ -832,12 +832,12 @@ internal partial class Module1 {
             *(int*)((byte*)request + 104) = 65;
         }
         *(int*)((byte*)request + 120) = siteId;
-        cfl(request);
+        ConvertPathExecute(request);
     }
 
     internal static unsafe void ConvertPathToUnc(DConvertPathRequest* request) {
         *(int*)((byte*)request + 104) = 8;
-        cfl(request);
+        ConvertPathExecute(request);
     }
 
     /// <summary>
@@ -886,7 +886,7 @@ internal partial class Module1 {
     }
 
     internal static unsafe uint JobThreadProc(void* pData) {
-        cfz(pData);
+        JobThreadRun(pData);
         return 0;
     }
 
@@ -901,7 +901,7 @@ internal partial class Module1 {
     }
 
     internal static unsafe void JobThreadCleanup(DJobThread* thread) {
-        cfw(thread, 0);
+        JobThreadFinish(thread, 0);
     }
 
     internal static unsafe DCrashHandlerInfo* CrashHandlerInfoInit(DCrashHandlerInfo* info, dtsCrashHandlerInfo* other) {
@@ -913,59 +913,59 @@ internal partial class Module1 {
         CopyCrashHandlerInfo((dtsCrashHandlerInfo*)info, other);
         // When the pointer string at 348 is blank, the inline buffer at offset 92 is used instead.
         if (IsBlank((sbyte*)*(int*)((byte*)other + 348)) != 0) {
-            bhg((DStringProperty*)((byte*)info + 368), (sbyte*)other + 92);
+            StringPropertySetText((DStringProperty*)((byte*)info + 368), (sbyte*)other + 92);
         } else {
-            bhg((DStringProperty*)((byte*)info + 368), (sbyte*)*(int*)((byte*)other + 348));
+            StringPropertySetText((DStringProperty*)((byte*)info + 368), (sbyte*)*(int*)((byte*)other + 348));
         }
-        bhg((DStringProperty*)((byte*)info + 400), (sbyte*)*(int*)((byte*)other + 352));
+        StringPropertySetText((DStringProperty*)((byte*)info + 400), (sbyte*)*(int*)((byte*)other + 352));
     }
 
-    internal static unsafe int* ArrayGetData(k* array) {
+    internal static unsafe int* ArrayGetData(IntArrayBase* array) {
         return (int*)*(int*)((byte*)array + 8);
     }
 
     /// <summary>
     /// The holder keeps the pointer at offset 0 and an ownership byte at offset 4. Both are zeroed
-    /// before cgi runs, so it finds nothing owned to free. Ownership is then set only for a
+    /// before SearchResultsPtrFree runs, so it finds nothing owned to free. Ownership is then set only for a
     /// non-null pointer.
     /// </summary>
-    internal static unsafe gc* SearchResultsPtrInit(gc* holder, DSearchResults* p) {
+    internal static unsafe SearchResultsPtr* SearchResultsPtrInit(SearchResultsPtr* holder, DSearchResults* p) {
         *((byte*)holder + 4) = 0;
         *(int*)holder = 0;
-        cgi(holder);
+        SearchResultsPtrFree(holder);
         *(int*)holder = (int)p;
         *((byte*)holder + 4) = (byte)((p == null) ? 0 : 1);
         return holder;
     }
 
-    internal static unsafe void SearchResultsPtrDestroy(gc* holder) {
-        cgi(holder);
+    internal static unsafe void SearchResultsPtrDestroy(SearchResultsPtr* holder) {
+        SearchResultsPtrFree(holder);
     }
 
-    internal static unsafe gc* SearchResultsPtrAssign(gc* holder, DSearchResults* p) {
+    internal static unsafe SearchResultsPtr* SearchResultsPtrAssign(SearchResultsPtr* holder, DSearchResults* p) {
         // Assigning the pointer the holder already has does nothing, so the object is not freed
         // while still in use.
         if ((int)p != *(int*)holder) {
-            cgi(holder);
-            cgi(holder);
+            SearchResultsPtrFree(holder);
+            SearchResultsPtrFree(holder);
             *(int*)holder = (int)p;
             *((byte*)holder + 4) = (byte)((p == null) ? 0 : 1);
         }
         return holder;
     }
 
-    internal static unsafe DSearchResults* SearchResultsPtrGet(gc* holder) {
+    internal static unsafe DSearchResults* SearchResultsPtrGet(SearchResultsPtr* holder) {
         return (DSearchResults*)*(int*)holder;
     }
 
-    internal static unsafe DSearchResults* SearchResultsPtrDeref(gc* holder) {
+    internal static unsafe DSearchResults* SearchResultsPtrDeref(SearchResultsPtr* holder) {
         return (DSearchResults*)*(int*)holder;
     }
 
     /// <summary>
     /// The holder is zeroed before the free call so that uninitialized memory is never freed.
     /// </summary>
-    internal static unsafe gd* SearchFilterPtrInit(gd* holder, dtsSearchFilter* p) {
+    internal static unsafe SearchFilterPtr* SearchFilterPtrInit(SearchFilterPtr* holder, dtsSearchFilter* p) {
         *((byte*)holder + 4) = 0;
         *(int*)holder = 0;
         SearchFilterPtrFree(holder);
@@ -974,45 +974,45 @@ internal partial class Module1 {
         return holder;
     }
 
-    internal static unsafe void SearchFilterPtrDestroy(gd* holder) {
+    internal static unsafe void SearchFilterPtrDestroy(SearchFilterPtr* holder) {
         SearchFilterPtrFree(holder);
     }
 
-    internal static unsafe dtsSearchFilter* SearchFilterPtrGet(gd* holder) {
+    internal static unsafe dtsSearchFilter* SearchFilterPtrGet(SearchFilterPtr* holder) {
         return (dtsSearchFilter*)*(int*)holder;
     }
 
     /// <summary>
     /// The currently owned filter is freed before p is taken. The result is p, not the holder.
     /// </summary>
-    internal static unsafe dtsSearchFilter* SearchFilterPtrReset(gd* holder, dtsSearchFilter* p) {
+    internal static unsafe dtsSearchFilter* SearchFilterPtrReset(SearchFilterPtr* holder, dtsSearchFilter* p) {
         SearchFilterPtrFree(holder);
         *(int*)holder = (int)p;
         *((byte*)holder + 4) = (byte)((p == null) ? 0 : 1);
         return p;
     }
 
-    internal static unsafe ge* DataSourcePtrInit(ge* holder, DDataSourceBase* p) {
+    internal static unsafe DataSourcePtr* DataSourcePtrInit(DataSourcePtr* holder, DDataSourceBase* p) {
         *((byte*)holder + 4) = 0;
         *(int*)holder = 0;
-        cih(holder);
+        DataSourcePtrFree(holder);
         *(int*)holder = (int)p;
         *((byte*)holder + 4) = (byte)((p == null) ? 0 : 1);
         return holder;
     }
 
-    internal static unsafe void DataSourcePtrDestroy(ge* holder) {
-        cih(holder);
+    internal static unsafe void DataSourcePtrDestroy(DataSourcePtr* holder) {
+        DataSourcePtrFree(holder);
     }
 
     /// <summary>
     /// This test and DataSourcePtrIsEmpty give the same result.
     /// </summary>
-    internal static unsafe bool DataSourcePtrIsNull(ge* holder) {
+    internal static unsafe bool DataSourcePtrIsNull(DataSourcePtr* holder) {
         return *(int*)holder == 0;
     }
 
-    internal static unsafe bool DataSourcePtrIsEmpty(ge* holder) {
+    internal static unsafe bool DataSourcePtrIsEmpty(DataSourcePtr* holder) {
         return *(int*)holder == 0;
     }
 
@@ -1020,8 +1020,8 @@ internal partial class Module1 {
     /// The currently owned results are released before p is taken, and a null p leaves the holder
     /// not owning anything.
     /// </summary>
-    internal static unsafe DSearchResults* SearchResultsPtrReset(gc* holder, DSearchResults* p) {
-        cgi(holder);
+    internal static unsafe DSearchResults* SearchResultsPtrReset(SearchResultsPtr* holder, DSearchResults* p) {
+        SearchResultsPtrFree(holder);
         *(int*)holder = (int)p;
         *((byte*)holder + 4) = (byte)((p == null) ? 0 : 1);
         return p;
@@ -1031,12 +1031,12 @@ internal partial class Module1 {
     /// The pointer is dropped without being freed, so the caller becomes responsible for the
     /// object.
     /// </summary>
-    internal static unsafe void SearchResultsPtrRelease(gc* holder) {
+    internal static unsafe void SearchResultsPtrRelease(SearchResultsPtr* holder) {
         *((byte*)holder + 4) = 0;
         *(int*)holder = 0;
     }
 
-    internal static unsafe void SearchFilterPtrFree(gd* holder) {
+    internal static unsafe void SearchFilterPtrFree(SearchFilterPtr* holder) {
         // The filter is freed only when the holder owns it. The native handle is zeroed before
         // dtsSF_Free, then the filter memory is deleted. The holder always ends empty.
         if (*((byte*)holder + 4) != 0) {

@@ -1,25 +1,25 @@
 internal partial class Module1
 {
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bcu(sbyte* fn)
+	internal static unsafe bool IsDirectory(sbyte* fn)
 	{
-		uint num = bck(fn);
+		uint num = GetFileAttributes(fn);
 		if (num == uint.MaxValue)
 		{
 			return false;
 		}
-		// Tests bit 4 (0x10) of the value bck returns; uint.MaxValue is treated as failure and
+		// Tests bit 4 (0x10) of the value GetFileAttributes returns; uint.MaxValue is treated as failure and
 		// gives false.
 		return (byte)(num >> 4 & 1u) != 0;
 	}
 
-	internal static unsafe void bcw(_FILETIME* dest, _FILETIME* source)
+	internal static unsafe void CopyFileTime(_FILETIME* dest, _FILETIME* source)
 	{
 		*(int*)((byte*)(nint)dest + 4L) = *(int*)((byte*)(nint)source + 4L);
 		*(int*)dest = *(int*)source;
 	}
 
-	internal static unsafe void bcz(FileTimes* a, _BY_HANDLE_FILE_INFORMATION* bhfi)
+	internal static unsafe void FileTimesCopyFrom(FileTimes* a, _BY_HANDLE_FILE_INFORMATION* bhfi)
 	{
 		*(int*)((byte*)(nint)a + 12L + 4L) = *(int*)((byte*)(nint)bhfi + 4L + 4L);
 		*(int*)((byte*)(nint)a + 12L) = *(int*)((byte*)(nint)bhfi + 4L);
@@ -33,9 +33,9 @@ internal partial class Module1
 		*(sbyte*)a = 1;
 	}
 
-	internal static unsafe void bda(DFile* a)
+	internal static unsafe void FileDestroy(DFile* a)
 	{
-		baz(a);
+		FileClose(a);
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
@@ -58,17 +58,17 @@ internal partial class Module1
 		return (byte)(*(int*)((byte*)(nint)a + 28L) >> 4 & 1) != 0;
 	}
 
-	internal static unsafe int bdk(DWString* a)
+	internal static unsafe int WStringGetLength(DWString* a)
 	{
 		return *(int*)((byte*)(nint)a + 4L);
 	}
 
-	internal static unsafe void* bdm(DFile* a)
+	internal static unsafe void* FileGetHandle(DFile* a)
 	{
 		return (void*)(*(int*)((byte*)(nint)a + 8L));
 	}
 
-	internal static unsafe void bdq(DFileException* a, DFileException* other)
+	internal static unsafe void FileExceptionCopy(DFileException* a, DFileException* other)
 	{
 		*(long*)((byte*)(nint)a + 16L) = *(long*)((byte*)(nint)other + 16L);
 		// Text fields are copied with size limits of 1024 and 512 bytes, matching the fixed
@@ -80,15 +80,15 @@ internal partial class Module1
 	}
 
 	[System.Runtime.CompilerServices.SpecialName]
-	internal static unsafe DFileException* bdr(DFileException* a, DFileException* other)
+	internal static unsafe DFileException* FileExceptionAssign(DFileException* a, DFileException* other)
 	{
 		// Clears every field before copying, so nothing from the previous contents remains.
-		bdu(a);
-		bdq(a, other);
+		FileExceptionClear(a);
+		FileExceptionCopy(a, other);
 		return a;
 	}
 
-	internal static unsafe void bds(DFileException* a, sbyte* s)
+	internal static unsafe void FileExceptionSetMessage(DFileException* a, sbyte* s)
 	{
 		// A null message stores an empty string.
 		if (s != null)
@@ -106,7 +106,7 @@ internal partial class Module1
 		*(long*)((byte*)(nint)a + 16L) = v;
 	}
 
-	internal static unsafe void bdu(DFileException* a)
+	internal static unsafe void FileExceptionClear(DFileException* a)
 	{
 		*(long*)((byte*)(nint)a + 16L) = 0L;
 		*(sbyte*)((byte*)(nint)a + 24L) = 0;
@@ -115,40 +115,40 @@ internal partial class Module1
 		*(long*)((byte*)(nint)a + 8L) = 0L;
 	}
 
-	internal static unsafe void bdv(DFileException* a, sbyte* name)
+	internal static unsafe void FileExceptionSetFileName(DFileException* a, sbyte* name)
 	{
 		strCopy((sbyte*)((byte*)(nint)a + 1048L), name, 512);
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bdw(DString* a, sbyte* substr)
+	internal static unsafe bool StringContains(DString* a, sbyte* substr)
 	{
-		return bio(a, substr, 0) >= 0;
+		return StringFind(a, substr, 0) >= 0;
 	}
 
-	internal static unsafe sbyte* bdx(DUtf8StringFromUiString* a)
+	internal static unsafe sbyte* Utf8StringFromUiStringGetText(DUtf8StringFromUiString* a)
 	{
 		return (sbyte*)(*(int*)((byte*)(nint)a + 12L));
 	}
 
-	internal static unsafe HexNum* beb(HexNum* a, long v)
+	internal static unsafe HexNum* HexNumInit(HexNum* a, long v)
 	{
 		// Writes the value in base 16 into a 64-byte buffer held inside the HexNum itself.
 		I64_to_A(v, (sbyte*)a, 64, 16);
 		return a;
 	}
 
-	internal static unsafe sbyte* bec(HexNum* a)
+	internal static unsafe sbyte* HexNumGetText(HexNum* a)
 	{
 		return (sbyte*)a;
 	}
 
-	internal static unsafe long bed(long* _Time)
+	internal static unsafe long time(long* _Time)
 	{
 		return _time64(_Time);
 	}
 
-	internal static unsafe dtsFileDate* bei(dtsFileDate* a)
+	internal static unsafe dtsFileDate* InitFileDate(dtsFileDate* a)
 	{
 		*(short*)a = 0;
 		*(sbyte*)((byte*)(nint)a + 2L) = 0;
@@ -159,7 +159,7 @@ internal partial class Module1
 		return a;
 	}
 
-	internal static unsafe DFileDate* bdl(DFileDate* a)
+	internal static unsafe DFileDate* FileDateInit(DFileDate* a)
 	{
 		*(short*)a = 0;
 		*(sbyte*)((byte*)(nint)a + 2L) = 0;
@@ -171,7 +171,7 @@ internal partial class Module1
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bej(dtsFileDate* a)
+	internal static unsafe bool IsFileDateTimeValid(dtsFileDate* a)
 	{
 		sbyte b = *(sbyte*)((byte*)(nint)a + 4L);
 		// Accepts hours 0-23, minutes 0-59 and seconds 0-59; leap seconds (60) are rejected.
@@ -188,7 +188,7 @@ internal partial class Module1
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bek(dtsFileDate* a)
+	internal static unsafe bool IsFileDateDayValid(dtsFileDate* a)
 	{
 		ushort num = *(ushort*)a;
 		// The year must lie strictly between 1000 and 4000 and the month between 1 and 12; the
@@ -206,33 +206,33 @@ internal partial class Module1
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bel(dtsFileDate* a)
+	internal static unsafe bool IsFileDateValid(dtsFileDate* a)
 	{
-		return bej(a) && bek(a);
+		return IsFileDateTimeValid(a) && IsFileDateDayValid(a);
 	}
 
-	internal static unsafe int bem(tm* _Tm, long* _Time)
+	internal static unsafe int gmtime_s(tm* _Tm, long* _Time)
 	{
 		return _gmtime64_s(_Tm, _Time);
 	}
 
-	internal static unsafe void beq(DWStringFromUiString* a)
+	internal static unsafe void WStringFromUiStringDestroy(DWStringFromUiString* a)
 	{
-		bku((DWString*)a);
+		WStringFree((DWString*)a);
 	}
 
-	internal static unsafe char* ber(DWString* a)
+	internal static unsafe char* WStringGetText(DWString* a)
 	{
 		return (char*)(*(int*)a);
 	}
 
-	internal static unsafe DString* axc(DString* a, DString* ds)
+	internal static unsafe DString* StringInitCopy(DString* a, DString* ds)
 	{
-		axa(a, (sbyte*)(*(int*)((byte*)(nint)ds + 12L)), *(int*)((byte*)(nint)ds + 4L));
+		StringAssignBytes(a, (sbyte*)(*(int*)((byte*)(nint)ds + 12L)), *(int*)((byte*)(nint)ds + 4L));
 		return a;
 	}
 
-	internal static unsafe DInputStreamBase* bfb(void* pData)
+	internal static unsafe DInputStreamBase* InputStreamFromData(void* pData)
 	{
 		// Returns the block only when the int at byte offset 48 equals this tag value; any other
 		// pointer, including null, gives null, so the tag must be written before a block is handed
@@ -244,13 +244,13 @@ internal partial class Module1
 		return null;
 	}
 
-	internal static unsafe void bfc(DInputStreamBase* a, int code, sbyte* msg)
+	internal static unsafe void InputStreamSetError(DInputStreamBase* a, int code, sbyte* msg)
 	{
 		*(int*)((byte*)(nint)a + 1836L) = code;
-		bii((DString*)((byte*)(nint)a + 1840L), msg);
+		StringAssign((DString*)((byte*)(nint)a + 1840L), msg);
 	}
 
-	internal static unsafe void bfd(DInputStreamBase* a, dtsInputStream* dest)
+	internal static unsafe void InputStreamFillRecord(DInputStreamBase* a, dtsInputStream* dest)
 	{
 		*(int*)((byte*)(nint)dest + 26L) = (int)(nint)a;
 		*(int*)((byte*)(nint)dest + 30L) = rn;
@@ -283,16 +283,16 @@ internal partial class Module1
 		{
 			num2 = *(int*)((byte*)(nint)dInputStreamBase + 1024L);
 		}
-		ckw(dest, num2);
-		azw((dtsFileDate*)((byte*)(nint)dest + 12L), (dtsFileDate*)((byte*)(nint)a + 1080L));
-		azw((dtsFileDate*)((byte*)(nint)dest + 19L), (dtsFileDate*)((byte*)(nint)a + 1087L));
-		*(int*)((byte*)(nint)dest + 46L) = (int)bou((DStringSet*)((byte*)(nint)a + 4L));
+		SetInputStreamSize(dest, num2);
+		CopyFileDate((dtsFileDate*)((byte*)(nint)dest + 12L), (dtsFileDate*)((byte*)(nint)a + 1080L));
+		CopyFileDate((dtsFileDate*)((byte*)(nint)dest + 19L), (dtsFileDate*)((byte*)(nint)a + 1087L));
+		*(int*)((byte*)(nint)dest + 46L) = (int)StringSetGetPacked((DStringSet*)((byte*)(nint)a + 4L));
 		*(int*)((byte*)(nint)dest + 62L) = *(int*)((byte*)(nint)a + 1836L);
 		*(int*)((byte*)(nint)dest + 58L) = *(int*)((byte*)(nint)a + 1852L);
 		*(int*)((byte*)(nint)dest + 50L) = *(int*)((byte*)(nint)a + 1860L);
 	}
 
-	internal static unsafe void bfl(DMemoryInputStream* a, int offset, int bytes)
+	internal static unsafe void MemoryStreamRemove(DMemoryInputStream* a, int offset, int bytes)
 	{
 		int num = *(int*)((byte*)(nint)a + 1884L);
 		// Removes a byte range from the buffer. A range starting at or past the used length
@@ -314,18 +314,18 @@ internal partial class Module1
 		}
 	}
 
-	internal static unsafe void bfm(DMemoryInputStream* a, void* pData, int bytes)
+	internal static unsafe void MemoryStreamSetData(DMemoryInputStream* a, void* pData, int bytes)
 	{
 		DMemoryInputStream* ptr = (DMemoryInputStream*)((byte*)(nint)a + 1868L);
 		// Releases the previous buffer, then wraps pData without taking ownership (flag 0).
-		aza((ce*)ptr);
+		ByteBufferFree((ByteBuffer*)ptr);
 		*(int*)((byte*)(nint)ptr + 4L) = (int)(nint)pData;
 		*(int*)ptr = bytes;
 		*(sbyte*)((byte*)(nint)ptr + 8L) = 0;
-		bfk(a, bytes);
+		MemoryStreamSetSize(a, bytes);
 	}
 
-	internal static unsafe DMemoryInputStream* bfn(DMemoryInputStream* a)
+	internal static unsafe DMemoryInputStream* MemoryStreamClone(DMemoryInputStream* a)
 	{
 		DMemoryInputStream* ptr2;
 		// The block is 1888 bytes; the constructor result is used below without a null check, so a
@@ -336,7 +336,7 @@ internal partial class Module1
 		{
 			if (ptr != null)
 			{
-				ptr2 = bff(ptr);
+				ptr2 = MemoryStreamInit(ptr);
 			}
 			else
 			{
@@ -346,23 +346,23 @@ internal partial class Module1
 		}
 		finally
 		{
-			// Frees the raw block only if bff threw before construction was flagged complete.
+			// Frees the raw block only if MemoryStreamInit threw before construction was flagged complete.
 			if (!constructed)
 			{
 				delete((void*)ptr);
 			}
 		}
-		cla((dtsFileInfo*)((byte*)(nint)ptr2 + 52L), (dtsFileInfo*)((byte*)(nint)a + 52L));
+		CopyFileInfo((dtsFileInfo*)((byte*)(nint)ptr2 + 52L), (dtsFileInfo*)((byte*)(nint)a + 52L));
 		*(int*)((byte*)(nint)ptr2 + 1836L) = *(int*)((byte*)(nint)a + 1836L);
-		bii((DString*)((byte*)(nint)ptr2 + 1840L), (DString*)((byte*)(nint)a + 1840L));
-		bii((DString*)((byte*)(nint)ptr2 + 1816L), (DString*)((byte*)(nint)a + 1816L));
+		StringAssign((DString*)((byte*)(nint)ptr2 + 1840L), (DString*)((byte*)(nint)a + 1840L));
+		StringAssign((DString*)((byte*)(nint)ptr2 + 1816L), (DString*)((byte*)(nint)a + 1816L));
 		// The buffer is sized to the source's used length before the bytes are copied in.
-		azb((ce*)((byte*)(nint)ptr2 + 1868L), *(int*)((byte*)(nint)a + 1884L));
-		bfj(ptr2, (sbyte*)(*(int*)((byte*)(nint)a + 1872L)), *(int*)((byte*)(nint)a + 1884L));
+		ByteBufferAllocate((ByteBuffer*)((byte*)(nint)ptr2 + 1868L), *(int*)((byte*)(nint)a + 1884L));
+		MemoryStreamAppend(ptr2, (sbyte*)(*(int*)((byte*)(nint)a + 1872L)), *(int*)((byte*)(nint)a + 1884L));
 		return ptr2;
 	}
 
-	internal static unsafe int bfo(DMemoryInputStream* a, void* dest, int bytes)
+	internal static unsafe int MemoryStreamRead(DMemoryInputStream* a, void* dest, int bytes)
 	{
 		int num = *(int*)((byte*)(nint)a + 1880L);
 		int num2 = *(int*)((byte*)(nint)a + 1884L);
@@ -381,17 +381,17 @@ internal partial class Module1
 		return bytes;
 	}
 
-	internal static unsafe void bfp(DMemoryInputStream* a, long where)
+	internal static unsafe void MemoryStreamSeek(DMemoryInputStream* a, long where)
 	{
 		*(int*)((byte*)(nint)a + 1880L) = (int)where;
 	}
 
-	internal static unsafe void bfw(DFileInputStream* a, long where)
+	internal static unsafe void FileStreamSeek(DFileInputStream* a, long where)
 	{
 		*(long*)((byte*)(nint)a + 2008L) = where;
 	}
 
-	internal static unsafe DDataSourceBase* bgh(void* pData)
+	internal static unsafe DDataSourceBase* DataSourceFromData(void* pData)
 	{
 		// Same tag check as for input streams, but the int sits at byte offset 4; a mismatch or
 		// null pointer returns null.
@@ -402,15 +402,15 @@ internal partial class Module1
 		return null;
 	}
 
-	internal static unsafe void bgm(DDataSourceBase2* a, dtsDataSource* dest)
+	internal static unsafe void DataSource2FillRecord(DDataSourceBase2* a, dtsDataSource* dest)
 	{
-		bgi((DDataSourceBase*)a, dest);
+		DataSourceFillRecord((DDataSourceBase*)a, dest);
 		*(int*)((byte*)(nint)dest + 32L) = rk;
 		*(int*)((byte*)(nint)dest + 36L) = rl;
 		*(int*)((byte*)(nint)dest + 40L) = rm;
 	}
 
-	internal static unsafe DDataSourceBase2* bgn(void* pData)
+	internal static unsafe DDataSourceBase2* DataSource2FromData(void* pData)
 	{
 		// A DDataSourceBase2 must pass the base tag at offset 4 and also a second tag at offset
 		// 224, so a plain DDataSourceBase is rejected here.
@@ -421,24 +421,24 @@ internal partial class Module1
 		return null;
 	}
 
-	internal static unsafe void bgo(DDataSourceFileInfo* a, dtsDataSourceFileInfo* other)
+	internal static unsafe void DataSourceFileInfoCopyFrom(DDataSourceFileInfo* a, dtsDataSourceFileInfo* other)
 	{
-		cmn((dtsDataSourceFileInfo*)a, other);
+		CopyDataSourceFileInfo((dtsDataSourceFileInfo*)a, other);
 		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)(nint)a + 76L);
-		bhg((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)other + 4L)));
-		awo((DStringProperty*)ptr);
+		StringPropertySetText((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)other + 4L)));
+		StringPropertyMarkAssigned((DStringProperty*)ptr);
 		DDataSourceFileInfo* ptr2 = (DDataSourceFileInfo*)((byte*)(nint)a + 108L);
-		bhg((DStringProperty*)ptr2, (sbyte*)(*(int*)((byte*)(nint)other + 20L)));
-		awo((DStringProperty*)ptr2);
+		StringPropertySetText((DStringProperty*)ptr2, (sbyte*)(*(int*)((byte*)(nint)other + 20L)));
+		StringPropertyMarkAssigned((DStringProperty*)ptr2);
 	}
 
-	internal static unsafe void bgp(DDataSourceFileInfo* a, dtsInputStream* stream)
+	internal static unsafe void DataSourceFileInfoCopyFromStream(DDataSourceFileInfo* a, dtsInputStream* stream)
 	{
 		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)(nint)a + 76L);
-		bhg((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)stream + 0L)));
-		awo((DStringProperty*)ptr);
-		azw((dtsFileDate*)((byte*)(nint)a + 24L), (dtsFileDate*)((byte*)(nint)stream + 12L));
-		azw((dtsFileDate*)((byte*)(nint)a + 31L), (dtsFileDate*)((byte*)(nint)stream + 19L));
+		StringPropertySetText((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)stream + 0L)));
+		StringPropertyMarkAssigned((DStringProperty*)ptr);
+		CopyFileDate((dtsFileDate*)((byte*)(nint)a + 24L), (dtsFileDate*)((byte*)(nint)stream + 12L));
+		CopyFileDate((dtsFileDate*)((byte*)(nint)a + 31L), (dtsFileDate*)((byte*)(nint)stream + 19L));
 		// Zero or negative 64-bit sizes fall back to the 32-bit size field.
 		long num = *(long*)((byte*)(nint)stream + 86L);
 		long num2;
@@ -453,40 +453,40 @@ internal partial class Module1
 		*(long*)((byte*)(nint)a + 8L) = num2;
 	}
 
-	internal static unsafe ce* bgq(ce* a, int aSize)
+	internal static unsafe ByteBuffer* ByteBufferInit(ByteBuffer* a, int aSize)
 	{
 		*(int*)a = 0;
 		*(int*)((byte*)(nint)a + 4L) = 0;
 		*(sbyte*)((byte*)(nint)a + 8L) = 0;
 		if (aSize > 0)
 		{
-			azb(a, aSize);
+			ByteBufferAllocate(a, aSize);
 		}
 		return a;
 	}
 
-	internal static unsafe void bgr(ce* a)
+	internal static unsafe void ByteBufferDestroy(ByteBuffer* a)
 	{
-		aza(a);
+		ByteBufferFree(a);
 	}
 
-	internal static unsafe void bgs(ce* a, sbyte* pData, int aCount, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool shouldDelete)
+	internal static unsafe void ByteBufferSetData(ByteBuffer* a, sbyte* pData, int aCount, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool shouldDelete)
 	{
 		// Releases any current buffer first; shouldDelete records whether this object will free
 		// pData.
-		aza(a);
+		ByteBufferFree(a);
 		*(int*)((byte*)(nint)a + 4L) = (int)(nint)pData;
 		*(int*)a = aCount;
 		*(bool*)((byte*)(nint)a + 8L) = shouldDelete;
 	}
 
-	internal static unsafe af* bgt(af* a, DFileInputStream* p)
+	internal static unsafe FileStreamPtr* FileStreamPtrInit(FileStreamPtr* a, DFileInputStream* p)
 	{
 		*(sbyte*)((byte*)(nint)a + 4L) = 0;
 		*(int*)a = 0;
 		// Releases any stream the holder already owns before taking p; the flag at offset 4
 		// records whether it now owns one.
-		awg(a);
+		FileStreamPtrFree(a);
 		*(int*)a = (int)(nint)p;
 		int num;
 		if ((long)(nint)p == 0L)
@@ -502,12 +502,12 @@ internal partial class Module1
 		return a;
 	}
 
-	internal static unsafe void bgu(af* a)
+	internal static unsafe void FileStreamPtrDestroy(FileStreamPtr* a)
 	{
-		awg(a);
+		FileStreamPtrFree(a);
 	}
 
-	internal static unsafe DFileInputStream* bgv(af* a)
+	internal static unsafe DFileInputStream* FileStreamPtrRelease(FileStreamPtr* a)
 	{
 		// Hands back the pointer and clears ownership, so the holder will no longer release it.
 		int num = *(int*)a;
@@ -516,13 +516,13 @@ internal partial class Module1
 		return (DFileInputStream*)num;
 	}
 
-	internal static unsafe ae* bgw(ae* a, DMemoryInputStream* p)
+	internal static unsafe MemoryStreamPtr* MemoryStreamPtrInit(MemoryStreamPtr* a, DMemoryInputStream* p)
 	{
 		*(sbyte*)((byte*)(nint)a + 4L) = 0;
 		*(int*)a = 0;
 		// Releases any stream the holder already owns before taking p; the flag at offset 4
 		// records whether it now owns one.
-		awb(a);
+		MemoryStreamPtrFree(a);
 		*(int*)a = (int)(nint)p;
 		int num;
 		if ((long)(nint)p == 0L)
@@ -538,12 +538,12 @@ internal partial class Module1
 		return a;
 	}
 
-	internal static unsafe void bgx(ae* a)
+	internal static unsafe void MemoryStreamPtrDestroy(MemoryStreamPtr* a)
 	{
-		awb(a);
+		MemoryStreamPtrFree(a);
 	}
 
-	internal static unsafe DMemoryInputStream* bgy(ae* a)
+	internal static unsafe DMemoryInputStream* MemoryStreamPtrRelease(MemoryStreamPtr* a)
 	{
 		// Hands back the pointer and clears ownership, so the holder will no longer release it.
 		int num = *(int*)a;
@@ -552,35 +552,35 @@ internal partial class Module1
 		return (DMemoryInputStream*)num;
 	}
 
-	internal static unsafe void bgz(ce* a)
+	internal static unsafe void ByteBufferClear(ByteBuffer* a)
 	{
 		*(int*)a = 0;
 		*(int*)((byte*)(nint)a + 4L) = 0;
 		*(sbyte*)((byte*)(nint)a + 8L) = 0;
 	}
 
-	internal static unsafe void bha(af* a)
+	internal static unsafe void FileStreamPtrClear(FileStreamPtr* a)
 	{
 		*(sbyte*)((byte*)(nint)a + 4L) = 0;
 		*(int*)a = 0;
 	}
 
-	internal static unsafe void bhb(ae* a)
+	internal static unsafe void MemoryStreamPtrClear(MemoryStreamPtr* a)
 	{
 		*(sbyte*)((byte*)(nint)a + 4L) = 0;
 		*(int*)a = 0;
 	}
 
-	internal static unsafe void bhc(DDataSourceBase* a)
+	internal static unsafe void DataSourceDestroy(DDataSourceBase* a)
 	{
 	}
 
-	internal static unsafe long bhd(DFileInputStream* a)
+	internal static unsafe long FileStreamTell(DFileInputStream* a)
 	{
 		return *(long*)((byte*)(nint)a + 2008L);
 	}
 
-	internal static unsafe long bhe(DMemoryInputStream* a)
+	internal static unsafe long MemoryStreamTell(DMemoryInputStream* a)
 	{
 		return *(int*)((byte*)(nint)a + 1880L);
 	}
@@ -589,7 +589,7 @@ internal partial class Module1
 	/// Same rule as in the data source copy: a positive 64-bit size is used, otherwise the 32-bit
 	/// field at offset 8.
 	/// </summary>
-	internal static unsafe long bhf(dtsInputStream* a)
+	internal static unsafe long GetInputStreamSize(dtsInputStream* a)
 	{
 		long num = *(long*)((byte*)(nint)a + 86L);
 		if (num > 0L)
@@ -599,31 +599,31 @@ internal partial class Module1
 		return *(int*)((byte*)(nint)a + 8L);
 	}
 
-	internal static unsafe void bhh(DStringProperty* a, sbyte* s)
+	internal static unsafe void StringPropertySet(DStringProperty* a, sbyte* s)
 	{
-		bhg(a, s);
+		StringPropertySetText(a, s);
 	}
 
-	internal static unsafe DStringProperty* bhi(DStringProperty* a, sbyte* other)
+	internal static unsafe DStringProperty* StringPropertyAssign(DStringProperty* a, sbyte* other)
 	{
-		bhg(a, other);
-		awo(a);
+		StringPropertySetText(a, other);
+		StringPropertyMarkAssigned(a);
 		return a;
 	}
 
-	internal static unsafe void bhj(DInputStreamBase* a, dtsFileInfo* info)
+	internal static unsafe void InputStreamGetFileInfo(DInputStreamBase* a, dtsFileInfo* info)
 	{
-		cla(info, (dtsFileInfo*)((byte*)(nint)a + 52L));
+		CopyFileInfo(info, (dtsFileInfo*)((byte*)(nint)a + 52L));
 	}
 
-	internal static unsafe int bhm(DMemoryInputStream* a)
+	internal static unsafe int MemoryStreamGetSize(DMemoryInputStream* a)
 	{
 		return *(int*)((byte*)(nint)a + 1884L);
 	}
 
-	internal static unsafe sbyte* bhn(DStringSetProperty* a)
+	internal static unsafe sbyte* StringSetPropertyGetPacked(DStringSetProperty* a)
 	{
-		return (sbyte*)bou((DStringSet*)a);
+		return (sbyte*)StringSetGetPacked((DStringSet*)a);
 	}
 
 	/// <summary>
@@ -825,15 +825,15 @@ internal partial class Module1
 		memmove(dest, source, (uint)(cch << 1));
 	}
 
-	internal static unsafe std.dm* bhs(std.dm* @out, DString* s)
+	internal static unsafe std.dm* ToStdString(std.dm* @out, DString* s)
 	{
-		bqw(@out, (sbyte*)(*(int*)((byte*)(nint)s + 12L)));
+		StdStringAssign(@out, (sbyte*)(*(int*)((byte*)(nint)s + 12L)));
 		return @out;
 	}
 
-	internal static unsafe std.dm* bhs(std.dm* @out, DWString* ws)
+	internal static unsafe std.dm* ToStdString(std.dm* @out, DWString* ws)
 	{
-		dbw(@out, (char*)(*(int*)ws), (uint)(*(int*)((byte*)(nint)ws + 4L) << 1));
+		StdStringAssignBytes(@out, (char*)(*(int*)ws), (uint)(*(int*)((byte*)(nint)ws + 4L) << 1));
 		return @out;
 	}
 
@@ -841,11 +841,11 @@ internal partial class Module1
 	/// Allocates one extra byte for the terminator. On allocation failure the capacity stays 0 and
 	/// the ownership flag is left unset.
 	/// </summary>
-	internal static unsafe void bhu(DString* a, int aSize)
+	internal static unsafe void StringAllocate(DString* a, int aSize)
 	{
-		bah(a);
+		StringFreeBuffer(a);
 		*(int*)((byte*)(nint)a + 8L) = 0;
-		void* ptr = dbs((uint)(aSize + 1));
+		void* ptr = malloc((uint)(aSize + 1));
 		*(int*)((byte*)(nint)a + 12L) = (int)(nint)ptr;
 		if (ptr != null)
 		{
@@ -859,7 +859,7 @@ internal partial class Module1
 	/// Worst-case buffer size estimate: 5 bytes per wide char plus 12 bytes of slack, so 10 wchars
 	/// gives 62.
 	/// </summary>
-	internal static int bhv(int wchars)
+	internal static int WorstCaseBufferSize(int wchars)
 	{
 		return wchars * 5 + 12;
 	}
@@ -869,7 +869,7 @@ internal partial class Module1
 	/// its terminator.
 	/// </summary>
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bhw(sbyte* s, int len)
+	internal static unsafe bool IsAsciiText(sbyte* s, int len)
 	{
 		if (len < 0)
 		{
@@ -904,7 +904,7 @@ internal partial class Module1
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bhx(DString* a, sbyte* s, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool bSkipSpaces)
+	internal static unsafe bool StringStartsWithNoCase(DString* a, sbyte* s, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool bSkipSpaces)
 	{
 		sbyte* ptr = (sbyte*)(*(int*)((byte*)(nint)a + 12L));
 		if (bSkipSpaces)
@@ -938,7 +938,7 @@ internal partial class Module1
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bhy(char* s, char* toFind)
+	internal static unsafe bool wcsEndsWith(char* s, char* toFind)
 	{
 		char* ptr = toFind;
 		ushort num = *(ushort*)toFind;
@@ -979,7 +979,7 @@ internal partial class Module1
 		return false;
 	}
 
-	internal static unsafe void bie(DString* a, char* dest, int maxLen)
+	internal static unsafe void StringToUnicode(DString* a, char* dest, int maxLen)
 	{
 		// The source length passed includes the terminator.
 		dtssUtf8Decode(dest, maxLen, (sbyte*)(*(int*)((byte*)(nint)a + 12L)), *(int*)((byte*)(nint)a + 4L) + 1, 0);
@@ -989,7 +989,7 @@ internal partial class Module1
 	/// The caller owns the returned buffer, sized as length + 1 UTF-16 units. The size saturates at
 	/// uint.MaxValue instead of wrapping.
 	/// </summary>
-	internal static unsafe char* bie(DString* a)
+	internal static unsafe char* StringToUnicode(DString* a)
 	{
 		uint num = (uint)(*(int*)((byte*)(nint)a + 4L) + 1);
 		uint num2;
@@ -1001,28 +1001,28 @@ internal partial class Module1
 		{
 			num2 = uint.MaxValue;
 		}
-		char* ptr = (char*)dbs(num2);
+		char* ptr = (char*)malloc(num2);
 		int num3 = *(int*)((byte*)(nint)a + 4L) + 1;
 		dtssUtf8Decode(ptr, num3, (sbyte*)(*(int*)((byte*)(nint)a + 12L)), num3, 0);
 		return ptr;
 	}
 
-	internal static unsafe DString* bii(DString* a, DString* other)
+	internal static unsafe DString* StringAssign(DString* a, DString* other)
 	{
 		// Copies only when the two buffers differ, so self-assignment is a no-op.
 		if (*(int*)((byte*)(nint)a + 12L) != *(int*)((byte*)(nint)other + 12L))
 		{
-			bij(a, other);
+			StringCopy(a, other);
 		}
 		return a;
 	}
 
-	internal static unsafe void bik(DString* a)
+	internal static unsafe void StringToUpper(DString* a)
 	{
 		_strupr_s((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (uint)(*(int*)((byte*)(nint)a + 8L) + 1));
 	}
 
-	internal static unsafe void bil(DString* a)
+	internal static unsafe void StringToLower(DString* a)
 	{
 		// An empty string is skipped; the buffer size passed is capacity + 1.
 		if (*(int*)((byte*)(nint)a + 4L) > 0)
@@ -1031,7 +1031,7 @@ internal partial class Module1
 		}
 	}
 
-	internal static unsafe int bin(DString* a, sbyte* s, int offset)
+	internal static unsafe int StringFindNoCase(DString* a, sbyte* s, int offset)
 	{
 		if (s == null)
 		{
@@ -1063,14 +1063,14 @@ internal partial class Module1
 		return -1;
 	}
 
-	internal static unsafe int bio(DString* a, sbyte c)
+	internal static unsafe int StringFind(DString* a, sbyte c)
 	{
 		// Searching for the terminator is refused with -1 rather than matching the string's end.
 		if (c == 0)
 		{
 			return -1;
 		}
-		sbyte* ptr = dke((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)c);
+		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)c);
 		if (ptr != null)
 		{
 			return (int)(ptr - *(int*)((byte*)(nint)a + 12L));
@@ -1078,7 +1078,7 @@ internal partial class Module1
 		return -1;
 	}
 
-	internal static unsafe int bio(DString* a, sbyte* s, int offset)
+	internal static unsafe int StringFind(DString* a, sbyte* s, int offset)
 	{
 		if (s == null)
 		{
@@ -1108,7 +1108,7 @@ internal partial class Module1
 		return -1;
 	}
 
-	internal static unsafe int bip(DString* a, sbyte* s)
+	internal static unsafe int StringFindLast(DString* a, sbyte* s)
 	{
 		sbyte* ptr = strrstr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), s);
 		if (ptr != null)
@@ -1118,26 +1118,26 @@ internal partial class Module1
 		return -1;
 	}
 
-	internal static unsafe void biu(DString* a, sbyte* s)
+	internal static unsafe void StringTruncateAtText(DString* a, sbyte* s)
 	{
-		sbyte* ptr = dkd((sbyte*)(*(int*)((byte*)(nint)a + 12L)), s);
+		sbyte* ptr = strstr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), s);
 		if (ptr != null)
 		{
-			bit(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
+			StringTruncate(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
 		}
 	}
 
-	internal static unsafe void biv(DString* a, sbyte ch)
+	internal static unsafe void StringTruncateAtChar(DString* a, sbyte ch)
 	{
-		sbyte* ptr = dke((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)ch);
+		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)ch);
 		if (ptr != null)
 		{
-			bit(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
+			StringTruncate(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
 		}
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-	internal static unsafe bool bjm(sbyte* s)
+	internal static unsafe bool StartsWithNoBreakSpace(sbyte* s)
 	{
 		// Tests whether the two bytes 0xC2 0xA0 open the string; this is the UTF-8 encoding of
 		// U+00A0, the no-break space.

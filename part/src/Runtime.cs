@@ -1,6 +1,6 @@
 using System.Runtime.InteropServices;
 
-// C run-time functions and the allocators. Module1 keeps pointers in 32-bit fields, so dbs/dbv and
+// C run-time functions and the allocators. Module1 keeps pointers in 32-bit fields, so malloc/free and
 // @new/delete hand out memory from one region mapped below 2 GiB.
 internal unsafe partial class Module1 {
     [DllImport("libc")] private static extern nint mmap(nint addr, nuint length, int prot, int flags, int fd, nint offset);
@@ -9,8 +9,8 @@ internal unsafe partial class Module1 {
     [DllImport("libc")] internal static extern void* memmove(void* dest, void* source, nuint count);
     [DllImport("libc")] internal static extern int strncmp(sbyte* a, sbyte* b, nuint count);
     [DllImport("libc")] internal static extern sbyte* strrchr(sbyte* s, int c);
-    [DllImport("libc", EntryPoint = "strchr")] internal static extern sbyte* dke(sbyte* s, int c);
-    [DllImport("libc", EntryPoint = "strstr")] internal static extern sbyte* dkd(sbyte* s, sbyte* sub);
+    [DllImport("libc")] internal static extern sbyte* strchr(sbyte* s, int c);
+    [DllImport("libc")] internal static extern sbyte* strstr(sbyte* s, sbyte* sub);
     [DllImport("libc", EntryPoint = "time")] internal static extern long _time64(long* t);
 
     private const long LowSize = 0x10000000;
@@ -36,7 +36,7 @@ internal unsafe partial class Module1 {
     /// malloc: blocks come in power-of-two classes with a 16-byte header holding the class; freed
     /// blocks go back to their class list. Returns null when the region cannot hold the request.
     /// </summary>
-    internal static void* dbs(uint size) {
+    internal static void* malloc(uint size) {
         int cls = 5;
         while (cls < 31 && (1L << cls) < (long)size + 16) {
             cls++;
@@ -60,7 +60,7 @@ internal unsafe partial class Module1 {
         }
     }
 
-    internal static void dbv(void* p) {
+    internal static void free(void* p) {
         if (p == null) {
             return;
         }
@@ -72,11 +72,11 @@ internal unsafe partial class Module1 {
     }
 
     internal static void* @new(uint size) {
-        return dbs(size);
+        return malloc(size);
     }
 
     internal static void delete(void* p) {
-        dbv(p);
+        free(p);
     }
 
     internal static int isspace(int c) {

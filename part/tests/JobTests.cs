@@ -26,41 +26,41 @@ public unsafe class JobTests {
         Assert.True(U32_to_A(255, buf, 70, 16) && T(buf) == "ff");
         Assert.True(I64_to_A(-5000000000, buf, 70, 10) && T(buf) == "-5000000000");
         Assert.True(U64_to_A(ulong.MaxValue, buf, 70, 16) && T(buf) == "ffffffffffffffff");
-        Assert.Equal("1f", T(bec(beb((HexNum*)A(64), 31))));
+        Assert.Equal("1f", T(HexNumGetText(HexNumInit((HexNum*)A(64), 31))));
         DString* d = D("Alpha beta Gamma beta");
-        Assert.Equal(6, bin(d, S("BETA"), 0));
-        Assert.Equal(17, bio(d, S("beta"), 7));
-        Assert.Equal(11, bio(d, (sbyte)'G'));
-        Assert.Equal(17, bip(d, S("beta")));
-        Assert.True(bdw(d, S("Gamma")));
-        Assert.True(bhx(D("  alpha beta"), S("ALPHA"), true));
+        Assert.Equal(6, StringFindNoCase(d, S("BETA"), 0));
+        Assert.Equal(17, StringFind(d, S("beta"), 7));
+        Assert.Equal(11, StringFind(d, (sbyte)'G'));
+        Assert.Equal(17, StringFindLast(d, S("beta")));
+        Assert.True(StringContains(d, S("Gamma")));
+        Assert.True(StringStartsWithNoCase(D("  alpha beta"), S("ALPHA"), true));
         fixed (char* s = "report.PDF", e = ".PDF") {
-            Assert.True(bhy(s, e));
+            Assert.True(wcsEndsWith(s, e));
         }
-        bik(d);
+        StringToUpper(d);
         Assert.Equal("ALPHA BETA GAMMA BETA", T(d));
-        bil(d);
-        biu(d, S(" gamma"));
+        StringToLower(d);
+        StringTruncateAtText(d, S(" gamma"));
         Assert.Equal("alpha beta", T(d));
-        biv(d, (sbyte)' ');
+        StringTruncateAtChar(d, (sbyte)' ');
         Assert.Equal("alpha", T(d));
-        bhu(d, 40);
+        StringAllocate(d, 40);
         Assert.Equal(40, *(int*)((byte*)d + 8));
         Assert.Equal("", T(d));
-        Assert.True(bjm(S("\u00a0x")));
+        Assert.True(StartsWithNoBreakSpace(S("\u00a0x")));
     }
 
     [Fact]
     public void FileDates() {
         dtsFileDate* a = Date(2024, 5, 17, 23, 59, 59);
         dtsFileDate* b = Date(2024, 5, 17, 23, 59, 58);
-        Assert.True(bel(a));
+        Assert.True(IsFileDateValid(a));
         Assert.True(IsFileDateGreater(a, b));
         Assert.False(IsFileDateGreater(b, a));
         Assert.False(IsFileDateGreater(a, a));
-        bei(a);
-        bdl((DFileDate*)b);
-        Assert.False(bek(a));
+        InitFileDate(a);
+        FileDateInit((DFileDate*)b);
+        Assert.False(IsFileDateDayValid(a));
         Assert.Equal(new byte[7], new ReadOnlySpan<byte>(b, 7).ToArray());
     }
 
@@ -199,24 +199,24 @@ public unsafe class JobTests {
 
     [Fact]
     public void MemoryStreamsAndDataSources() {
-        DMemoryInputStream* m = bff((DMemoryInputStream*)@new(1888));
+        DMemoryInputStream* m = MemoryStreamInit((DMemoryInputStream*)@new(1888));
         byte* p = (byte*)m;
-        bfm(m, S("0123456789"), 10);
+        MemoryStreamSetData(m, S("0123456789"), 10);
         sbyte* buf = (sbyte*)A(16);
-        Assert.Equal(4, bfo(m, buf, 4));
+        Assert.Equal(4, MemoryStreamRead(m, buf, 4));
         Assert.Equal("0123", T(buf));
-        bfp(m, 8);
-        Assert.Equal(2, bfo(m, buf, 5));
-        bfl(m, 2, 3);
-        bii((DString*)(p + 1816), S("doc.txt"));
+        MemoryStreamSeek(m, 8);
+        Assert.Equal(2, MemoryStreamRead(m, buf, 5));
+        MemoryStreamRemove(m, 2, 3);
+        StringAssign((DString*)(p + 1816), S("doc.txt"));
         strCopy((sbyte*)p + 52, S("mem.txt"), 512);
-        DMemoryInputStream* clone = bfn(m);
+        DMemoryInputStream* clone = MemoryStreamClone(m);
         Assert.Equal("0156789", new string((sbyte*)*(int*)((byte*)clone + 1872), 0, 7));
         Assert.NotEqual(*(int*)(p + 1872), *(int*)((byte*)clone + 1872));
         Assert.Equal("doc.txt", T((DString*)((byte*)clone + 1816)));
-        Assert.True(bfb(m) == m);
+        Assert.True(InputStreamFromData(m) == m);
         byte* s = A(98);
-        bfd((DInputStreamBase*)m, (dtsInputStream*)s);
+        InputStreamFillRecord((DInputStreamBase*)m, (dtsInputStream*)s);
         Assert.Equal((int)m, *(int*)(s + 26));
         Assert.Equal((int)(p + 52), *(int*)s);
         Assert.Equal("doc.txt", T((sbyte*)*(int*)(s + 4)));
@@ -224,20 +224,20 @@ public unsafe class JobTests {
         byte* ds = A(300);
         *(int*)(ds + 4) = 33686018;
         *(int*)(ds + 224) = 50529027;
-        Assert.True(bgh(ds) != null && bgn(ds) != null);
+        Assert.True(DataSourceFromData(ds) != null && DataSource2FromData(ds) != null);
         rk = 5;
         byte* dest = A(44);
-        bgm((DDataSourceBase2*)ds, (dtsDataSource*)dest);
+        DataSource2FillRecord((DDataSourceBase2*)ds, (dtsDataSource*)dest);
         Assert.Equal((int)ds, *(int*)(dest + 4));
         Assert.Equal(5, *(int*)(dest + 32));
         byte* info = A(140);
         byte* other = A(76);
         Put(other, 4, "a.doc");
         Put(other, 20, "A document");
-        bgo((DDataSourceFileInfo*)info, (dtsDataSourceFileInfo*)other);
+        DataSourceFileInfoCopyFrom((DDataSourceFileInfo*)info, (dtsDataSourceFileInfo*)other);
         Assert.Equal("a.doc", T((DString*)(info + 76)));
         Assert.Equal("A document", T((DString*)(info + 108)));
-        bgp((DDataSourceFileInfo*)info, (dtsInputStream*)s);
+        DataSourceFileInfoCopyFromStream((DDataSourceFileInfo*)info, (dtsInputStream*)s);
         Assert.Equal("mem.txt", T((DString*)(info + 76)));
         Assert.Equal(10L, *(long*)(info + 8));
     }
@@ -287,25 +287,25 @@ public unsafe class JobTests {
         int handle = Open(new Engine.Results());
         byte* holder = A(8);
         byte* results = Results(handle);
-        SearchResultsPtrInit((gc*)holder, (DSearchResults*)results);
-        SearchResultsPtrReset((gc*)holder, null);
+        SearchResultsPtrInit((SearchResultsPtr*)holder, (DSearchResults*)results);
+        SearchResultsPtrReset((SearchResultsPtr*)holder, null);
         Assert.Equal(0, CloseHandle((uint)handle));
         byte* filter = A(4);
         *(int*)filter = Open(new object());
         int filterHandle = *(int*)filter;
-        SearchFilterPtrInit((gd*)holder, (dtsSearchFilter*)filter);
-        SearchFilterPtrDestroy((gd*)holder);
+        SearchFilterPtrInit((SearchFilterPtr*)holder, (dtsSearchFilter*)filter);
+        SearchFilterPtrDestroy((SearchFilterPtr*)holder);
         Assert.Equal(0, dtsSF_Free((uint)filterHandle));
-        DataSourcePtrInit((ge*)holder, (DDataSourceBase*)A(300));
-        DataSourcePtrDestroy((ge*)holder);
+        DataSourcePtrInit((DataSourcePtr*)holder, (DDataSourceBase*)A(300));
+        DataSourcePtrDestroy((DataSourcePtr*)holder);
         Assert.Equal(0, *(int*)holder);
         byte* file = A(2016);
-        bgt((af*)holder, (DFileInputStream*)file);
+        FileStreamPtrInit((FileStreamPtr*)holder, (DFileInputStream*)file);
         Assert.Equal(1, holder[4]);
-        Assert.True(bgv((af*)holder) == file && *(int*)holder == 0 && holder[4] == 0);
-        DMemoryInputStream* m = bff((DMemoryInputStream*)@new(1888));
-        bgw((ae*)holder, m);
-        Assert.True(bgy((ae*)holder) == m && *(int*)holder == 0 && holder[4] == 0);
+        Assert.True(FileStreamPtrRelease((FileStreamPtr*)holder) == file && *(int*)holder == 0 && holder[4] == 0);
+        DMemoryInputStream* m = MemoryStreamInit((DMemoryInputStream*)@new(1888));
+        MemoryStreamPtrInit((MemoryStreamPtr*)holder, m);
+        Assert.True(MemoryStreamPtrRelease((MemoryStreamPtr*)holder) == m && *(int*)holder == 0 && holder[4] == 0);
     }
 
     [Fact]
@@ -317,16 +317,16 @@ public unsafe class JobTests {
         Assert.Equal(0, *(int*)(e + 36) | *(int*)(e + 44));
         DFileException* a = (DFileException*)A(1560);
         DFileException* b = (DFileException*)A(1560);
-        bds(a, S("read failed"));
+        FileExceptionSetMessage(a, S("read failed"));
         bdt(a, 42);
-        bdv(a, S("f.txt"));
+        FileExceptionSetFileName(a, S("f.txt"));
         *(long*)a = 7;
-        bdr(b, a);
+        FileExceptionAssign(b, a);
         Assert.Equal("read failed", T((sbyte*)b + 24));
         Assert.Equal("f.txt", T((sbyte*)b + 1048));
         Assert.Equal(42L, *(long*)((byte*)b + 16));
         Assert.Equal(7L, *(long*)b);
-        bdu(b);
+        FileExceptionClear(b);
         Assert.Equal("", T((sbyte*)b + 24));
         Assert.Equal(0L, *(long*)((byte*)b + 16));
     }
@@ -370,21 +370,21 @@ public unsafe class JobTests {
     public void PathRequests() {
         byte* q = A(128);
         DConvertPathRequest* request = (DConvertPathRequest*)q;
-        bii((DString*)(q + 40), S("C:\\Sites\\web"));
-        bii((DString*)(q + 60), S("/web"));
-        bii((DString*)(q + 80), S("\\\\srv\\web"));
-        bii((DString*)q, S("C:\\Sites\\web\\docs\\a.htm"));
+        StringAssign((DString*)(q + 40), S("C:\\Sites\\web"));
+        StringAssign((DString*)(q + 60), S("/web"));
+        StringAssign((DString*)(q + 80), S("\\\\srv\\web"));
+        StringAssign((DString*)q, S("C:\\Sites\\web\\docs\\a.htm"));
         ConvertPathToVirtual(request, 3, false);
         Assert.Equal(1, *(int*)(q + 104));
         Assert.Equal(3, *(int*)(q + 120));
         Assert.Equal("/web/docs/a.htm", T((DString*)(q + 20)));
         ConvertPathToUnc(request);
         Assert.Equal("\\\\srv\\web\\docs\\a.htm", T((DString*)(q + 20)));
-        bii((DString*)q, S("/web/docs/a.htm"));
+        StringAssign((DString*)q, S("/web/docs/a.htm"));
         ConvertPathToLocal(request, 3, true);
         Assert.Equal(66, *(int*)(q + 104));
         Assert.Equal("C:\\Sites\\web\\docs\\a.htm", T((DString*)(q + 20)));
-        bii((DString*)q, S("\\\\srv\\web\\b.htm"));
+        StringAssign((DString*)q, S("\\\\srv\\web\\b.htm"));
         ConvertPathResolveMapped(request);
         Assert.Equal("C:\\Sites\\web\\b.htm", T((DString*)(q + 20)));
     }

@@ -4,7 +4,7 @@ using System.Text;
 // Records and texts whose addresses get stored in 32-bit fields come from Module1's low-memory allocator.
 internal static unsafe class Mem {
     internal static byte* A(int size) {
-        byte* p = (byte*)Module1.dbs((uint)size);
+        byte* p = (byte*)Module1.malloc((uint)size);
         new Span<byte>(p, size).Clear();
         return p;
     }
@@ -26,7 +26,7 @@ internal static unsafe class Mem {
 
     internal static DString* D(string s) {
         DString* d = (DString*)A(20);
-        Module1.bii(d, S(s));
+        Module1.StringAssign(d, S(s));
         return d;
     }
 

@@ -14,14 +14,14 @@ public unsafe class RuleTests {
         sbyte* t = S("ABab");
         Assert.Equal(2, (int)(strrstr(t, S("ab")) - t));
         DString* d = D("abc");
-        Assert.Equal(-1, bin(d, null, 0));
-        Assert.Equal(-1, bio(d, S(""), 0));
-        Assert.Equal(-1, bin(d, S("abcd"), 0));
-        Assert.Equal(-1, bio(d, (sbyte)0));
-        Assert.Equal(0, bin(d, S("ABC"), 0));
-        Assert.Equal(-1, bio(d, S("ABC"), 0));
-        biu(d, S("x"));
-        biv(d, (sbyte)'x');
+        Assert.Equal(-1, StringFindNoCase(d, null, 0));
+        Assert.Equal(-1, StringFind(d, S(""), 0));
+        Assert.Equal(-1, StringFindNoCase(d, S("abcd"), 0));
+        Assert.Equal(-1, StringFind(d, (sbyte)0));
+        Assert.Equal(0, StringFindNoCase(d, S("ABC"), 0));
+        Assert.Equal(-1, StringFind(d, S("ABC"), 0));
+        StringTruncateAtText(d, S("x"));
+        StringTruncateAtChar(d, (sbyte)'x');
         Assert.Equal("abc", T(d));
         sbyte* buf = (sbyte*)A(4);
         Assert.False(I32_to_A(-420, buf, 4, 10));
@@ -34,12 +34,12 @@ public unsafe class RuleTests {
         Assert.Equal(0, IsBlank(S("\u00a0")));
         Assert.Equal(0, IsBlank(S(" x")));
         Assert.Equal(1, wcsIsBlank(null));
-        Assert.False(bhw(S("a\u0001"), -1));
-        Assert.False(bhw(S("é"), -1));
-        Assert.True(bhw(S("tab\tok"), -1));
-        Assert.False(bhx(D(" alpha"), S("alpha"), false));
+        Assert.False(IsAsciiText(S("a\u0001"), -1));
+        Assert.False(IsAsciiText(S("é"), -1));
+        Assert.True(IsAsciiText(S("tab\tok"), -1));
+        Assert.False(StringStartsWithNoCase(D(" alpha"), S("alpha"), false));
         fixed (char* s = "ab", e = "xab") {
-            Assert.False(bhy(s, e));
+            Assert.False(wcsEndsWith(s, e));
         }
         Assert.True(CompareStrings(null, S("")) < 0 && CompareStrings(null, null) == 0 && CompareStrings(S("b"), S("a")) > 0);
     }
@@ -47,30 +47,30 @@ public unsafe class RuleTests {
     [Fact]
     public void StringCopiesAndDecoding() {
         DString* d = D("héllo");
-        Assert.Equal("héllo", new string(bie(d)));
+        Assert.Equal("héllo", new string(StringToUnicode(d)));
         char* small = stackalloc char[3];
-        bie(d, small, 3);
+        StringToUnicode(d, small, 3);
         Assert.Equal("hé", new string(small));
         int buffer = *(int*)((byte*)d + 12);
-        bii(d, d);
+        StringAssign(d, d);
         Assert.Equal(buffer, *(int*)((byte*)d + 12));
-        DString* copy = axc((DString*)A(20), d);
+        DString* copy = StringInitCopy((DString*)A(20), d);
         Assert.Equal("héllo", T(copy));
         Assert.NotEqual(buffer, *(int*)((byte*)copy + 12));
         tm* time = (tm*)A(36);
         long when = 951782400;
-        Assert.Equal(0, bem(time, &when));
+        Assert.Equal(0, gmtime_s(time, &when));
         Assert.Equal(new[] { 0, 0, 0, 29, 1, 100, 2, 59, 0 }, new ReadOnlySpan<int>(time, 9).ToArray());
         when = -1;
-        Assert.NotEqual(0, bem(time, &when));
+        Assert.NotEqual(0, gmtime_s(time, &when));
     }
 
     [Fact]
     public void FileDateRules() {
-        Assert.False(bej(Date(2000, 1, 1, 24, 0, 0)) || bej(Date(2000, 1, 1, 0, 60, 0)) || bej(Date(2000, 1, 1, 0, 0, 60)));
-        Assert.False(bek(Date(1000, 1, 1, 0, 0, 0)) || bek(Date(4000, 1, 1, 0, 0, 0)));
-        Assert.False(bek(Date(2000, 0, 1, 0, 0, 0)) || bek(Date(2000, 1, 32, 0, 0, 0)));
-        Assert.True(bel(Date(1001, 12, 31, 0, 0, 0)) && !bel(Date(1001, 13, 31, 0, 0, 0)));
+        Assert.False(IsFileDateTimeValid(Date(2000, 1, 1, 24, 0, 0)) || IsFileDateTimeValid(Date(2000, 1, 1, 0, 60, 0)) || IsFileDateTimeValid(Date(2000, 1, 1, 0, 0, 60)));
+        Assert.False(IsFileDateDayValid(Date(1000, 1, 1, 0, 0, 0)) || IsFileDateDayValid(Date(4000, 1, 1, 0, 0, 0)));
+        Assert.False(IsFileDateDayValid(Date(2000, 0, 1, 0, 0, 0)) || IsFileDateDayValid(Date(2000, 1, 32, 0, 0, 0)));
+        Assert.True(IsFileDateValid(Date(1001, 12, 31, 0, 0, 0)) && !IsFileDateValid(Date(1001, 13, 31, 0, 0, 0)));
         Assert.True(IsFileDateGreater(Date(2001, 1, 1, 0, 0, 0), Date(2000, 12, 31, 23, 59, 59)));
         Assert.False(IsFileDateGreater(Date(2000, 200, 1, 0, 0, 0), Date(2000, 1, 1, 0, 0, 0)));
     }
@@ -170,33 +170,33 @@ public unsafe class RuleTests {
 
     [Fact]
     public void StreamBoundsAndTags() {
-        DMemoryInputStream* m = bff((DMemoryInputStream*)@new(1888));
+        DMemoryInputStream* m = MemoryStreamInit((DMemoryInputStream*)@new(1888));
         byte* p = (byte*)m;
-        bfm(m, S("abcdef"), 6);
+        MemoryStreamSetData(m, S("abcdef"), 6);
         sbyte* buf = (sbyte*)A(16);
-        bfp(m, 4);
-        Assert.Equal(2, bfo(m, buf, 10));
+        MemoryStreamSeek(m, 4);
+        Assert.Equal(2, MemoryStreamRead(m, buf, 10));
         Assert.Equal("ef", T(buf));
-        bfp(m, 9);
-        Assert.Equal(-3, bfo(m, buf, 1));
-        bfl(m, 10, 2);
-        bfp(m, 0);
-        Assert.Equal(6, bfo(m, buf, 10));
-        bfl(m, 4, 10);
-        bfp(m, 0);
-        Assert.Equal(4, bfo(m, buf, 10));
+        MemoryStreamSeek(m, 9);
+        Assert.Equal(-3, MemoryStreamRead(m, buf, 1));
+        MemoryStreamRemove(m, 10, 2);
+        MemoryStreamSeek(m, 0);
+        Assert.Equal(6, MemoryStreamRead(m, buf, 10));
+        MemoryStreamRemove(m, 4, 10);
+        MemoryStreamSeek(m, 0);
+        Assert.Equal(4, MemoryStreamRead(m, buf, 10));
         *(long*)(p + 52 + 1606) = 0;
         *(int*)(p + 52 + 1024) = 77;
         byte* s = A(98);
-        bfd((DInputStreamBase*)m, (dtsInputStream*)s);
+        InputStreamFillRecord((DInputStreamBase*)m, (dtsInputStream*)s);
         Assert.Equal(0, *(int*)(s + 4));
         Assert.Equal(77, *(int*)(s + 8));
         *(long*)(s + 86) = -1;
-        Assert.Equal(77L, bhf((dtsInputStream*)s));
-        Assert.True(bfb(null) == null && bfb(A(64)) == null);
+        Assert.Equal(77L, GetInputStreamSize((dtsInputStream*)s));
+        Assert.True(InputStreamFromData(null) == null && InputStreamFromData(A(64)) == null);
         byte* ds = A(300);
         *(int*)(ds + 4) = 33686018;
-        Assert.True(bgh(ds) == ds && bgn(ds) == null && bgh(null) == null);
+        Assert.True(DataSourceFromData(ds) == ds && DataSource2FromData(ds) == null && DataSourceFromData(null) == null);
     }
 
     [Fact]
@@ -204,22 +204,22 @@ public unsafe class RuleTests {
         int handle = Open(new Results());
         byte* results = Results(handle);
         byte* holder = A(8);
-        SearchResultsPtrInit((gc*)holder, (DSearchResults*)results);
-        SearchResultsPtrAssign((gc*)holder, (DSearchResults*)results);
-        SearchResultsPtrRelease((gc*)holder);
-        SearchResultsPtrDestroy((gc*)holder);
+        SearchResultsPtrInit((SearchResultsPtr*)holder, (DSearchResults*)results);
+        SearchResultsPtrAssign((SearchResultsPtr*)holder, (DSearchResults*)results);
+        SearchResultsPtrRelease((SearchResultsPtr*)holder);
+        SearchResultsPtrDestroy((SearchResultsPtr*)holder);
         Assert.Equal(1, CloseHandle((uint)handle));
         byte* filter = A(4);
         *(int*)filter = Open(new object());
         *(int*)holder = (int)filter;
         holder[4] = 0;
-        SearchFilterPtrFree((gd*)holder);
+        SearchFilterPtrFree((SearchFilterPtr*)holder);
         Assert.Equal(0, *(int*)holder);
         Assert.Equal(1, dtsSF_Free((uint)*(int*)filter));
-        Assert.True(SearchFilterPtrReset((gd*)holder, (dtsSearchFilter*)filter) == filter && holder[4] == 1);
-        DataSourcePtrInit((ge*)holder, null);
+        Assert.True(SearchFilterPtrReset((SearchFilterPtr*)holder, (dtsSearchFilter*)filter) == filter && holder[4] == 1);
+        DataSourcePtrInit((DataSourcePtr*)holder, null);
         Assert.True(*(int*)holder == 0 && holder[4] == 0);
-        bgt((af*)holder, null);
+        FileStreamPtrInit((FileStreamPtr*)holder, null);
         Assert.Equal(0, holder[4]);
         byte* thread = A(16);
         JobThreadInit((DJobThread*)thread, null);
@@ -252,9 +252,9 @@ public unsafe class RuleTests {
         JobGetErrorText((DJobBase*)child, text);
         Assert.Equal("disk full\nsecond", T(text));
         DFileException* ex = (DFileException*)A(1560);
-        bds(ex, S(new string('x', 2000)));
+        FileExceptionSetMessage(ex, S(new string('x', 2000)));
         Assert.Equal(1023, T((sbyte*)ex + 24).Length);
-        bds(ex, null);
+        FileExceptionSetMessage(ex, null);
         Assert.Equal("", T((sbyte*)ex + 24));
         byte* output = A(600);
         *(int*)(output + 4) = 1126240820;
@@ -306,7 +306,7 @@ public unsafe class RuleTests {
         Assert.Equal("", T(dest));
         byte* selections = A(16);
         int one = 1;
-        chb((k*)selections, &one);
+        ArrayAppend((IntArrayBase*)selections, &one);
         SearchResultsGetSelections(results, (DIntArray*)selections);
         Assert.Equal(0, *(int*)selections);
         byte* noHandle = Results(0);
@@ -323,14 +323,14 @@ public unsafe class RuleTests {
     [Fact]
     public void PathWithoutMatchingRoot() {
         byte* q = A(128);
-        bii((DString*)q, S("D:\\other\\a.htm"));
-        bii((DString*)(q + 40), S("C:\\Sites\\web"));
+        StringAssign((DString*)q, S("D:\\other\\a.htm"));
+        StringAssign((DString*)(q + 40), S("C:\\Sites\\web"));
         ConvertPathToVirtual((DConvertPathRequest*)q, 1, false);
         Assert.Equal(0, *(int*)(q + 100));
         Assert.Equal("D:\\other\\a.htm", T((DString*)(q + 20)));
         ConvertPathToUnc((DConvertPathRequest*)q);
         Assert.Equal(0, *(int*)(q + 100));
-        bii((DString*)q, S("C:\\Sites\\web2\\a.htm"));
+        StringAssign((DString*)q, S("C:\\Sites\\web2\\a.htm"));
         ConvertPathToVirtual((DConvertPathRequest*)q, 1, false);
         Assert.Equal(0, *(int*)(q + 100));
         Assert.Equal("C:\\Sites\\web2\\a.htm", T((DString*)(q + 20)));

@@ -1,6 +1,6 @@
 // Stand-in for the search engine's entry points that Module1 calls (dtss*, dtsSR_*, dtsSF_*) and for the
 // Windows calls CloseHandle and _endthreadex. Handles name objects in one table (results, filters, threads);
-// an index is a folder of documents. Text handed to Module1 lives in its low memory (Module1.dbs).
+// an index is a folder of documents. Text handed to Module1 lives in its low memory (Module1.malloc).
 global using static Engine;
 using System;
 using System.Collections.Generic;
@@ -49,7 +49,7 @@ internal static unsafe class Engine {
 
     private static sbyte* Text(Results owner, string s) {
         byte[] bytes = Encoding.UTF8.GetBytes(s + "\0");
-        sbyte* p = (sbyte*)Module1.dbs((uint)bytes.Length);
+        sbyte* p = (sbyte*)Module1.malloc((uint)bytes.Length);
         bytes.CopyTo(new Span<byte>(p, bytes.Length));
         owner?.Owned.Add((nint)p);
         return p;
@@ -86,7 +86,7 @@ internal static unsafe class Engine {
 
     internal static void dtsSR_Free(int handle) {
         if (Take(handle) is Results results) {
-            results.Owned.ForEach(p => Module1.dbv((void*)p));
+            results.Owned.ForEach(p => Module1.free((void*)p));
         }
     }
 
@@ -142,7 +142,7 @@ internal static unsafe class Engine {
         if (r == null || r.Selections.Count == 0) {
             return null;
         }
-        int* list = (int*)Module1.dbs((uint)(r.Selections.Count + 1) * 4);
+        int* list = (int*)Module1.malloc((uint)(r.Selections.Count + 1) * 4);
         r.Selections.CopyTo(new Span<int>(list, r.Selections.Count));
         list[r.Selections.Count] = -1;
         return list;
@@ -175,7 +175,7 @@ internal static unsafe class Engine {
         *(int*)(info + 4) = (int)owner;
         *(int*)(info + 8) = (int)Text(null, e.Message);
         Module1.HandleJobError((dtsErrorInfo*)info);
-        Module1.dbv((void*)*(int*)(info + 8));
+        Module1.free((void*)*(int*)(info + 8));
     }
 
     /// <summary>
