@@ -11,7 +11,7 @@ internal partial class Module1 {
         if (year != otherYear) {
             // The year is compared unsigned; the later bytes are compared as signed bytes, so a
             // byte value of 128 or more ranks below 0.
-            return (uint)year > (uint)otherYear;
+            return year > otherYear;
         }
         value = (*((sbyte*)a + 2));
         otherValue = (*((sbyte*)other + 2));
@@ -307,7 +307,7 @@ internal partial class Module1 {
         *(int*)(dest + 4) = *(int*)(src + 4);
         // The 256-byte field at offset 8 is inline in both layouts, so its bytes are copied
         // directly.
-        memmove((void*)(dest + 8), (void*)(src + 8), 256u);
+        memmove(dest + 8, src + 8, 256u);
         *(int*)(dest + 264) = *(int*)(src + 264);
         *(int*)(dest + 272) = *(int*)(src + 780);
         *(int*)(dest + 284) = *(int*)(src + 1808);
@@ -330,7 +330,7 @@ internal partial class Module1 {
         *(int*)(dest + 368) = *(int*)(src + 6468);
         // The 256-byte block keeps its full length, so dest offsets 372 to 627 take src offsets
         // 6472 to 6727.
-        memmove((void*)(dest + 372), (void*)(src + 6472), 256u);
+        memmove(dest + 372, src + 6472, 256u);
         *(int*)(dest + 628) = *(int*)(src + 6728);
         *(int*)(dest + 632) = *(int*)(src + 6732);
         *(int*)(dest + 640) = *(int*)(src + 6740);
@@ -618,7 +618,7 @@ internal partial class Module1 {
                 // Frees the raw block if the setup loop exits early, so the block is not lost.
                 if (!constructed)
                 {
-                    free((void*)allocated);
+                    free(allocated);
                 }
             }
             *(int*)a = (int)table;
@@ -752,7 +752,7 @@ internal partial class Module1 {
         do {
             end++;
         } while ((*end) != 0);
-        uint lastIndex = (uint)(int)(end - fn - 1);
+        uint lastIndex = (uint)(end - fn - 1);
         // A one-character name is returned as it is, even if that character is a separator.
         if (lastIndex == 0) {
             return fn;
@@ -780,7 +780,7 @@ internal partial class Module1 {
         }
         // A name containing both '>' and '|' is trimmed to the text after the last '|'.
         if (strchr(name, 62) != null && strchr(name, 124) != null) {
-            name = (sbyte*)strrchr(name, 124) + 1;
+            name = strrchr(name, 124) + 1;
         }
         bool hasTitle;
         if (IsBlank(title) == 0 && _stricmp(title, filename) != 0) {
@@ -845,11 +845,11 @@ internal partial class Module1 {
     }
     [System.Runtime.CompilerServices.SpecialName]
     internal static unsafe dtsFileMapEntry* AssignFileMapEntry(dtsFileMapEntry* a, dtsFileMapEntry* other) {
-        memmove((void*)a, (void*)other, 32u);
+        memmove(a, other, 32u);
         return a;
     }
     internal static unsafe dtsFileMapEntry* CopyFileMapEntry(dtsFileMapEntry* a, dtsFileMapEntry* other) {
-        memmove((void*)a, (void*)other, 32u);
+        memmove(a, other, 32u);
         return a;
     }
     internal static unsafe void CopyExtractionOptions(dtsExtractionOptions* a, dtsExtractionOptions* other) {
@@ -901,7 +901,7 @@ internal partial class Module1 {
         else {
             copyCount = sourceCount;
         }
-        memmove((void*)dest, (void*)source, (uint)copyCount);
+        memmove(dest, source, (uint)copyCount);
         *(int*)dest = destSize;
     }
     internal static unsafe void CopySearchJobStruct(dtsSearchJob* dest, dtsSearchJob* source, int defaultSize) {
@@ -930,7 +930,7 @@ internal partial class Module1 {
         else {
             copyCount = sourceCount;
         }
-        memmove((void*)dest, (void*)source, (uint)copyCount);
+        memmove(dest, source, (uint)copyCount);
         *(int*)dest = destSize;
     }
 }

@@ -1048,7 +1048,7 @@ internal partial class Module1 {
                     *(int*)filter = 0;
                     dtsSF_Free(filterHandle);
                 }
-                delete((void*)filter);
+                delete(filter);
             }
         }
         *(int*)holder = 0;

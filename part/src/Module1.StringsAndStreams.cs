@@ -15,21 +15,21 @@ internal partial class Module1
 
 	internal static unsafe void CopyFileTime(_FILETIME* dest, _FILETIME* source)
 	{
-		*(int*)((byte*)(nint)dest + 4L) = *(int*)((byte*)(nint)source + 4L);
+		*(int*)((byte*)dest + 4L) = *(int*)((byte*)source + 4L);
 		*(int*)dest = *(int*)source;
 	}
 
 	internal static unsafe void FileTimesCopyFrom(FileTimes* a, _BY_HANDLE_FILE_INFORMATION* bhfi)
 	{
-		*(int*)((byte*)(nint)a + 12L + 4L) = *(int*)((byte*)(nint)bhfi + 4L + 4L);
-		*(int*)((byte*)(nint)a + 12L) = *(int*)((byte*)(nint)bhfi + 4L);
-		*(int*)((byte*)(nint)a + 20L + 4L) = *(int*)((byte*)(nint)bhfi + 20L + 4L);
-		*(int*)((byte*)(nint)a + 20L) = *(int*)((byte*)(nint)bhfi + 20L);
-		*(int*)((byte*)(nint)a + 4L + 4L) = *(int*)((byte*)(nint)bhfi + 12L + 4L);
-		*(int*)((byte*)(nint)a + 4L) = *(int*)((byte*)(nint)bhfi + 12L);
-		*(sbyte*)((byte*)(nint)a + 2L) = 1;
-		*(sbyte*)((byte*)(nint)a + 1L) = 1;
-		*(sbyte*)((byte*)(nint)a + 3L) = 1;
+		*(int*)((byte*)a + 12L + 4L) = *(int*)((byte*)bhfi + 4L + 4L);
+		*(int*)((byte*)a + 12L) = *(int*)((byte*)bhfi + 4L);
+		*(int*)((byte*)a + 20L + 4L) = *(int*)((byte*)bhfi + 20L + 4L);
+		*(int*)((byte*)a + 20L) = *(int*)((byte*)bhfi + 20L);
+		*(int*)((byte*)a + 4L + 4L) = *(int*)((byte*)bhfi + 12L + 4L);
+		*(int*)((byte*)a + 4L) = *(int*)((byte*)bhfi + 12L);
+		*(sbyte*)((byte*)a + 2L) = 1;
+		*(sbyte*)((byte*)a + 1L) = 1;
+		*(sbyte*)((byte*)a + 3L) = 1;
 		*(sbyte*)a = 1;
 	}
 
@@ -48,35 +48,35 @@ internal partial class Module1
 	internal static unsafe bool bdc(DFile* a)
 	{
 		// Bit 3 of the flags word at offset 28.
-		return (byte)(*(int*)((byte*)(nint)a + 28L) >> 3 & 1) != 0;
+		return (byte)(*(int*)((byte*)a + 28L) >> 3 & 1) != 0;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool bdd(DFile* a)
 	{
 		// Bit 4 of the flags word at offset 28.
-		return (byte)(*(int*)((byte*)(nint)a + 28L) >> 4 & 1) != 0;
+		return (byte)(*(int*)((byte*)a + 28L) >> 4 & 1) != 0;
 	}
 
 	internal static unsafe int WStringGetLength(DWString* a)
 	{
-		return *(int*)((byte*)(nint)a + 4L);
+		return *(int*)((byte*)a + 4L);
 	}
 
 	internal static unsafe void* FileGetHandle(DFile* a)
 	{
-		return (void*)(*(int*)((byte*)(nint)a + 8L));
+		return (void*)(*(int*)((byte*)a + 8L));
 	}
 
 	internal static unsafe void FileExceptionCopy(DFileException* a, DFileException* other)
 	{
-		*(long*)((byte*)(nint)a + 16L) = *(long*)((byte*)(nint)other + 16L);
+		*(long*)((byte*)a + 16L) = *(long*)((byte*)other + 16L);
 		// Text fields are copied with size limits of 1024 and 512 bytes, matching the fixed
 		// buffers at offsets 24 and 1048.
-		strCopy((sbyte*)((byte*)(nint)a + 24L), (sbyte*)((byte*)(nint)other + 24L), 1024);
-		strCopy((sbyte*)((byte*)(nint)a + 1048L), (sbyte*)((byte*)(nint)other + 1048L), 512);
+		strCopy((sbyte*)((byte*)a + 24L), (sbyte*)((byte*)other + 24L), 1024);
+		strCopy((sbyte*)((byte*)a + 1048L), (sbyte*)((byte*)other + 1048L), 512);
 		*(long*)a = *(long*)other;
-		*(long*)((byte*)(nint)a + 8L) = *(long*)((byte*)(nint)other + 8L);
+		*(long*)((byte*)a + 8L) = *(long*)((byte*)other + 8L);
 	}
 
 	[System.Runtime.CompilerServices.SpecialName]
@@ -93,31 +93,31 @@ internal partial class Module1
 		// A null message stores an empty string.
 		if (s != null)
 		{
-			strCopy((sbyte*)((byte*)(nint)a + 24L), s, 1024);
+			strCopy((sbyte*)((byte*)a + 24L), s, 1024);
 		}
 		else
 		{
-			*(sbyte*)((byte*)(nint)a + 24L) = 0;
+			*(sbyte*)((byte*)a + 24L) = 0;
 		}
 	}
 
 	internal static unsafe void bdt(DFileException* a, long v)
 	{
-		*(long*)((byte*)(nint)a + 16L) = v;
+		*(long*)((byte*)a + 16L) = v;
 	}
 
 	internal static unsafe void FileExceptionClear(DFileException* a)
 	{
-		*(long*)((byte*)(nint)a + 16L) = 0L;
-		*(sbyte*)((byte*)(nint)a + 24L) = 0;
-		*(sbyte*)((byte*)(nint)a + 1048L) = 0;
+		*(long*)((byte*)a + 16L) = 0L;
+		*(sbyte*)((byte*)a + 24L) = 0;
+		*(sbyte*)((byte*)a + 1048L) = 0;
 		*(long*)a = 0L;
-		*(long*)((byte*)(nint)a + 8L) = 0L;
+		*(long*)((byte*)a + 8L) = 0L;
 	}
 
 	internal static unsafe void FileExceptionSetFileName(DFileException* a, sbyte* name)
 	{
-		strCopy((sbyte*)((byte*)(nint)a + 1048L), name, 512);
+		strCopy((sbyte*)((byte*)a + 1048L), name, 512);
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
@@ -128,7 +128,7 @@ internal partial class Module1
 
 	internal static unsafe sbyte* Utf8StringFromUiStringGetText(DUtf8StringFromUiString* a)
 	{
-		return (sbyte*)(*(int*)((byte*)(nint)a + 12L));
+		return (sbyte*)(*(int*)((byte*)a + 12L));
 	}
 
 	internal static unsafe HexNum* HexNumInit(HexNum* a, long v)
@@ -151,36 +151,36 @@ internal partial class Module1
 	internal static unsafe dtsFileDate* InitFileDate(dtsFileDate* a)
 	{
 		*(short*)a = 0;
-		*(sbyte*)((byte*)(nint)a + 2L) = 0;
-		*(sbyte*)((byte*)(nint)a + 3L) = 0;
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
-		*(sbyte*)((byte*)(nint)a + 5L) = 0;
-		*(sbyte*)((byte*)(nint)a + 6L) = 0;
+		*(sbyte*)((byte*)a + 2L) = 0;
+		*(sbyte*)((byte*)a + 3L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 5L) = 0;
+		*(sbyte*)((byte*)a + 6L) = 0;
 		return a;
 	}
 
 	internal static unsafe DFileDate* FileDateInit(DFileDate* a)
 	{
 		*(short*)a = 0;
-		*(sbyte*)((byte*)(nint)a + 2L) = 0;
-		*(sbyte*)((byte*)(nint)a + 3L) = 0;
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
-		*(sbyte*)((byte*)(nint)a + 5L) = 0;
-		*(sbyte*)((byte*)(nint)a + 6L) = 0;
+		*(sbyte*)((byte*)a + 2L) = 0;
+		*(sbyte*)((byte*)a + 3L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 5L) = 0;
+		*(sbyte*)((byte*)a + 6L) = 0;
 		return a;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool IsFileDateTimeValid(dtsFileDate* a)
 	{
-		sbyte b = *(sbyte*)((byte*)(nint)a + 4L);
+		sbyte b = *(sbyte*)((byte*)a + 4L);
 		// Accepts hours 0-23, minutes 0-59 and seconds 0-59; leap seconds (60) are rejected.
 		if (b >= 0 && b < 24)
 		{
-			sbyte b2 = *(sbyte*)((byte*)(nint)a + 5L);
+			sbyte b2 = *(sbyte*)((byte*)a + 5L);
 			if (b2 >= 0 && b2 < 60)
 			{
-				sbyte b3 = *(sbyte*)((byte*)(nint)a + 6L);
+				sbyte b3 = *(sbyte*)((byte*)a + 6L);
 				return b3 >= 0 && b3 < 60;
 			}
 		}
@@ -195,10 +195,10 @@ internal partial class Module1
 		// day is not checked against the month's length.
 		if (num > 1000u && num < 4000u)
 		{
-			sbyte b = *(sbyte*)((byte*)(nint)a + 2L);
+			sbyte b = *(sbyte*)((byte*)a + 2L);
 			if (b >= 1 && b <= 12)
 			{
-				sbyte b2 = *(sbyte*)((byte*)(nint)a + 3L);
+				sbyte b2 = *(sbyte*)((byte*)a + 3L);
 				return b2 >= 1 && b2 <= 31;
 			}
 		}
@@ -228,7 +228,7 @@ internal partial class Module1
 
 	internal static unsafe DString* StringInitCopy(DString* a, DString* ds)
 	{
-		StringAssignBytes(a, (sbyte*)(*(int*)((byte*)(nint)ds + 12L)), *(int*)((byte*)(nint)ds + 4L));
+		StringAssignBytes(a, (sbyte*)(*(int*)((byte*)ds + 12L)), *(int*)((byte*)ds + 4L));
 		return a;
 	}
 
@@ -246,34 +246,34 @@ internal partial class Module1
 
 	internal static unsafe void InputStreamSetError(DInputStreamBase* a, int code, sbyte* msg)
 	{
-		*(int*)((byte*)(nint)a + 1836L) = code;
-		StringAssign((DString*)((byte*)(nint)a + 1840L), msg);
+		*(int*)((byte*)a + 1836L) = code;
+		StringAssign((DString*)((byte*)a + 1840L), msg);
 	}
 
 	internal static unsafe void InputStreamFillRecord(DInputStreamBase* a, dtsInputStream* dest)
 	{
-		*(int*)((byte*)(nint)dest + 26L) = (int)(nint)a;
-		*(int*)((byte*)(nint)dest + 30L) = rn;
-		*(int*)((byte*)(nint)dest + 94L) = rg;
-		*(int*)((byte*)(nint)dest + 38L) = rh;
-		*(int*)((byte*)(nint)dest + 78L) = rf;
-		*(int*)((byte*)(nint)dest + 34L) = re;
+		*(int*)((byte*)dest + 26L) = (int)a;
+		*(int*)((byte*)dest + 30L) = rn;
+		*(int*)((byte*)dest + 94L) = rg;
+		*(int*)((byte*)dest + 38L) = rh;
+		*(int*)((byte*)dest + 78L) = rf;
+		*(int*)((byte*)dest + 34L) = re;
 		// The stream's file info block starts 52 bytes into the stream object.
-		DInputStreamBase* dInputStreamBase = (DInputStreamBase*)((byte*)(nint)a + 52L);
-		*(int*)dest = (int)(nint)dInputStreamBase;
-		*(int*)((byte*)(nint)dest + 42L) = (int)((nint)a + 564L);
+		DInputStreamBase* dInputStreamBase = (DInputStreamBase*)((byte*)a + 52L);
+		*(int*)dest = (int)dInputStreamBase;
+		*(int*)((byte*)dest + 42L) = (int)((nint)a + 564L);
 		// A blank name string is passed on as a null pointer, not an empty one.
-		if (IsBlank((sbyte*)(*(int*)((byte*)(nint)a + 1828L))) == 0)
+		if (IsBlank((sbyte*)(*(int*)((byte*)a + 1828L))) == 0)
 		{
-			*(int*)((byte*)(nint)dest + 4L) = *(int*)((byte*)(nint)a + 1828L);
+			*(int*)((byte*)dest + 4L) = *(int*)((byte*)a + 1828L);
 		}
 		else
 		{
-			*(int*)((byte*)(nint)dest + 4L) = 0;
+			*(int*)((byte*)dest + 4L) = 0;
 		}
 		// The 64-bit size at offset 1606 wins when nonzero; otherwise the 32-bit size at offset
 		// 1024 is used.
-		long num = *(long*)((byte*)(nint)dInputStreamBase + 1606L);
+		long num = *(long*)((byte*)dInputStreamBase + 1606L);
 		long num2;
 		if (num != 0L)
 		{
@@ -281,47 +281,47 @@ internal partial class Module1
 		}
 		else
 		{
-			num2 = *(int*)((byte*)(nint)dInputStreamBase + 1024L);
+			num2 = *(int*)((byte*)dInputStreamBase + 1024L);
 		}
 		SetInputStreamSize(dest, num2);
-		CopyFileDate((dtsFileDate*)((byte*)(nint)dest + 12L), (dtsFileDate*)((byte*)(nint)a + 1080L));
-		CopyFileDate((dtsFileDate*)((byte*)(nint)dest + 19L), (dtsFileDate*)((byte*)(nint)a + 1087L));
-		*(int*)((byte*)(nint)dest + 46L) = (int)StringSetGetPacked((DStringSet*)((byte*)(nint)a + 4L));
-		*(int*)((byte*)(nint)dest + 62L) = *(int*)((byte*)(nint)a + 1836L);
-		*(int*)((byte*)(nint)dest + 58L) = *(int*)((byte*)(nint)a + 1852L);
-		*(int*)((byte*)(nint)dest + 50L) = *(int*)((byte*)(nint)a + 1860L);
+		CopyFileDate((dtsFileDate*)((byte*)dest + 12L), (dtsFileDate*)((byte*)a + 1080L));
+		CopyFileDate((dtsFileDate*)((byte*)dest + 19L), (dtsFileDate*)((byte*)a + 1087L));
+		*(int*)((byte*)dest + 46L) = (int)StringSetGetPacked((DStringSet*)((byte*)a + 4L));
+		*(int*)((byte*)dest + 62L) = *(int*)((byte*)a + 1836L);
+		*(int*)((byte*)dest + 58L) = *(int*)((byte*)a + 1852L);
+		*(int*)((byte*)dest + 50L) = *(int*)((byte*)a + 1860L);
 	}
 
 	internal static unsafe void MemoryStreamRemove(DMemoryInputStream* a, int offset, int bytes)
 	{
-		int num = *(int*)((byte*)(nint)a + 1884L);
+		int num = *(int*)((byte*)a + 1884L);
 		// Removes a byte range from the buffer. A range starting at or past the used length
 		// changes nothing, and a range running past the end just cuts the length down to offset.
 		if (offset < num)
 		{
 			if (offset + bytes > num)
 			{
-				*(int*)((byte*)(nint)a + 1884L) = offset;
+				*(int*)((byte*)a + 1884L) = offset;
 			}
 			else
 			{
-				int num2 = *(int*)((byte*)(nint)a + 1872L) + offset;
+				int num2 = *(int*)((byte*)a + 1872L) + offset;
 				// Shifts the tail left over the removed bytes; memmove is needed because source
 				// and destination overlap.
 				memmove((void*)num2, (void*)(num2 + bytes), (uint)(num - offset - bytes));
-				*(int*)((byte*)(nint)a + 1884L) = *(int*)((byte*)(nint)a + 1884L) - bytes;
+				*(int*)((byte*)a + 1884L) = *(int*)((byte*)a + 1884L) - bytes;
 			}
 		}
 	}
 
 	internal static unsafe void MemoryStreamSetData(DMemoryInputStream* a, void* pData, int bytes)
 	{
-		DMemoryInputStream* ptr = (DMemoryInputStream*)((byte*)(nint)a + 1868L);
+		DMemoryInputStream* ptr = (DMemoryInputStream*)((byte*)a + 1868L);
 		// Releases the previous buffer, then wraps pData without taking ownership (flag 0).
 		ByteBufferFree((ByteBuffer*)ptr);
-		*(int*)((byte*)(nint)ptr + 4L) = (int)(nint)pData;
+		*(int*)((byte*)ptr + 4L) = (int)pData;
 		*(int*)ptr = bytes;
-		*(sbyte*)((byte*)(nint)ptr + 8L) = 0;
+		*(sbyte*)((byte*)ptr + 8L) = 0;
 		MemoryStreamSetSize(a, bytes);
 	}
 
@@ -349,23 +349,23 @@ internal partial class Module1
 			// Frees the raw block only if MemoryStreamInit threw before construction was flagged complete.
 			if (!constructed)
 			{
-				delete((void*)ptr);
+				delete(ptr);
 			}
 		}
-		CopyFileInfo((dtsFileInfo*)((byte*)(nint)ptr2 + 52L), (dtsFileInfo*)((byte*)(nint)a + 52L));
-		*(int*)((byte*)(nint)ptr2 + 1836L) = *(int*)((byte*)(nint)a + 1836L);
-		StringAssign((DString*)((byte*)(nint)ptr2 + 1840L), (DString*)((byte*)(nint)a + 1840L));
-		StringAssign((DString*)((byte*)(nint)ptr2 + 1816L), (DString*)((byte*)(nint)a + 1816L));
+		CopyFileInfo((dtsFileInfo*)((byte*)ptr2 + 52L), (dtsFileInfo*)((byte*)a + 52L));
+		*(int*)((byte*)ptr2 + 1836L) = *(int*)((byte*)a + 1836L);
+		StringAssign((DString*)((byte*)ptr2 + 1840L), (DString*)((byte*)a + 1840L));
+		StringAssign((DString*)((byte*)ptr2 + 1816L), (DString*)((byte*)a + 1816L));
 		// The buffer is sized to the source's used length before the bytes are copied in.
-		ByteBufferAllocate((ByteBuffer*)((byte*)(nint)ptr2 + 1868L), *(int*)((byte*)(nint)a + 1884L));
-		MemoryStreamAppend(ptr2, (sbyte*)(*(int*)((byte*)(nint)a + 1872L)), *(int*)((byte*)(nint)a + 1884L));
+		ByteBufferAllocate((ByteBuffer*)((byte*)ptr2 + 1868L), *(int*)((byte*)a + 1884L));
+		MemoryStreamAppend(ptr2, (sbyte*)(*(int*)((byte*)a + 1872L)), *(int*)((byte*)a + 1884L));
 		return ptr2;
 	}
 
 	internal static unsafe int MemoryStreamRead(DMemoryInputStream* a, void* dest, int bytes)
 	{
-		int num = *(int*)((byte*)(nint)a + 1880L);
-		int num2 = *(int*)((byte*)(nint)a + 1884L);
+		int num = *(int*)((byte*)a + 1880L);
+		int num2 = *(int*)((byte*)a + 1884L);
 		// Clamps the read to the bytes left between the position and the used length. A request
 		// that reaches or passes the end gets exactly what remains, and a position past the end
 		// gives a negative count, so no copy is made.
@@ -375,20 +375,20 @@ internal partial class Module1
 		}
 		if (bytes > 0)
 		{
-			memmove(dest, (void*)(*(int*)((byte*)(nint)a + 1872L) + num), (uint)bytes);
+			memmove(dest, (void*)(*(int*)((byte*)a + 1872L) + num), (uint)bytes);
 		}
-		*(int*)((byte*)(nint)a + 1880L) = *(int*)((byte*)(nint)a + 1880L) + bytes;
+		*(int*)((byte*)a + 1880L) = *(int*)((byte*)a + 1880L) + bytes;
 		return bytes;
 	}
 
 	internal static unsafe void MemoryStreamSeek(DMemoryInputStream* a, long where)
 	{
-		*(int*)((byte*)(nint)a + 1880L) = (int)where;
+		*(int*)((byte*)a + 1880L) = (int)where;
 	}
 
 	internal static unsafe void FileStreamSeek(DFileInputStream* a, long where)
 	{
-		*(long*)((byte*)(nint)a + 2008L) = where;
+		*(long*)((byte*)a + 2008L) = where;
 	}
 
 	internal static unsafe DDataSourceBase* DataSourceFromData(void* pData)
@@ -405,9 +405,9 @@ internal partial class Module1
 	internal static unsafe void DataSource2FillRecord(DDataSourceBase2* a, dtsDataSource* dest)
 	{
 		DataSourceFillRecord((DDataSourceBase*)a, dest);
-		*(int*)((byte*)(nint)dest + 32L) = rk;
-		*(int*)((byte*)(nint)dest + 36L) = rl;
-		*(int*)((byte*)(nint)dest + 40L) = rm;
+		*(int*)((byte*)dest + 32L) = rk;
+		*(int*)((byte*)dest + 36L) = rl;
+		*(int*)((byte*)dest + 40L) = rm;
 	}
 
 	internal static unsafe DDataSourceBase2* DataSource2FromData(void* pData)
@@ -424,23 +424,23 @@ internal partial class Module1
 	internal static unsafe void DataSourceFileInfoCopyFrom(DDataSourceFileInfo* a, dtsDataSourceFileInfo* other)
 	{
 		CopyDataSourceFileInfo((dtsDataSourceFileInfo*)a, other);
-		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)(nint)a + 76L);
-		StringPropertySetText((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)other + 4L)));
+		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)a + 76L);
+		StringPropertySetText((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)other + 4L)));
 		StringPropertyMarkAssigned((DStringProperty*)ptr);
-		DDataSourceFileInfo* ptr2 = (DDataSourceFileInfo*)((byte*)(nint)a + 108L);
-		StringPropertySetText((DStringProperty*)ptr2, (sbyte*)(*(int*)((byte*)(nint)other + 20L)));
+		DDataSourceFileInfo* ptr2 = (DDataSourceFileInfo*)((byte*)a + 108L);
+		StringPropertySetText((DStringProperty*)ptr2, (sbyte*)(*(int*)((byte*)other + 20L)));
 		StringPropertyMarkAssigned((DStringProperty*)ptr2);
 	}
 
 	internal static unsafe void DataSourceFileInfoCopyFromStream(DDataSourceFileInfo* a, dtsInputStream* stream)
 	{
-		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)(nint)a + 76L);
-		StringPropertySetText((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)(nint)stream + 0L)));
+		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)a + 76L);
+		StringPropertySetText((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)stream + 0L)));
 		StringPropertyMarkAssigned((DStringProperty*)ptr);
-		CopyFileDate((dtsFileDate*)((byte*)(nint)a + 24L), (dtsFileDate*)((byte*)(nint)stream + 12L));
-		CopyFileDate((dtsFileDate*)((byte*)(nint)a + 31L), (dtsFileDate*)((byte*)(nint)stream + 19L));
+		CopyFileDate((dtsFileDate*)((byte*)a + 24L), (dtsFileDate*)((byte*)stream + 12L));
+		CopyFileDate((dtsFileDate*)((byte*)a + 31L), (dtsFileDate*)((byte*)stream + 19L));
 		// Zero or negative 64-bit sizes fall back to the 32-bit size field.
-		long num = *(long*)((byte*)(nint)stream + 86L);
+		long num = *(long*)((byte*)stream + 86L);
 		long num2;
 		if (num > 0L)
 		{
@@ -448,16 +448,16 @@ internal partial class Module1
 		}
 		else
 		{
-			num2 = *(int*)((byte*)(nint)stream + 8L);
+			num2 = *(int*)((byte*)stream + 8L);
 		}
-		*(long*)((byte*)(nint)a + 8L) = num2;
+		*(long*)((byte*)a + 8L) = num2;
 	}
 
 	internal static unsafe ByteBuffer* ByteBufferInit(ByteBuffer* a, int aSize)
 	{
 		*(int*)a = 0;
-		*(int*)((byte*)(nint)a + 4L) = 0;
-		*(sbyte*)((byte*)(nint)a + 8L) = 0;
+		*(int*)((byte*)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 8L) = 0;
 		if (aSize > 0)
 		{
 			ByteBufferAllocate(a, aSize);
@@ -475,21 +475,21 @@ internal partial class Module1
 		// Releases any current buffer first; shouldDelete records whether this object will free
 		// pData.
 		ByteBufferFree(a);
-		*(int*)((byte*)(nint)a + 4L) = (int)(nint)pData;
+		*(int*)((byte*)a + 4L) = (int)pData;
 		*(int*)a = aCount;
-		*(bool*)((byte*)(nint)a + 8L) = shouldDelete;
+		*(bool*)((byte*)a + 8L) = shouldDelete;
 	}
 
 	internal static unsafe FileStreamPtr* FileStreamPtrInit(FileStreamPtr* a, DFileInputStream* p)
 	{
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
 		*(int*)a = 0;
 		// Releases any stream the holder already owns before taking p; the flag at offset 4
 		// records whether it now owns one.
 		FileStreamPtrFree(a);
-		*(int*)a = (int)(nint)p;
+		*(int*)a = (int)p;
 		int num;
-		if ((long)(nint)p == 0L)
+		if ((long)p == 0L)
 		{
 			num = 0;
 		}
@@ -498,7 +498,7 @@ internal partial class Module1
 			num = 1;
 		}
 		int num2 = num;
-		*(sbyte*)((byte*)(nint)a + 4L) = (sbyte)num2;
+		*(sbyte*)((byte*)a + 4L) = (sbyte)num2;
 		return a;
 	}
 
@@ -512,20 +512,20 @@ internal partial class Module1
 		// Hands back the pointer and clears ownership, so the holder will no longer release it.
 		int num = *(int*)a;
 		*(int*)a = 0;
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
 		return (DFileInputStream*)num;
 	}
 
 	internal static unsafe MemoryStreamPtr* MemoryStreamPtrInit(MemoryStreamPtr* a, DMemoryInputStream* p)
 	{
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
 		*(int*)a = 0;
 		// Releases any stream the holder already owns before taking p; the flag at offset 4
 		// records whether it now owns one.
 		MemoryStreamPtrFree(a);
-		*(int*)a = (int)(nint)p;
+		*(int*)a = (int)p;
 		int num;
-		if ((long)(nint)p == 0L)
+		if ((long)p == 0L)
 		{
 			num = 0;
 		}
@@ -534,7 +534,7 @@ internal partial class Module1
 			num = 1;
 		}
 		int num2 = num;
-		*(sbyte*)((byte*)(nint)a + 4L) = (sbyte)num2;
+		*(sbyte*)((byte*)a + 4L) = (sbyte)num2;
 		return a;
 	}
 
@@ -548,26 +548,26 @@ internal partial class Module1
 		// Hands back the pointer and clears ownership, so the holder will no longer release it.
 		int num = *(int*)a;
 		*(int*)a = 0;
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
 		return (DMemoryInputStream*)num;
 	}
 
 	internal static unsafe void ByteBufferClear(ByteBuffer* a)
 	{
 		*(int*)a = 0;
-		*(int*)((byte*)(nint)a + 4L) = 0;
-		*(sbyte*)((byte*)(nint)a + 8L) = 0;
+		*(int*)((byte*)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 8L) = 0;
 	}
 
 	internal static unsafe void FileStreamPtrClear(FileStreamPtr* a)
 	{
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
 		*(int*)a = 0;
 	}
 
 	internal static unsafe void MemoryStreamPtrClear(MemoryStreamPtr* a)
 	{
-		*(sbyte*)((byte*)(nint)a + 4L) = 0;
+		*(sbyte*)((byte*)a + 4L) = 0;
 		*(int*)a = 0;
 	}
 
@@ -577,12 +577,12 @@ internal partial class Module1
 
 	internal static unsafe long FileStreamTell(DFileInputStream* a)
 	{
-		return *(long*)((byte*)(nint)a + 2008L);
+		return *(long*)((byte*)a + 2008L);
 	}
 
 	internal static unsafe long MemoryStreamTell(DMemoryInputStream* a)
 	{
-		return *(int*)((byte*)(nint)a + 1880L);
+		return *(int*)((byte*)a + 1880L);
 	}
 
 	/// <summary>
@@ -591,12 +591,12 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe long GetInputStreamSize(dtsInputStream* a)
 	{
-		long num = *(long*)((byte*)(nint)a + 86L);
+		long num = *(long*)((byte*)a + 86L);
 		if (num > 0L)
 		{
 			return num;
 		}
-		return *(int*)((byte*)(nint)a + 8L);
+		return *(int*)((byte*)a + 8L);
 	}
 
 	internal static unsafe void StringPropertySet(DStringProperty* a, sbyte* s)
@@ -613,17 +613,17 @@ internal partial class Module1
 
 	internal static unsafe void InputStreamGetFileInfo(DInputStreamBase* a, dtsFileInfo* info)
 	{
-		CopyFileInfo(info, (dtsFileInfo*)((byte*)(nint)a + 52L));
+		CopyFileInfo(info, (dtsFileInfo*)((byte*)a + 52L));
 	}
 
 	internal static unsafe int MemoryStreamGetSize(DMemoryInputStream* a)
 	{
-		return *(int*)((byte*)(nint)a + 1884L);
+		return *(int*)((byte*)a + 1884L);
 	}
 
 	internal static unsafe sbyte* StringSetPropertyGetPacked(DStringSetProperty* a)
 	{
-		return (sbyte*)StringSetGetPacked((DStringSet*)a);
+		return StringSetGetPacked((DStringSet*)a);
 	}
 
 	/// <summary>
@@ -635,7 +635,7 @@ internal partial class Module1
 	{
 		int num = 0;
 		byte* ptr = (byte*)aSource;
-		if (*(byte*)(nint)aSource != 0)
+		if (*(byte*)aSource != 0)
 		{
 			while (buffSize > 1)
 			{
@@ -774,7 +774,7 @@ internal partial class Module1
 		// from the start. For text "abcab" and sub "ab" that is index 3. When the substring is
 		// longer, the pointer lies before text and the loop below is skipped.
 		sbyte* ptr2 = ptr - (nint)text - num + (nint)((byte*)text);
-		if ((nuint)(nint)ptr2 >= (nuint)(nint)text)
+		if (ptr2 >= text)
 		{
 			// Scans backward, so the rightmost match is returned; strncmp makes this
 			// case-sensitive.
@@ -786,7 +786,7 @@ internal partial class Module1
 				}
 				ptr2--;
 			}
-			while ((nuint)(nint)ptr2 >= (nuint)(nint)text);
+			while (ptr2 >= text);
 		}
 		return null;
 	}
@@ -827,13 +827,13 @@ internal partial class Module1
 
 	internal static unsafe std.dm* ToStdString(std.dm* @out, DString* s)
 	{
-		StdStringAssign(@out, (sbyte*)(*(int*)((byte*)(nint)s + 12L)));
+		StdStringAssign(@out, (sbyte*)(*(int*)((byte*)s + 12L)));
 		return @out;
 	}
 
 	internal static unsafe std.dm* ToStdString(std.dm* @out, DWString* ws)
 	{
-		StdStringAssignBytes(@out, (char*)(*(int*)ws), (uint)(*(int*)((byte*)(nint)ws + 4L) << 1));
+		StdStringAssignBytes(@out, (char*)(*(int*)ws), (uint)(*(int*)((byte*)ws + 4L) << 1));
 		return @out;
 	}
 
@@ -844,14 +844,14 @@ internal partial class Module1
 	internal static unsafe void StringAllocate(DString* a, int aSize)
 	{
 		StringFreeBuffer(a);
-		*(int*)((byte*)(nint)a + 8L) = 0;
+		*(int*)((byte*)a + 8L) = 0;
 		void* ptr = malloc((uint)(aSize + 1));
-		*(int*)((byte*)(nint)a + 12L) = (int)(nint)ptr;
+		*(int*)((byte*)a + 12L) = (int)ptr;
 		if (ptr != null)
 		{
-			*(sbyte*)((byte*)(nint)a + 16L) = 1;
+			*(sbyte*)((byte*)a + 16L) = 1;
 			*(sbyte*)ptr = 0;
-			*(int*)((byte*)(nint)a + 8L) = aSize;
+			*(int*)((byte*)a + 8L) = aSize;
 		}
 	}
 
@@ -906,7 +906,7 @@ internal partial class Module1
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool StringStartsWithNoCase(DString* a, sbyte* s, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool bSkipSpaces)
 	{
-		sbyte* ptr = (sbyte*)(*(int*)((byte*)(nint)a + 12L));
+		sbyte* ptr = (sbyte*)(*(int*)((byte*)a + 12L));
 		if (bSkipSpaces)
 		{
 			sbyte b = *ptr;
@@ -982,7 +982,7 @@ internal partial class Module1
 	internal static unsafe void StringToUnicode(DString* a, char* dest, int maxLen)
 	{
 		// The source length passed includes the terminator.
-		dtssUtf8Decode(dest, maxLen, (sbyte*)(*(int*)((byte*)(nint)a + 12L)), *(int*)((byte*)(nint)a + 4L) + 1, 0);
+		dtssUtf8Decode(dest, maxLen, (sbyte*)(*(int*)((byte*)a + 12L)), *(int*)((byte*)a + 4L) + 1, 0);
 	}
 
 	/// <summary>
@@ -991,7 +991,7 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe char* StringToUnicode(DString* a)
 	{
-		uint num = (uint)(*(int*)((byte*)(nint)a + 4L) + 1);
+		uint num = (uint)(*(int*)((byte*)a + 4L) + 1);
 		uint num2;
 		if (num <= 2147483647u)
 		{
@@ -1002,15 +1002,15 @@ internal partial class Module1
 			num2 = uint.MaxValue;
 		}
 		char* ptr = (char*)malloc(num2);
-		int num3 = *(int*)((byte*)(nint)a + 4L) + 1;
-		dtssUtf8Decode(ptr, num3, (sbyte*)(*(int*)((byte*)(nint)a + 12L)), num3, 0);
+		int num3 = *(int*)((byte*)a + 4L) + 1;
+		dtssUtf8Decode(ptr, num3, (sbyte*)(*(int*)((byte*)a + 12L)), num3, 0);
 		return ptr;
 	}
 
 	internal static unsafe DString* StringAssign(DString* a, DString* other)
 	{
 		// Copies only when the two buffers differ, so self-assignment is a no-op.
-		if (*(int*)((byte*)(nint)a + 12L) != *(int*)((byte*)(nint)other + 12L))
+		if (*(int*)((byte*)a + 12L) != *(int*)((byte*)other + 12L))
 		{
 			StringCopy(a, other);
 		}
@@ -1019,15 +1019,15 @@ internal partial class Module1
 
 	internal static unsafe void StringToUpper(DString* a)
 	{
-		_strupr_s((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (uint)(*(int*)((byte*)(nint)a + 8L) + 1));
+		_strupr_s((sbyte*)(*(int*)((byte*)a + 12L)), (uint)(*(int*)((byte*)a + 8L) + 1));
 	}
 
 	internal static unsafe void StringToLower(DString* a)
 	{
 		// An empty string is skipped; the buffer size passed is capacity + 1.
-		if (*(int*)((byte*)(nint)a + 4L) > 0)
+		if (*(int*)((byte*)a + 4L) > 0)
 		{
-			_strlwr_s((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (uint)(*(int*)((byte*)(nint)a + 8L) + 1));
+			_strlwr_s((sbyte*)(*(int*)((byte*)a + 12L)), (uint)(*(int*)((byte*)a + 8L) + 1));
 		}
 	}
 
@@ -1053,9 +1053,9 @@ internal partial class Module1
 		}
 		// The last start index is length minus pattern length; a longer pattern gives no
 		// iterations and returns -1.
-		for (int num2 = offset; num2 <= *(int*)((byte*)(nint)a + 4L) - num; num2++)
+		for (int num2 = offset; num2 <= *(int*)((byte*)a + 4L) - num; num2++)
 		{
-			if (_strnicmp(s, (sbyte*)(*(int*)((byte*)(nint)a + 12L)) + num2, (uint)num) == 0)
+			if (_strnicmp(s, (sbyte*)(*(int*)((byte*)a + 12L)) + num2, (uint)num) == 0)
 			{
 				return num2;
 			}
@@ -1070,10 +1070,10 @@ internal partial class Module1
 		{
 			return -1;
 		}
-		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)c);
+		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)a + 12L)), c);
 		if (ptr != null)
 		{
-			return (int)(ptr - *(int*)((byte*)(nint)a + 12L));
+			return (int)(ptr - *(int*)((byte*)a + 12L));
 		}
 		return -1;
 	}
@@ -1098,9 +1098,9 @@ internal partial class Module1
 		{
 			return -1;
 		}
-		for (int num2 = offset; num2 <= *(int*)((byte*)(nint)a + 4L) - num; num2++)
+		for (int num2 = offset; num2 <= *(int*)((byte*)a + 4L) - num; num2++)
 		{
-			if (strncmp(s, (sbyte*)(*(int*)((byte*)(nint)a + 12L)) + num2, (uint)num) == 0)
+			if (strncmp(s, (sbyte*)(*(int*)((byte*)a + 12L)) + num2, (uint)num) == 0)
 			{
 				return num2;
 			}
@@ -1110,29 +1110,29 @@ internal partial class Module1
 
 	internal static unsafe int StringFindLast(DString* a, sbyte* s)
 	{
-		sbyte* ptr = strrstr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), s);
+		sbyte* ptr = strrstr((sbyte*)(*(int*)((byte*)a + 12L)), s);
 		if (ptr != null)
 		{
-			return (int)(ptr - *(int*)((byte*)(nint)a + 12L));
+			return (int)(ptr - *(int*)((byte*)a + 12L));
 		}
 		return -1;
 	}
 
 	internal static unsafe void StringTruncateAtText(DString* a, sbyte* s)
 	{
-		sbyte* ptr = strstr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), s);
+		sbyte* ptr = strstr((sbyte*)(*(int*)((byte*)a + 12L)), s);
 		if (ptr != null)
 		{
-			StringTruncate(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
+			StringTruncate(a, (int)(ptr - *(int*)((byte*)a + 12L)));
 		}
 	}
 
 	internal static unsafe void StringTruncateAtChar(DString* a, sbyte ch)
 	{
-		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)(nint)a + 12L)), (int)ch);
+		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)a + 12L)), ch);
 		if (ptr != null)
 		{
-			StringTruncate(a, (int)(ptr - *(int*)((byte*)(nint)a + 12L)));
+			StringTruncate(a, (int)(ptr - *(int*)((byte*)a + 12L)));
 		}
 	}
 
@@ -1141,6 +1141,6 @@ internal partial class Module1
 	{
 		// Tests whether the two bytes 0xC2 0xA0 open the string; this is the UTF-8 encoding of
 		// U+00A0, the no-break space.
-		return (byte)(*s) == 194 && (byte)(*(sbyte*)((byte*)(nint)s + 1L)) == 160;
+		return (byte)(*s) == 194 && (byte)(*(sbyte*)((byte*)s + 1L)) == 160;
 	}
 }
