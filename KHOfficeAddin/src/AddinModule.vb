@@ -32,7 +32,7 @@ Public Class AddinModule
 		End Try
 	End Sub
 
-	Private Shared Sub CheckAzureAuthentication(ByRef moCaseDoc As KHCaseDocs.CaseDoc, ByVal HostApplication As Object)
+	Private Shared Sub CheckAzureAuthentication(ByRef oCaseDoc As KHCaseDocs.CaseDoc, ByVal HostApplication As Object)
 
 		' The handler is attached only while the probe runs and is removed after the Finally
 		' block. Any registry-based credential lookup is therefore tied to this call.
@@ -82,27 +82,27 @@ Public Class AddinModule
 
 		' The case document is created only once. Later calls reuse it, and so ignore the host
 		' argument.
-		If moCaseDoc IsNot Nothing Then Exit Sub
+		If oCaseDoc IsNot Nothing Then Exit Sub
 
 		Try
-			moCaseDoc = New KHCaseDocs.CaseDoc
+			oCaseDoc = New KHCaseDocs.CaseDoc
 		Catch ex As Exception
 			MsgBox(ex.ToString & " - " & ex.Message)
 		End Try
 		Try
 			' Exactly one of these three casts can succeed. The other two fields are set to
 			' Nothing.
-			moCaseDoc.moWordApp = TryCast(HostApplication, Microsoft.Office.Interop.Word.Application)
+			oCaseDoc.moWordApp = TryCast(HostApplication, Microsoft.Office.Interop.Word.Application)
 		Catch ex As Exception
 			MsgBox(ex.ToString & " - " & ex.Message)
 		End Try
 		Try
-			moCaseDoc.moExcelApp = TryCast(HostApplication, Microsoft.Office.Interop.Excel.Application)
+			oCaseDoc.moExcelApp = TryCast(HostApplication, Microsoft.Office.Interop.Excel.Application)
 		Catch ex As Exception
 			MsgBox(ex.ToString & " - " & ex.Message)
 		End Try
 		Try
-			moCaseDoc.moPowerPointApp = TryCast(HostApplication, Microsoft.Office.Interop.PowerPoint.Application)
+			oCaseDoc.moPowerPointApp = TryCast(HostApplication, Microsoft.Office.Interop.PowerPoint.Application)
 		Catch ex As Exception
 			MsgBox(ex.ToString & " - " & ex.Message)
 		End Try
@@ -117,7 +117,7 @@ Public Class AddinModule
 		Dim oRKeySoftware As Microsoft.Win32.RegistryKey = Nothing
 		Dim oRKeySoftwareWrite As Microsoft.Win32.RegistryKey
 		Dim oRKeyEvlavel As Microsoft.Win32.RegistryKey
-		Dim oRkeyApp As Microsoft.Win32.RegistryKey
+		Dim oRKeyApp As Microsoft.Win32.RegistryKey
 
 		Try
 			' Opening is tried before creating. An open failure is ignored so the create can run.
@@ -153,23 +153,23 @@ Public Class AddinModule
 
 		If oRKeyEvlavel Is Nothing Then Return Nothing
 		oRKeySoftware.Close()
-		oRkeyApp = Nothing
+		oRKeyApp = Nothing
 		Try
-			oRkeyApp = oRKeyEvlavel.OpenSubKey(sApplicationName, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+			oRKeyApp = oRKeyEvlavel.OpenSubKey(sApplicationName, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
 		Catch ex As Exception
 			' Don't care about error
 		End Try
-		If oRkeyApp Is Nothing Then
+		If oRKeyApp Is Nothing Then
 			Try
-				oRkeyApp = oRKeyEvlavel.CreateSubKey(sApplicationName, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+				oRKeyApp = oRKeyEvlavel.CreateSubKey(sApplicationName, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
 			Catch ex As Exception
 				Return Nothing
 			End Try
 		End If
 
-		If oRkeyApp Is Nothing Then Return Nothing
+		If oRKeyApp Is Nothing Then Return Nothing
 		oRKeyEvlavel.Close()
-		Return oRkeyApp
+		Return oRKeyApp
 	End Function
 
 	''' <summary>
@@ -240,68 +240,68 @@ Public Class AddinModule
 		' no matching key keeps its incoming value.
 		Dim oParts() As String = sRQ.Split(";"c)
 		Dim sPart As String
-		Dim sSection As String
+		Dim sValue As String
 		For Each sPart In oParts
-			sSection = String.Empty
+			sValue = String.Empty
 			' Each "key=value" part of the decrypted RQ text is matched by its lower-cased prefix.
 			' Server is tested first, then "initial catalog" or "database", then "user". Password
 			' and pwd match anywhere in the part, not only at the start. An empty RQ gives one
 			' empty part, which matches nothing.
 			If sPart.ToLower.IndexOf("server") = 0 Then
 				Try
-					sSection = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
+					sValue = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
 				Catch
 				End Try
-				If Not String.IsNullOrEmpty(sSection) Then
-					If sSection.ToLower.IndexOf("tcp:") = 0 Then
-						sSection = sSection.Substring(4) ' Strip off "tcp:" chars.
+				If Not String.IsNullOrEmpty(sValue) Then
+					If sValue.ToLower.IndexOf("tcp:") = 0 Then
+						sValue = sValue.Substring(4) ' Strip off "tcp:" chars.
 					End If
-					If sSection.LastIndexOf(",") > -1 Then
+					If sValue.LastIndexOf(",") > -1 Then
 						' The port is cut at the last comma and keeps that comma. For example,
 						' "Server=tcp:host,1433" gives server "host" and port ",1433". With no
 						' comma, the port is empty and the whole value is the server.
-						sAzurePort = sSection.Substring(sSection.LastIndexOf(","))
-						sAzureServer = sSection.Substring(0, sSection.LastIndexOf(","))
+						sAzurePort = sValue.Substring(sValue.LastIndexOf(","))
+						sAzureServer = sValue.Substring(0, sValue.LastIndexOf(","))
 					Else
 						sAzurePort = String.Empty
-						sAzureServer = sSection
+						sAzureServer = sValue
 					End If
 				End If
 			ElseIf sPart.ToLower.IndexOf("initial catalog") = 0 Or sPart.ToLower.IndexOf("database") = 0 Then
 				Try
-					sSection = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
+					sValue = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
 				Catch
 				End Try
-				If Not String.IsNullOrEmpty(sSection) Then
-					sAzureDatabase = sSection
+				If Not String.IsNullOrEmpty(sValue) Then
+					sAzureDatabase = sValue
 				End If
 			ElseIf sPart.ToLower.IndexOf("user") = 0 Then
 				Try
-					sSection = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
+					sValue = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
 				Catch
 				End Try
-				If Not String.IsNullOrEmpty(sSection) Then
-					sAzureUsername = sSection
+				If Not String.IsNullOrEmpty(sValue) Then
+					sAzureUsername = sValue
 				End If
 			ElseIf sPart.ToLower.IndexOf("password") > -1 Or sPart.ToLower.IndexOf("pwd") > -1 Then
 				Try
-					sSection = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
+					sValue = (sPart.Substring(sPart.IndexOf("=") + 1)).Trim
 				Catch
 				End Try
-				If Not String.IsNullOrEmpty(sSection) Then
-					sAzurePassword = sSection
+				If Not String.IsNullOrEmpty(sValue) Then
+					sAzurePassword = sValue
 				End If
 			End If
 		Next
-		Dim oValue2 As Object = Nothing
+		Dim oRRValue As Object = Nothing
 		sAzureEmailAddress = String.Empty
 		Try
-			oValue2 = Nothing
+			oRRValue = Nothing
 			' If no registry key was obtained, this call throws and the address stays empty. If
 			' decrypting RR fails, the registry text is left as read.
-			oValue2 = oAppRegKey.GetValue("RR")
-			If oValue2 IsNot Nothing Then
-				sAzureEmailAddress = oValue2.ToString
+			oRRValue = oAppRegKey.GetValue("RR")
+			If oRRValue IsNot Nothing Then
+				sAzureEmailAddress = oRRValue.ToString
 			Else
 				sAzureEmailAddress = String.Empty
 			End If
@@ -315,17 +315,17 @@ Public Class AddinModule
 			Catch
 			End Try
 		End If
-		Dim bWeGotAllTheRequiredDetails As Boolean = False
+		Dim bDetailsMissing As Boolean = False
 		' The flag becomes True when any of server, database, email address, user name or password
 		' is still empty. Only then is the interactive authentication called, with whatever values
 		' were already parsed.
-		If String.IsNullOrEmpty(sAzureServer) Then bWeGotAllTheRequiredDetails = True
-		If Not bWeGotAllTheRequiredDetails Then If String.IsNullOrEmpty(sAzureDatabase) Then bWeGotAllTheRequiredDetails = True
-		If Not bWeGotAllTheRequiredDetails Then If String.IsNullOrEmpty(sAzureEmailAddress) Then bWeGotAllTheRequiredDetails = True
-		If Not bWeGotAllTheRequiredDetails Then If String.IsNullOrEmpty(sAzureUsername) Then bWeGotAllTheRequiredDetails = True
-		If Not bWeGotAllTheRequiredDetails Then If String.IsNullOrEmpty(sAzurePassword) Then bWeGotAllTheRequiredDetails = True
+		If String.IsNullOrEmpty(sAzureServer) Then bDetailsMissing = True
+		If Not bDetailsMissing Then If String.IsNullOrEmpty(sAzureDatabase) Then bDetailsMissing = True
+		If Not bDetailsMissing Then If String.IsNullOrEmpty(sAzureEmailAddress) Then bDetailsMissing = True
+		If Not bDetailsMissing Then If String.IsNullOrEmpty(sAzureUsername) Then bDetailsMissing = True
+		If Not bDetailsMissing Then If String.IsNullOrEmpty(sAzurePassword) Then bDetailsMissing = True
 
-		If bWeGotAllTheRequiredDetails Then
+		If bDetailsMissing Then
 			KHAzureAuthentication.AzureAuthentication.AzureAuthentication(sAzureMaster, sAzureProvider, sAzureServer, sAzurePort, sAzureDatabase, sAzureUsername, sAzurePassword, sAzureEmailAddress)
 		End If
 
@@ -911,7 +911,7 @@ Public Class AddinModule
 		End If
 	End Sub
 
-	Private Sub AdxBackstageFastCommandButton1_OnClick(sender As Object, control As ObroVik.MSO.IRibbonControl) Handles btnOpenFromCase.OnClick
+	Private Sub btnOpenFromCase_OnClick(sender As Object, control As ObroVik.MSO.IRibbonControl) Handles btnOpenFromCase.OnClick
 		CheckAzureAuthentication(moCaseDoc, HostApplication)
 		If Not CheckConnectionValid() Then Exit Sub
 		If TypeOf HostApplication Is Word.Application Then
@@ -988,18 +988,18 @@ Public Class AddinModule
 		' Finds the main window of this Word process in the current session, so the selector
 		' dialog can be parented to it. If none is found, IntPtr.Zero is passed.
 		Dim oProcesses() As Process = Process.GetProcessesByName("winword")
-		Dim nTopWinDow As IntPtr = IntPtr.Zero
-		For Each oP As Process In oProcesses
-			If oP.SessionId = Process.GetCurrentProcess.SessionId Then
-				If oP.Id = Process.GetCurrentProcess.Id Then
-					nTopWinDow = oP.MainWindowHandle
+		Dim nTopWindow As IntPtr = IntPtr.Zero
+		For Each oProcess As Process In oProcesses
+			If oProcess.SessionId = Process.GetCurrentProcess.SessionId Then
+				If oProcess.Id = Process.GetCurrentProcess.Id Then
+					nTopWindow = oProcess.MainWindowHandle
 				End If
 			End If
 		Next
 
 		Dim oListItem As DaldaNo.DSDocumentListItem = Nothing
 		Try
-			oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWinDow, DaldaNo.DocumentSelector.DocumentType.Word)
+			oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWindow, DaldaNo.DocumentSelector.DocumentType.Word)
 			If oListItem IsNot Nothing Then
 				If Not String.IsNullOrEmpty(oListItem.FilePath) Then
 					Dim sFilePath As String = oListItem.FilePath
@@ -1046,17 +1046,17 @@ Public Class AddinModule
 
 	Private Sub OpenExcelDocumentFromCase(ByVal HostApplication As Object)
 
-		Dim nTopWinDow As IntPtr = IntPtr.Zero
+		Dim nTopWindow As IntPtr = IntPtr.Zero
 		Try
 			' Excel gives its window handle directly, so no process scan is needed.
-			nTopWinDow = New IntPtr(TryCast(HostApplication, Excel.Application).Hwnd)
+			nTopWindow = New IntPtr(TryCast(HostApplication, Excel.Application).Hwnd)
 		Catch ex As Exception
 		End Try
 		Dim sFilePath As String = String.Empty
 		Try
 			Dim oListItem As DaldaNo.DSDocumentListItem = Nothing
 			Try
-				oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWinDow, DaldaNo.DocumentSelector.DocumentType.Excel)
+				oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWindow, DaldaNo.DocumentSelector.DocumentType.Excel)
 				If oListItem IsNot Nothing Then
 					If Not String.IsNullOrEmpty(oListItem.FilePath) Then
 						Dim sFilePath2 As String = oListItem.FilePath
@@ -1099,11 +1099,11 @@ Public Class AddinModule
 	Private Sub OpenPowerpointDocumentFromCase(ByVal HostApplication As Object)
 
 		Dim oProcesses() As Process = Process.GetProcessesByName("powerpnt")
-		Dim nTopWinDow As IntPtr = IntPtr.Zero
-		For Each oP As Process In oProcesses
-			If oP.SessionId = Process.GetCurrentProcess.SessionId Then
-				If oP.Id = Process.GetCurrentProcess.Id Then
-					nTopWinDow = oP.MainWindowHandle
+		Dim nTopWindow As IntPtr = IntPtr.Zero
+		For Each oProcess As Process In oProcesses
+			If oProcess.SessionId = Process.GetCurrentProcess.SessionId Then
+				If oProcess.Id = Process.GetCurrentProcess.Id Then
+					nTopWindow = oProcess.MainWindowHandle
 				End If
 			End If
 		Next
@@ -1112,7 +1112,7 @@ Public Class AddinModule
 		Try
 			Dim oListItem As DaldaNo.DSDocumentListItem = Nothing
 			Try
-				oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWinDow, DaldaNo.DocumentSelector.DocumentType.Powerpoint)
+				oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWindow, DaldaNo.DocumentSelector.DocumentType.Powerpoint)
 				If oListItem IsNot Nothing Then
 					If Not String.IsNullOrEmpty(oListItem.FilePath) Then
 						Dim sFilePath2 As String = oListItem.FilePath
@@ -1166,7 +1166,7 @@ Public Class AddinModule
 	End Sub
 
 	Private Sub AdxRibbonCommandFileSafe_OnAction(sender As Object, control As ObroVik.MSO.IRibbonControl, pressed As Boolean, e As ObroVik.MSO.ADXCancelEventArgs) Handles AdxRibbonCommandFileSafe.OnAction
-		Dim bTempFolder As Boolean = False
+		Dim bOutsideEvlavelFolders As Boolean = False
 		Dim sPath As String = String.Empty
 		Dim sHostApp As String = String.Empty
 		If TypeOf HostApplication Is Word.Application Then
@@ -1188,13 +1188,13 @@ Public Class AddinModule
 			Catch ex As Exception
 			End Try
 		End If
-		' A path starting with "\\" (a network share) sets bTempFolder. A local path sets it too,
+		' A path starting with "\\" (a network share) sets bOutsideEvlavelFolders. A local path sets it too,
 		' unless it lies under LocalApplicationData and contains "\Evlavel\" plus one of the host
 		' folder, "\AzurePrecedents\" or "\MoveActionTemp\". The "\Evlavel\" and subfolder tests
 		' are case-sensitive; only the LocalApplicationData prefix ignores case. A path with no
 		' ":\", such as an unsaved "Document1", leaves the flag False.
 		If sPath.IndexOf("\\") = 0 Then
-			bTempFolder = True
+			bOutsideEvlavelFolders = True
 		ElseIf sPath.IndexOf(":\") >= 0 Then
 			If sPath.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), 0, System.StringComparison.CurrentCultureIgnoreCase) = 0 Then
 				If sPath.IndexOf("\Evlavel\") >= 0 Then
@@ -1202,20 +1202,20 @@ Public Class AddinModule
 					ElseIf sPath.IndexOf("\AzurePrecedents\") >= 0 Then
 					ElseIf sPath.IndexOf("\MoveActionTemp\") >= 0 Then
 					Else
-						bTempFolder = True
+						bOutsideEvlavelFolders = True
 					End If
 				Else
-					bTempFolder = True
+					bOutsideEvlavelFolders = True
 				End If
 			Else
-				bTempFolder = True
+				bOutsideEvlavelFolders = True
 			End If
 		End If
-		' The authentication check runs when bTempFolder is False, and for every file with blob
+		' The authentication check runs when bOutsideEvlavelFolders is False, and for every file with blob
 		' storage, where the case document does the save. For example,
 		' "<LocalApplicationData>\Evlavel\WINWORD\a.docx" is checked, and without blob storage a
 		' file on a network share is not.
-		If Not bTempFolder OrElse KHCaseDocs.CaseDoc.UseAzureBlobStorage Then
+		If Not bOutsideEvlavelFolders OrElse KHCaseDocs.CaseDoc.UseAzureBlobStorage Then
 			CheckAzureAuthentication(moCaseDoc, HostApplication)
 			If Not CheckConnectionValid() Then
 				e.Cancel = True
@@ -1235,15 +1235,15 @@ Public Class AddinModule
 	End Sub
 
 	Private Sub AdxWordAppEvents1_DocumentBeforeClose(sender As Object, e As ObroVik.MSO.ADXHostBeforeActionEventArgs) Handles AdxWordAppEvents1.DocumentBeforeClose
-		Dim moHostDocument As Word.Document = Nothing
+		Dim oHostDocument As Word.Document = Nothing
 		' check it is our document close
 		Try
-			moHostDocument = TryCast(e.HostObject, Word.Document)
+			oHostDocument = TryCast(e.HostObject, Word.Document)
 		Catch
 		End Try
 		Dim nNewAzureTrackReference As Integer = 0
 		' Saved documents close with no prompt from this handler.
-		If Not moHostDocument.Saved Then
+		If Not oHostDocument.Saved Then
 
 			' We should check with azure if we have a connection (via moCaseDoc).
 			CheckAzureAuthentication(moCaseDoc, HostApplication)
@@ -1253,14 +1253,14 @@ Public Class AddinModule
 			If Not CheckConnectionValid() Then
 				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
 				If res = MsgBoxResult.Yes Then
-					If DirectCast(moHostDocument.Application, Word.Application).Documents.Count = 1 Then
-						moHostDocument.Close(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
+					If DirectCast(oHostDocument.Application, Word.Application).Documents.Count = 1 Then
+						oHostDocument.Close(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
 						Try
 							DirectCast(HostApplication, Word.Application).Quit(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
 						Catch
 						End Try
 					Else
-						moHostDocument.Close(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
+						oHostDocument.Close(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
 					End If
 				End If
 				e.Cancel = True
@@ -1271,7 +1271,7 @@ Public Class AddinModule
 			' If the name cannot be read, the dialog falls back to "this document".
 			Dim sDocName As String = "this document"
 			Try
-				sDocName = moHostDocument.Name
+				sDocName = oHostDocument.Name
 			Catch
 			End Try
 			Dim oWantToSave As New WantToSave
@@ -1293,7 +1293,7 @@ Public Class AddinModule
 					Try
 						' Marking the document as saved stops Word from asking again once the
 						' close goes ahead.
-						moHostDocument.Saved = True
+						oHostDocument.Saved = True
 					Catch
 						Exit Select
 					End Try
@@ -1310,8 +1310,8 @@ Public Class AddinModule
 					Else
 						' use existing functionality
 						Try
-							moHostDocument.Save()
-							If moHostDocument.Saved Then Exit Select
+							oHostDocument.Save()
+							If oHostDocument.Saved Then Exit Select
 						Catch
 						End Try
 					End If
@@ -1345,30 +1345,30 @@ Public Class AddinModule
 	End Sub
 
 	Private Sub AdxExcelAppEvents1_WorkbookBeforeClose(sender As Object, e As ObroVik.MSO.ADXHostBeforeActionEventArgs) Handles AdxExcelAppEvents1.WorkbookBeforeClose
-		Dim moHostWorkbook As Excel.Workbook = Nothing
+		Dim oHostWorkbook As Excel.Workbook = Nothing
 		' check it is our document close
 		Try
-			moHostWorkbook = TryCast(e.HostObject, Excel.Workbook)
+			oHostWorkbook = TryCast(e.HostObject, Excel.Workbook)
 		Catch
 		End Try
 		Dim nNewAzureTrackReference As Integer = 0
-		If Not moHostWorkbook.Saved Then
+		If Not oHostWorkbook.Saved Then
 			CheckAzureAuthentication(moCaseDoc, HostApplication)
 			If Not CheckConnectionValid() Then
 				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
 				If res = MsgBoxResult.Yes Then
-					If DirectCast(moHostWorkbook.Application, Excel.Application).Workbooks.Count = 1 Then
+					If DirectCast(oHostWorkbook.Application, Excel.Application).Workbooks.Count = 1 Then
 						' Saved is set before Close so Excel does not raise its own prompt.
-						moHostWorkbook.Saved = True
-						moHostWorkbook.Close(Excel.XlSaveAction.xlDoNotSaveChanges)
+						oHostWorkbook.Saved = True
+						oHostWorkbook.Close(Excel.XlSaveAction.xlDoNotSaveChanges)
 						' Quit is deferred to a Windows Forms timer, so it runs on the UI thread
 						' after this close handler has returned.
 						tpExcelQuit = New System.Windows.Forms.Timer
 						tpExcelQuit.Interval = 500
 						tpExcelQuit.Start()
 					Else
-						moHostWorkbook.Saved = True
-						moHostWorkbook.Close(Excel.XlSaveAction.xlDoNotSaveChanges)
+						oHostWorkbook.Saved = True
+						oHostWorkbook.Close(Excel.XlSaveAction.xlDoNotSaveChanges)
 					End If
 				End If
 				e.Cancel = True
@@ -1376,7 +1376,7 @@ Public Class AddinModule
 			End If
 			Dim sDocName As String = "this workbook"
 			Try
-				sDocName = moHostWorkbook.Name
+				sDocName = oHostWorkbook.Name
 			Catch
 			End Try
 			Dim oWantToSave As New WantToSave
@@ -1394,7 +1394,7 @@ Public Class AddinModule
 					e.Cancel = True
 				Case WantToSave.WantToSaveResult.DoNotSave
 					Try
-						moHostWorkbook.Saved = True
+						oHostWorkbook.Saved = True
 					Catch
 						Exit Select
 					End Try
@@ -1409,8 +1409,8 @@ Public Class AddinModule
 					Else
 						' Use existing functionality
 						Try
-							moHostWorkbook.Save()
-							If moHostWorkbook.Saved Then Exit Select
+							oHostWorkbook.Save()
+							If oHostWorkbook.Saved Then Exit Select
 						Catch
 						End Try
 					End If
@@ -1523,14 +1523,14 @@ Public Class AddinModule
 	End Sub
 
 	Private Sub AdxPowerPointAppEvents1_PresentationBeforeClose(sender As Object, e As ObroVik.MSO.ADXPowerPointPresentationBeforeCloseEventArgs) Handles AdxPowerPointAppEvents1.PresentationBeforeClose
-		Dim moHostPresentation As PowerPoint.Presentation = Nothing
+		Dim oHostPresentation As PowerPoint.Presentation = Nothing
 		' check it is our document close
 		Try
-			moHostPresentation = TryCast(e.Presentation, PowerPoint.Presentation)
+			oHostPresentation = TryCast(e.Presentation, PowerPoint.Presentation)
 		Catch
 		End Try
 		Dim nNewAzureTrackReference As Integer = 0
-		If Not moHostPresentation.Saved Then
+		If Not oHostPresentation.Saved Then
 			CheckAzureAuthentication(moCaseDoc, HostApplication)
 			If Not CheckConnectionValid() Then
 				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
@@ -1546,7 +1546,7 @@ Public Class AddinModule
 			End If
 			Dim sDocName As String = "this presentation"
 			Try
-				sDocName = moHostPresentation.Name
+				sDocName = oHostPresentation.Name
 			Catch
 			End Try
 
@@ -1566,7 +1566,7 @@ Public Class AddinModule
 					e.Cancel = True
 				Case WantToSave.WantToSaveResult.DoNotSave
 					Try
-						moHostPresentation.Saved = MsoTriState.msoTrue
+						oHostPresentation.Saved = MsoTriState.msoTrue
 					Catch
 						' If marking the presentation as saved fails, control jumps into the Save
 						' branch, so the presentation is saved instead.
@@ -1584,10 +1584,10 @@ ForceSave:
 					Else
 						' Use existing funcitonality
 						Try
-							moHostPresentation.Save()
+							oHostPresentation.Save()
 							' Exit Select is reached only when Save left the presentation marked
 							' as saved.
-							If moHostPresentation.Saved = True Then Exit Select
+							If oHostPresentation.Saved = True Then Exit Select
 						Catch
 						End Try
 					End If
