@@ -3,14 +3,14 @@ internal partial class Module1
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool IsDirectory(sbyte* fn)
 	{
-		uint num = GetFileAttributes(fn);
-		if (num == uint.MaxValue)
+		uint attributes = GetFileAttributes(fn);
+		if (attributes == uint.MaxValue)
 		{
 			return false;
 		}
 		// Tests bit 4 (0x10) of the value GetFileAttributes returns; uint.MaxValue is treated as failure and
 		// gives false.
-		return (byte)(num >> 4 & 1u) != 0;
+		return (byte)(attributes >> 4 & 1u) != 0;
 	}
 
 	internal static unsafe void CopyFileTime(_FILETIME* dest, _FILETIME* source)
@@ -173,15 +173,15 @@ internal partial class Module1
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool IsFileDateTimeValid(dtsFileDate* a)
 	{
-		sbyte b = *(sbyte*)((byte*)a + 4L);
+		sbyte hour = *(sbyte*)((byte*)a + 4L);
 		// Accepts hours 0-23, minutes 0-59 and seconds 0-59; leap seconds (60) are rejected.
-		if (b >= 0 && b < 24)
+		if (hour >= 0 && hour < 24)
 		{
-			sbyte b2 = *(sbyte*)((byte*)a + 5L);
-			if (b2 >= 0 && b2 < 60)
+			sbyte minute = *(sbyte*)((byte*)a + 5L);
+			if (minute >= 0 && minute < 60)
 			{
-				sbyte b3 = *(sbyte*)((byte*)a + 6L);
-				return b3 >= 0 && b3 < 60;
+				sbyte second = *(sbyte*)((byte*)a + 6L);
+				return second >= 0 && second < 60;
 			}
 		}
 		return false;
@@ -190,16 +190,16 @@ internal partial class Module1
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool IsFileDateDayValid(dtsFileDate* a)
 	{
-		ushort num = *(ushort*)a;
+		ushort year = *(ushort*)a;
 		// The year must lie strictly between 1000 and 4000 and the month between 1 and 12; the
 		// day is not checked against the month's length.
-		if (num > 1000u && num < 4000u)
+		if (year > 1000u && year < 4000u)
 		{
-			sbyte b = *(sbyte*)((byte*)a + 2L);
-			if (b >= 1 && b <= 12)
+			sbyte month = *(sbyte*)((byte*)a + 2L);
+			if (month >= 1 && month <= 12)
 			{
-				sbyte b2 = *(sbyte*)((byte*)a + 3L);
-				return b2 >= 1 && b2 <= 31;
+				sbyte day = *(sbyte*)((byte*)a + 3L);
+				return day >= 1 && day <= 31;
 			}
 		}
 		return false;
@@ -259,8 +259,8 @@ internal partial class Module1
 		*(int*)((byte*)dest + 78L) = rf;
 		*(int*)((byte*)dest + 34L) = re;
 		// The stream's file info block starts 52 bytes into the stream object.
-		DInputStreamBase* dInputStreamBase = (DInputStreamBase*)((byte*)a + 52L);
-		*(int*)dest = (int)dInputStreamBase;
+		dtsFileInfo* fileInfo = (dtsFileInfo*)((byte*)a + 52L);
+		*(int*)dest = (int)fileInfo;
 		*(int*)((byte*)dest + 42L) = (int)((nint)a + 564L);
 		// A blank name string is passed on as a null pointer, not an empty one.
 		if (IsBlank((sbyte*)(*(int*)((byte*)a + 1828L))) == 0)
@@ -273,17 +273,17 @@ internal partial class Module1
 		}
 		// The 64-bit size at offset 1606 wins when nonzero; otherwise the 32-bit size at offset
 		// 1024 is used.
-		long num = *(long*)((byte*)dInputStreamBase + 1606L);
-		long num2;
-		if (num != 0L)
+		long size64 = *(long*)((byte*)fileInfo + 1606L);
+		long size;
+		if (size64 != 0L)
 		{
-			num2 = num;
+			size = size64;
 		}
 		else
 		{
-			num2 = *(int*)((byte*)dInputStreamBase + 1024L);
+			size = *(int*)((byte*)fileInfo + 1024L);
 		}
-		SetInputStreamSize(dest, num2);
+		SetInputStreamSize(dest, size);
 		CopyFileDate((dtsFileDate*)((byte*)dest + 12L), (dtsFileDate*)((byte*)a + 1080L));
 		CopyFileDate((dtsFileDate*)((byte*)dest + 19L), (dtsFileDate*)((byte*)a + 1087L));
 		*(int*)((byte*)dest + 46L) = (int)StringSetGetPacked((DStringSet*)((byte*)a + 4L));
@@ -294,21 +294,21 @@ internal partial class Module1
 
 	internal static unsafe void MemoryStreamRemove(DMemoryInputStream* a, int offset, int bytes)
 	{
-		int num = *(int*)((byte*)a + 1884L);
+		int used = *(int*)((byte*)a + 1884L);
 		// Removes a byte range from the buffer. A range starting at or past the used length
 		// changes nothing, and a range running past the end just cuts the length down to offset.
-		if (offset < num)
+		if (offset < used)
 		{
-			if (offset + bytes > num)
+			if (offset + bytes > used)
 			{
 				*(int*)((byte*)a + 1884L) = offset;
 			}
 			else
 			{
-				int num2 = *(int*)((byte*)a + 1872L) + offset;
+				int start = *(int*)((byte*)a + 1872L) + offset;
 				// Shifts the tail left over the removed bytes; memmove is needed because source
 				// and destination overlap.
-				memmove((void*)num2, (void*)(num2 + bytes), (uint)(num - offset - bytes));
+				memmove((void*)start, (void*)(start + bytes), (uint)(used - offset - bytes));
 				*(int*)((byte*)a + 1884L) = *(int*)((byte*)a + 1884L) - bytes;
 			}
 		}
@@ -316,31 +316,31 @@ internal partial class Module1
 
 	internal static unsafe void MemoryStreamSetData(DMemoryInputStream* a, void* pData, int bytes)
 	{
-		DMemoryInputStream* ptr = (DMemoryInputStream*)((byte*)a + 1868L);
+		ByteBuffer* buffer = (ByteBuffer*)((byte*)a + 1868L);
 		// Releases the previous buffer, then wraps pData without taking ownership (flag 0).
-		ByteBufferFree((ByteBuffer*)ptr);
-		*(int*)((byte*)ptr + 4L) = (int)pData;
-		*(int*)ptr = bytes;
-		*(sbyte*)((byte*)ptr + 8L) = 0;
+		ByteBufferFree(buffer);
+		*(int*)((byte*)buffer + 4L) = (int)pData;
+		*(int*)buffer = bytes;
+		*(sbyte*)((byte*)buffer + 8L) = 0;
 		MemoryStreamSetSize(a, bytes);
 	}
 
 	internal static unsafe DMemoryInputStream* MemoryStreamClone(DMemoryInputStream* a)
 	{
-		DMemoryInputStream* ptr2;
+		DMemoryInputStream* clone;
 		// The block is 1888 bytes; the constructor result is used below without a null check, so a
 		// failed allocation would be dereferenced.
-		DMemoryInputStream* ptr = (DMemoryInputStream*) @new(1888u);
+		DMemoryInputStream* block = (DMemoryInputStream*) @new(1888u);
 		bool constructed = false;
 		try
 		{
-			if (ptr != null)
+			if (block != null)
 			{
-				ptr2 = MemoryStreamInit(ptr);
+				clone = MemoryStreamInit(block);
 			}
 			else
 			{
-				ptr2 = null;
+				clone = null;
 			}
 			constructed = true;
 		}
@@ -349,33 +349,33 @@ internal partial class Module1
 			// Frees the raw block only if MemoryStreamInit threw before construction was flagged complete.
 			if (!constructed)
 			{
-				delete(ptr);
+				delete(block);
 			}
 		}
-		CopyFileInfo((dtsFileInfo*)((byte*)ptr2 + 52L), (dtsFileInfo*)((byte*)a + 52L));
-		*(int*)((byte*)ptr2 + 1836L) = *(int*)((byte*)a + 1836L);
-		StringAssign((DString*)((byte*)ptr2 + 1840L), (DString*)((byte*)a + 1840L));
-		StringAssign((DString*)((byte*)ptr2 + 1816L), (DString*)((byte*)a + 1816L));
+		CopyFileInfo((dtsFileInfo*)((byte*)clone + 52L), (dtsFileInfo*)((byte*)a + 52L));
+		*(int*)((byte*)clone + 1836L) = *(int*)((byte*)a + 1836L);
+		StringAssign((DString*)((byte*)clone + 1840L), (DString*)((byte*)a + 1840L));
+		StringAssign((DString*)((byte*)clone + 1816L), (DString*)((byte*)a + 1816L));
 		// The buffer is sized to the source's used length before the bytes are copied in.
-		ByteBufferAllocate((ByteBuffer*)((byte*)ptr2 + 1868L), *(int*)((byte*)a + 1884L));
-		MemoryStreamAppend(ptr2, (sbyte*)(*(int*)((byte*)a + 1872L)), *(int*)((byte*)a + 1884L));
-		return ptr2;
+		ByteBufferAllocate((ByteBuffer*)((byte*)clone + 1868L), *(int*)((byte*)a + 1884L));
+		MemoryStreamAppend(clone, (sbyte*)(*(int*)((byte*)a + 1872L)), *(int*)((byte*)a + 1884L));
+		return clone;
 	}
 
 	internal static unsafe int MemoryStreamRead(DMemoryInputStream* a, void* dest, int bytes)
 	{
-		int num = *(int*)((byte*)a + 1880L);
-		int num2 = *(int*)((byte*)a + 1884L);
+		int position = *(int*)((byte*)a + 1880L);
+		int used = *(int*)((byte*)a + 1884L);
 		// Clamps the read to the bytes left between the position and the used length. A request
 		// that reaches or passes the end gets exactly what remains, and a position past the end
 		// gives a negative count, so no copy is made.
-		if (num + bytes >= num2)
+		if (position + bytes >= used)
 		{
-			bytes = num2 - num;
+			bytes = used - position;
 		}
 		if (bytes > 0)
 		{
-			memmove(dest, (void*)(*(int*)((byte*)a + 1872L) + num), (uint)bytes);
+			memmove(dest, (void*)(*(int*)((byte*)a + 1872L) + position), (uint)bytes);
 		}
 		*(int*)((byte*)a + 1880L) = *(int*)((byte*)a + 1880L) + bytes;
 		return bytes;
@@ -434,23 +434,23 @@ internal partial class Module1
 
 	internal static unsafe void DataSourceFileInfoCopyFromStream(DDataSourceFileInfo* a, dtsInputStream* stream)
 	{
-		DDataSourceFileInfo* ptr = (DDataSourceFileInfo*)((byte*)a + 76L);
-		StringPropertySetText((DStringProperty*)ptr, (sbyte*)(*(int*)((byte*)stream + 0L)));
-		StringPropertyMarkAssigned((DStringProperty*)ptr);
+		DStringProperty* name = (DStringProperty*)((byte*)a + 76L);
+		StringPropertySetText(name, (sbyte*)(*(int*)((byte*)stream + 0L)));
+		StringPropertyMarkAssigned(name);
 		CopyFileDate((dtsFileDate*)((byte*)a + 24L), (dtsFileDate*)((byte*)stream + 12L));
 		CopyFileDate((dtsFileDate*)((byte*)a + 31L), (dtsFileDate*)((byte*)stream + 19L));
 		// Zero or negative 64-bit sizes fall back to the 32-bit size field.
-		long num = *(long*)((byte*)stream + 86L);
-		long num2;
-		if (num > 0L)
+		long size64 = *(long*)((byte*)stream + 86L);
+		long size;
+		if (size64 > 0L)
 		{
-			num2 = num;
+			size = size64;
 		}
 		else
 		{
-			num2 = *(int*)((byte*)stream + 8L);
+			size = *(int*)((byte*)stream + 8L);
 		}
-		*(long*)((byte*)a + 8L) = num2;
+		*(long*)((byte*)a + 8L) = size;
 	}
 
 	internal static unsafe ByteBuffer* ByteBufferInit(ByteBuffer* a, int aSize)
@@ -488,17 +488,16 @@ internal partial class Module1
 		// records whether it now owns one.
 		FileStreamPtrFree(a);
 		*(int*)a = (int)p;
-		int num;
+		int owns;
 		if ((long)p == 0L)
 		{
-			num = 0;
+			owns = 0;
 		}
 		else
 		{
-			num = 1;
+			owns = 1;
 		}
-		int num2 = num;
-		*(sbyte*)((byte*)a + 4L) = (sbyte)num2;
+		*(sbyte*)((byte*)a + 4L) = (sbyte)owns;
 		return a;
 	}
 
@@ -510,10 +509,10 @@ internal partial class Module1
 	internal static unsafe DFileInputStream* FileStreamPtrRelease(FileStreamPtr* a)
 	{
 		// Hands back the pointer and clears ownership, so the holder will no longer release it.
-		int num = *(int*)a;
+		int stream = *(int*)a;
 		*(int*)a = 0;
 		*(sbyte*)((byte*)a + 4L) = 0;
-		return (DFileInputStream*)num;
+		return (DFileInputStream*)stream;
 	}
 
 	internal static unsafe MemoryStreamPtr* MemoryStreamPtrInit(MemoryStreamPtr* a, DMemoryInputStream* p)
@@ -524,17 +523,16 @@ internal partial class Module1
 		// records whether it now owns one.
 		MemoryStreamPtrFree(a);
 		*(int*)a = (int)p;
-		int num;
+		int owns;
 		if ((long)p == 0L)
 		{
-			num = 0;
+			owns = 0;
 		}
 		else
 		{
-			num = 1;
+			owns = 1;
 		}
-		int num2 = num;
-		*(sbyte*)((byte*)a + 4L) = (sbyte)num2;
+		*(sbyte*)((byte*)a + 4L) = (sbyte)owns;
 		return a;
 	}
 
@@ -546,10 +544,10 @@ internal partial class Module1
 	internal static unsafe DMemoryInputStream* MemoryStreamPtrRelease(MemoryStreamPtr* a)
 	{
 		// Hands back the pointer and clears ownership, so the holder will no longer release it.
-		int num = *(int*)a;
+		int stream = *(int*)a;
 		*(int*)a = 0;
 		*(sbyte*)((byte*)a + 4L) = 0;
-		return (DMemoryInputStream*)num;
+		return (DMemoryInputStream*)stream;
 	}
 
 	internal static unsafe void ByteBufferClear(ByteBuffer* a)
@@ -591,10 +589,10 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe long GetInputStreamSize(dtsInputStream* a)
 	{
-		long num = *(long*)((byte*)a + 86L);
-		if (num > 0L)
+		long size64 = *(long*)((byte*)a + 86L);
+		if (size64 > 0L)
 		{
-			return num;
+			return size64;
 		}
 		return *(int*)((byte*)a + 8L);
 	}
@@ -633,18 +631,18 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe int AnsiToUnicode(char* dest, sbyte* aSource, int buffSize)
 	{
-		int num = 0;
-		byte* ptr = (byte*)aSource;
+		int count = 0;
+		byte* source = (byte*)aSource;
 		if (*(byte*)aSource != 0)
 		{
 			while (buffSize > 1)
 			{
-				*(short*)dest = (short)(*ptr);
+				*(short*)dest = (short)(*source);
 				dest = dest + 1;
-				ptr++;
+				source++;
 				buffSize--;
-				num++;
-				if (*ptr == 0)
+				count++;
+				if (*source == 0)
 				{
 					break;
 				}
@@ -654,7 +652,7 @@ internal partial class Module1
 		{
 			*(short*)dest = 0;
 		}
-		return num;
+		return count;
 	}
 
 	/// <summary>
@@ -663,20 +661,20 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe int UnicodeToAnsi(sbyte* aDest, char* source, int buffSize)
 	{
-		int num = 0;
-		byte* ptr = (byte*)aDest;
-		ushort num2 = *(ushort*)source;
-		if (num2 != 0)
+		int count = 0;
+		byte* dest = (byte*)aDest;
+		ushort c = *(ushort*)source;
+		if (c != 0)
 		{
 			while (buffSize > 1)
 			{
-				*(sbyte*)ptr = (sbyte)num2;
-				ptr++;
+				*(sbyte*)dest = (sbyte)c;
+				dest++;
 				source = source + 1;
 				buffSize--;
-				num++;
-				num2 = *(ushort*)source;
-				if (num2 == 0)
+				count++;
+				c = *(ushort*)source;
+				if (c == 0)
 				{
 					break;
 				}
@@ -684,9 +682,9 @@ internal partial class Module1
 		}
 		if (buffSize > 0)
 		{
-			*(sbyte*)ptr = 0;
+			*(sbyte*)dest = 0;
 		}
-		return num;
+		return count;
 	}
 
 	/// <summary>
@@ -729,18 +727,18 @@ internal partial class Module1
 	{
 		if (sub != null && *sub != 0 && s != null && *s != 0)
 		{
-			sbyte* ptr = sub;
+			sbyte* end = sub;
 			do
 			{
-				ptr++;
+				end++;
 			}
-			while (*ptr != 0);
-			int num = (int)(ptr - sub);
+			while (*end != 0);
+			int length = (int)(end - sub);
 			do
 			{
 				// _strnicmp stops at the terminator of s, so a match can never run past the end of
 				// the text.
-				if (_strnicmp(s, sub, (uint)num) == 0)
+				if (_strnicmp(s, sub, (uint)length) == 0)
 				{
 					return s;
 				}
@@ -757,36 +755,36 @@ internal partial class Module1
 		{
 			return null;
 		}
-		sbyte* ptr = sub;
+		sbyte* end = sub;
 		do
 		{
-			ptr++;
+			end++;
 		}
-		while (*ptr != 0);
-		int num = (int)(ptr - sub);
-		ptr = text;
+		while (*end != 0);
+		int length = (int)(end - sub);
+		end = text;
 		do
 		{
-			ptr++;
+			end++;
 		}
-		while (*ptr != 0);
+		while (*end != 0);
 		// Points at the last place a match can start, the text length minus the substring length
 		// from the start. For text "abcab" and sub "ab" that is index 3. When the substring is
 		// longer, the pointer lies before text and the loop below is skipped.
-		sbyte* ptr2 = ptr - (nint)text - num + (nint)((byte*)text);
-		if (ptr2 >= text)
+		sbyte* start = end - (nint)text - length + (nint)((byte*)text);
+		if (start >= text)
 		{
 			// Scans backward, so the rightmost match is returned; strncmp makes this
 			// case-sensitive.
 			do
 			{
-				if (strncmp(ptr2, sub, (uint)num) == 0)
+				if (strncmp(start, sub, (uint)length) == 0)
 				{
-					return ptr2;
+					return start;
 				}
-				ptr2--;
+				start--;
 			}
-			while (ptr2 >= text);
+			while (start >= text);
 		}
 		return null;
 	}
@@ -801,10 +799,10 @@ internal partial class Module1
 		{
 			return 1;
 		}
-		ushort num = *(ushort*)p;
-		while (num != 0)
+		ushort unit = *(ushort*)p;
+		while (unit != 0)
 		{
-			char c = (char)num;
+			char c = (char)unit;
 			if (c > ' ')
 			{
 				return 0;
@@ -814,7 +812,7 @@ internal partial class Module1
 				return 0;
 			}
 			p = p + 1;
-			num = *(ushort*)p;
+			unit = *(ushort*)p;
 		}
 		return 1;
 	}
@@ -845,12 +843,12 @@ internal partial class Module1
 	{
 		StringFreeBuffer(a);
 		*(int*)((byte*)a + 8L) = 0;
-		void* ptr = malloc((uint)(aSize + 1));
-		*(int*)((byte*)a + 12L) = (int)ptr;
-		if (ptr != null)
+		void* buffer = malloc((uint)(aSize + 1));
+		*(int*)((byte*)a + 12L) = (int)buffer;
+		if (buffer != null)
 		{
 			*(sbyte*)((byte*)a + 16L) = 1;
-			*(sbyte*)ptr = 0;
+			*(sbyte*)buffer = 0;
 			*(int*)((byte*)a + 8L) = aSize;
 		}
 	}
@@ -873,23 +871,23 @@ internal partial class Module1
 	{
 		if (len < 0)
 		{
-			sbyte* ptr = s;
+			sbyte* end = s;
 			if (*s != 0)
 			{
 				do
 				{
-					ptr++;
+					end++;
 				}
-				while (*ptr != 0);
+				while (*end != 0);
 			}
-			len = (int)(ptr - s);
+			len = (int)(end - s);
 		}
-		byte* ptr2 = (byte*)s;
-		int num = 0;
-		while (num < len)
+		byte* p = (byte*)s;
+		int i = 0;
+		while (i < len)
 		{
-			byte b = *ptr2;
-			ptr2++;
+			byte b = *p;
+			p++;
 			if (b > 127)
 			{
 				return false;
@@ -898,7 +896,7 @@ internal partial class Module1
 			{
 				return false;
 			}
-			num++;
+			i++;
 		}
 		return true;
 	}
@@ -906,75 +904,75 @@ internal partial class Module1
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool StringStartsWithNoCase(DString* a, sbyte* s, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool bSkipSpaces)
 	{
-		sbyte* ptr = (sbyte*)(*(int*)((byte*)a + 12L));
+		sbyte* text = (sbyte*)(*(int*)((byte*)a + 12L));
 		if (bSkipSpaces)
 		{
-			sbyte b = *ptr;
-			while (b != 0)
+			sbyte c = *text;
+			while (c != 0)
 			{
-				if (b > 32)
+				if (c > 32)
 				{
 					break;
 				}
-				if (b != 32 && (b < 9 || b > 13))
+				if (c != 32 && (c < 9 || c > 13))
 				{
 					break;
 				}
-				ptr++;
-				b = *ptr;
+				text++;
+				c = *text;
 			}
 		}
-		sbyte* ptr2 = s;
+		sbyte* end = s;
 		if (*s != 0)
 		{
 			do
 			{
-				ptr2++;
+				end++;
 			}
-			while (*ptr2 != 0);
+			while (*end != 0);
 		}
-		int num = (int)(ptr2 - s);
-		return (byte)((_strnicmp(ptr, s, (uint)num) != 0) ? 0 : 1) != 0;
+		int length = (int)(end - s);
+		return (byte)((_strnicmp(text, s, (uint)length) != 0) ? 0 : 1) != 0;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool wcsEndsWith(char* s, char* toFind)
 	{
-		char* ptr = toFind;
-		ushort num = *(ushort*)toFind;
-		if (num != 0)
+		char* findEnd = toFind;
+		ushort first = *(ushort*)toFind;
+		if (first != 0)
 		{
 			do
 			{
-				ptr = ptr + 1;
+				findEnd = findEnd + 1;
 			}
-			while (*(short*)ptr != 0);
+			while (*(short*)findEnd != 0);
 		}
-		int num2 = (int)(ptr - toFind);
-		char* ptr2 = s;
+		int findLength = (int)(findEnd - toFind);
+		char* end = s;
 		if (*(short*)s != 0)
 		{
 			do
 			{
-				ptr2 = ptr2 + 1;
+				end = end + 1;
 			}
-			while (*(short*)ptr2 != 0);
+			while (*(short*)end != 0);
 		}
-		int num3 = (int)(ptr2 - s);
-		if (num2 > num3)
+		int length = (int)(end - s);
+		if (findLength > length)
 		{
 			return false;
 		}
-		char* ptr3 = toFind;
-		char* ptr4 = s + (num3 - num2);
-		while (*ptr4 == *ptr3)
+		char* q = toFind;
+		char* p = s + (length - findLength);
+		while (*p == *q)
 		{
-			if (*ptr4 == '\0')
+			if (*p == '\0')
 			{
 				return true;
 			}
-			ptr3 = ptr3 + 1;
-			ptr4 = ptr4 + 1;
+			q = q + 1;
+			p = p + 1;
 		}
 		return false;
 	}
@@ -991,20 +989,20 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe char* StringToUnicode(DString* a)
 	{
-		uint num = (uint)(*(int*)((byte*)a + 4L) + 1);
-		uint num2;
-		if (num <= 2147483647u)
+		uint count = (uint)(*(int*)((byte*)a + 4L) + 1);
+		uint bytes;
+		if (count <= 2147483647u)
 		{
-			num2 = num << 1;
+			bytes = count << 1;
 		}
 		else
 		{
-			num2 = uint.MaxValue;
+			bytes = uint.MaxValue;
 		}
-		char* ptr = (char*)malloc(num2);
-		int num3 = *(int*)((byte*)a + 4L) + 1;
-		dtssUtf8Decode(ptr, num3, (sbyte*)(*(int*)((byte*)a + 12L)), num3, 0);
-		return ptr;
+		char* buffer = (char*)malloc(bytes);
+		int length = *(int*)((byte*)a + 4L) + 1;
+		dtssUtf8Decode(buffer, length, (sbyte*)(*(int*)((byte*)a + 12L)), length, 0);
+		return buffer;
 	}
 
 	internal static unsafe DString* StringAssign(DString* a, DString* other)
@@ -1037,27 +1035,27 @@ internal partial class Module1
 		{
 			return -1;
 		}
-		sbyte* ptr = s;
+		sbyte* end = s;
 		if (*s != 0)
 		{
 			do
 			{
-				ptr++;
+				end++;
 			}
-			while (*ptr != 0);
+			while (*end != 0);
 		}
-		int num = (int)(ptr - s);
-		if (num == 0)
+		int length = (int)(end - s);
+		if (length == 0)
 		{
 			return -1;
 		}
 		// The last start index is length minus pattern length; a longer pattern gives no
 		// iterations and returns -1.
-		for (int num2 = offset; num2 <= *(int*)((byte*)a + 4L) - num; num2++)
+		for (int i = offset; i <= *(int*)((byte*)a + 4L) - length; i++)
 		{
-			if (_strnicmp(s, (sbyte*)(*(int*)((byte*)a + 12L)) + num2, (uint)num) == 0)
+			if (_strnicmp(s, (sbyte*)(*(int*)((byte*)a + 12L)) + i, (uint)length) == 0)
 			{
-				return num2;
+				return i;
 			}
 		}
 		return -1;
@@ -1070,10 +1068,10 @@ internal partial class Module1
 		{
 			return -1;
 		}
-		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)a + 12L)), c);
-		if (ptr != null)
+		sbyte* found = strchr((sbyte*)(*(int*)((byte*)a + 12L)), c);
+		if (found != null)
 		{
-			return (int)(ptr - *(int*)((byte*)a + 12L));
+			return (int)(found - *(int*)((byte*)a + 12L));
 		}
 		return -1;
 	}
@@ -1084,25 +1082,25 @@ internal partial class Module1
 		{
 			return -1;
 		}
-		sbyte* ptr = s;
+		sbyte* end = s;
 		if (*s != 0)
 		{
 			do
 			{
-				ptr++;
+				end++;
 			}
-			while (*ptr != 0);
+			while (*end != 0);
 		}
-		int num = (int)(ptr - s);
-		if (num == 0)
+		int length = (int)(end - s);
+		if (length == 0)
 		{
 			return -1;
 		}
-		for (int num2 = offset; num2 <= *(int*)((byte*)a + 4L) - num; num2++)
+		for (int i = offset; i <= *(int*)((byte*)a + 4L) - length; i++)
 		{
-			if (strncmp(s, (sbyte*)(*(int*)((byte*)a + 12L)) + num2, (uint)num) == 0)
+			if (strncmp(s, (sbyte*)(*(int*)((byte*)a + 12L)) + i, (uint)length) == 0)
 			{
-				return num2;
+				return i;
 			}
 		}
 		return -1;
@@ -1110,29 +1108,29 @@ internal partial class Module1
 
 	internal static unsafe int StringFindLast(DString* a, sbyte* s)
 	{
-		sbyte* ptr = strrstr((sbyte*)(*(int*)((byte*)a + 12L)), s);
-		if (ptr != null)
+		sbyte* found = strrstr((sbyte*)(*(int*)((byte*)a + 12L)), s);
+		if (found != null)
 		{
-			return (int)(ptr - *(int*)((byte*)a + 12L));
+			return (int)(found - *(int*)((byte*)a + 12L));
 		}
 		return -1;
 	}
 
 	internal static unsafe void StringTruncateAtText(DString* a, sbyte* s)
 	{
-		sbyte* ptr = strstr((sbyte*)(*(int*)((byte*)a + 12L)), s);
-		if (ptr != null)
+		sbyte* found = strstr((sbyte*)(*(int*)((byte*)a + 12L)), s);
+		if (found != null)
 		{
-			StringTruncate(a, (int)(ptr - *(int*)((byte*)a + 12L)));
+			StringTruncate(a, (int)(found - *(int*)((byte*)a + 12L)));
 		}
 	}
 
 	internal static unsafe void StringTruncateAtChar(DString* a, sbyte ch)
 	{
-		sbyte* ptr = strchr((sbyte*)(*(int*)((byte*)a + 12L)), ch);
-		if (ptr != null)
+		sbyte* found = strchr((sbyte*)(*(int*)((byte*)a + 12L)), ch);
+		if (found != null)
 		{
-			StringTruncate(a, (int)(ptr - *(int*)((byte*)a + 12L)));
+			StringTruncate(a, (int)(found - *(int*)((byte*)a + 12L)));
 		}
 	}
 
