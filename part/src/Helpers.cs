@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 
-// Module1's own helpers, written from their callers. Layouts used here:
+// Module1's own helpers. Layouts used here:
 // DString: +4 length, +8 capacity, +12 buffer, +16 owns buffer. DWString: +0 buffer, +4 length, +8 capacity.
 // DStringProperty (32): a DString, +20 assigned. DStringSet: +0 count, +4 packed items (NUL after each, one
 // more at the end), +8 packed size. Holders (MemoryStreamPtr, FileStreamPtr, SearchResultsPtr,

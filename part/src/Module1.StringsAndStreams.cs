@@ -10,7 +10,7 @@ internal partial class Module1
 		}
 		// Tests bit 4 (0x10) of the value GetFileAttributes returns; uint.MaxValue is treated as failure and
 		// gives false.
-		return (byte)(attributes >> 4 & 1u) != 0;
+		return (attributes >> 4 & 1u) != 0;
 	}
 
 	internal static unsafe void CopyFileTime(_FILETIME* dest, _FILETIME* source)
@@ -48,14 +48,14 @@ internal partial class Module1
 	internal static unsafe bool bdc(DFile* a)
 	{
 		// Bit 3 of the flags word at offset 28.
-		return (byte)(*(int*)((byte*)a + 28L) >> 3 & 1) != 0;
+		return (*(int*)((byte*)a + 28L) >> 3 & 1) != 0;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool bdd(DFile* a)
 	{
 		// Bit 4 of the flags word at offset 28.
-		return (byte)(*(int*)((byte*)a + 28L) >> 4 & 1) != 0;
+		return (*(int*)((byte*)a + 28L) >> 4 & 1) != 0;
 	}
 
 	internal static unsafe int WStringGetLength(DWString* a)
@@ -695,28 +695,28 @@ internal partial class Module1
 	internal static unsafe bool I32_to_A(int v, sbyte* buf, int bufSize, int radix)
 	{
 		*buf = 0;
-		return (byte)((_itoa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+		return _itoa_s(v, buf, (uint)bufSize, radix) == 0;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool U32_to_A(uint v, sbyte* buf, int bufSize, int radix)
 	{
 		*buf = 0;
-		return (byte)((_ultoa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+		return _ultoa_s(v, buf, (uint)bufSize, radix) == 0;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool U64_to_A(ulong v, sbyte* buf, int bufSize, int radix)
 	{
 		*buf = 0;
-		return (byte)((_ui64toa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+		return _ui64toa_s(v, buf, (uint)bufSize, radix) == 0;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
 	internal static unsafe bool I64_to_A(long v, sbyte* buf, int bufSize, int radix)
 	{
 		*buf = 0;
-		return (byte)((_i64toa_s(v, buf, (uint)bufSize, radix) != 0) ? 0 : 1) != 0;
+		return _i64toa_s(v, buf, (uint)bufSize, radix) == 0;
 	}
 
 	/// <summary>
@@ -771,7 +771,7 @@ internal partial class Module1
 		// Points at the last place a match can start, the text length minus the substring length
 		// from the start. For text "abcab" and sub "ab" that is index 3. When the substring is
 		// longer, the pointer lies before text and the loop below is skipped.
-		sbyte* start = end - (nint)text - length + (nint)((byte*)text);
+		sbyte* start = end - length;
 		if (start >= text)
 		{
 			// Scans backward, so the rightmost match is returned; strncmp makes this
@@ -932,7 +932,7 @@ internal partial class Module1
 			while (*end != 0);
 		}
 		int length = (int)(end - s);
-		return (byte)((_strnicmp(text, s, (uint)length) != 0) ? 0 : 1) != 0;
+		return _strnicmp(text, s, (uint)length) == 0;
 	}
 
 	[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
