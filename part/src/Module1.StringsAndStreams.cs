@@ -633,7 +633,7 @@ internal partial class Module1
 	{
 		int count = 0;
 		byte* source = (byte*)aSource;
-		if (*(byte*)aSource != 0)
+		if (*aSource != 0)
 		{
 			while (buffSize > 1)
 			{
