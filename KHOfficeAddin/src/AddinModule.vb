@@ -693,7 +693,7 @@ Public Class AddinModule
 
 			' Add it to this document - get current custom properties
 			If TypeOf HostApplication Is Word.Application Then
-				Dim oDoc As Word.Document = DirectCast(DirectCast(HostApplication, Word.Application).ActiveDocument, Word.Document)
+				Dim oDoc As Word.Document = DirectCast(HostApplication, Word.Application).ActiveDocument
 				If oDoc IsNot Nothing Then
 					Try
 						Dim sNewFileName As String = String.Empty
@@ -728,7 +728,7 @@ Public Class AddinModule
 					End Try
 				End If
 			ElseIf TypeOf HostApplication Is Excel.Application Then
-				Dim oWB As Excel.Workbook = DirectCast(DirectCast(HostApplication, Excel.Application).ActiveWorkbook, Excel.Workbook)
+				Dim oWB As Excel.Workbook = DirectCast(HostApplication, Excel.Application).ActiveWorkbook
 				If oWB IsNot Nothing Then
 					Try
 						Dim sNewFileName As String = String.Empty
@@ -761,7 +761,7 @@ Public Class AddinModule
 
 				End If
 			ElseIf TypeOf HostApplication Is PowerPoint.Application Then
-				Dim oPresentation As PowerPoint.Presentation = DirectCast(DirectCast(HostApplication, PowerPoint.Application).ActivePresentation, PowerPoint.Presentation)
+				Dim oPresentation As PowerPoint.Presentation = DirectCast(HostApplication, PowerPoint.Application).ActivePresentation
 				If oPresentation IsNot Nothing Then
 					Try
 						Dim sNewFileName As String = String.Empty
@@ -804,17 +804,17 @@ Public Class AddinModule
 			End If
 
 			If TypeOf HostApplication Is Word.Application Then
-				Dim oDoc As Word.Document = DirectCast(DirectCast(HostApplication, Word.Application).ActiveDocument, Word.Document)
+				Dim oDoc As Word.Document = DirectCast(HostApplication, Word.Application).ActiveDocument
 				If oDoc IsNot Nothing Then
 					oDoc.Save()
 				End If
 			ElseIf TypeOf HostApplication Is Excel.Application Then
-				Dim oWB As Excel.Workbook = DirectCast(DirectCast(HostApplication, Excel.Application).ActiveWorkbook, Excel.Workbook)
+				Dim oWB As Excel.Workbook = DirectCast(HostApplication, Excel.Application).ActiveWorkbook
 				If oWB IsNot Nothing Then
 					oWB.Save()
 				End If
 			ElseIf TypeOf HostApplication Is PowerPoint.Application Then
-				Dim oPresentation As PowerPoint.Presentation = DirectCast(DirectCast(HostApplication, PowerPoint.Application).ActivePresentation, PowerPoint.Presentation)
+				Dim oPresentation As PowerPoint.Presentation = DirectCast(HostApplication, PowerPoint.Application).ActivePresentation
 				If oPresentation IsNot Nothing Then
 					oPresentation.Save()
 				End If
@@ -1171,19 +1171,19 @@ Public Class AddinModule
 		Dim sHostApp As String = String.Empty
 		If TypeOf HostApplication Is Word.Application Then
 			Try
-				sPath = DirectCast(CType(HostApplication, Word.Application).ActiveDocument, Word.Document).FullName
+				sPath = CType(HostApplication, Word.Application).ActiveDocument.FullName
 				sHostApp = "WINWORD"
 			Catch ex As Exception
 			End Try
 		ElseIf TypeOf HostApplication Is Excel.Application Then
 			Try
-				sPath = DirectCast(CType(HostApplication, Excel.Application).ActiveWorkbook, Excel.Workbook).FullName
+				sPath = CType(HostApplication, Excel.Application).ActiveWorkbook.FullName
 				sHostApp = "EXCEL"
 			Catch ex As Exception
 			End Try
 		ElseIf TypeOf HostApplication Is PowerPoint.Application Then
 			Try
-				sPath = DirectCast(CType(HostApplication, PowerPoint.Application).ActivePresentation, PowerPoint.Presentation).FullName
+				sPath = CType(HostApplication, PowerPoint.Application).ActivePresentation.FullName
 				sHostApp = "POWERPOINT"
 			Catch ex As Exception
 			End Try
@@ -1253,7 +1253,7 @@ Public Class AddinModule
 			If Not CheckConnectionValid() Then
 				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
 				If res = MsgBoxResult.Yes Then
-					If DirectCast(oHostDocument.Application, Word.Application).Documents.Count = 1 Then
+					If oHostDocument.Application.Documents.Count = 1 Then
 						oHostDocument.Close(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
 						Try
 							DirectCast(HostApplication, Word.Application).Quit(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
@@ -1357,7 +1357,7 @@ Public Class AddinModule
 			If Not CheckConnectionValid() Then
 				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
 				If res = MsgBoxResult.Yes Then
-					If DirectCast(oHostWorkbook.Application, Excel.Application).Workbooks.Count = 1 Then
+					If oHostWorkbook.Application.Workbooks.Count = 1 Then
 						' Saved is set before Close so Excel does not raise its own prompt.
 						oHostWorkbook.Saved = True
 						oHostWorkbook.Close(Excel.XlSaveAction.xlDoNotSaveChanges)
