@@ -48,8 +48,7 @@ Public Class AddinModule
 				mbConnectionChecked = True
 				oData.FillDataSetFromStatementWithoutTransaction("SELECT 1", True)
 				If Not String.IsNullOrEmpty(oData.AzureError) Then
-					Dim sError As String = String.Empty
-					sError = oData.AzureError
+					Dim sError As String = oData.AzureError
 					If Not String.IsNullOrEmpty(oData.AzureIP) Then
 						sError &= vbCrLf & vbCrLf & "Your IP Address: (" & oData.AzureIP & ")"
 						sError &= vbCrLf & vbCrLf & "Please ask your IT support to grant this access to you."
@@ -115,7 +114,6 @@ Public Class AddinModule
 	Friend Shared Function GetAppRegistryKey(ByVal sApplicationName As String) As Microsoft.Win32.RegistryKey
 
 		Dim oRKeySoftware As Microsoft.Win32.RegistryKey = Nothing
-		Dim oRKeySoftwareWrite As Microsoft.Win32.RegistryKey
 		Dim oRKeyEvlavel As Microsoft.Win32.RegistryKey
 		Dim oRKeyApp As Microsoft.Win32.RegistryKey
 
@@ -135,17 +133,16 @@ Public Class AddinModule
 		End If
 
 		If oRKeySoftware Is Nothing Then Return Nothing
-		oRKeySoftwareWrite = oRKeySoftware
 
 		oRKeyEvlavel = Nothing
 		Try
-			oRKeyEvlavel = oRKeySoftwareWrite.OpenSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+			oRKeyEvlavel = oRKeySoftware.OpenSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
 		Catch ex As Exception
 			' Don't care about error
 		End Try
 		If oRKeyEvlavel Is Nothing Then
 			Try
-				oRKeyEvlavel = oRKeySoftwareWrite.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+				oRKeyEvlavel = oRKeySoftware.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
 			Catch ex As Exception
 				Return Nothing
 			End Try
@@ -697,7 +694,6 @@ Public Class AddinModule
 				If oDoc IsNot Nothing Then
 					Try
 						Dim sNewFileName As String = String.Empty
-						Dim sSuffix As String = String.Empty
 						Dim bAlreadySetUp As Boolean = False
 
 						sNewFileName = System.IO.Path.GetFileNameWithoutExtension(oDoc.FullName)
@@ -732,7 +728,6 @@ Public Class AddinModule
 				If oWB IsNot Nothing Then
 					Try
 						Dim sNewFileName As String = String.Empty
-						Dim sSuffix As String = String.Empty
 						Dim bAlreadySetUp As Boolean = False
 
 						sNewFileName = System.IO.Path.GetFileNameWithoutExtension(oWB.FullName)
@@ -1052,27 +1047,26 @@ Public Class AddinModule
 			nTopWindow = New IntPtr(TryCast(HostApplication, Excel.Application).Hwnd)
 		Catch ex As Exception
 		End Try
-		Dim sFilePath As String = String.Empty
 		Try
 			Dim oListItem As DaldaNo.DSDocumentListItem = Nothing
 			Try
 				oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWindow, DaldaNo.DocumentSelector.DocumentType.Excel)
 				If oListItem IsNot Nothing Then
 					If Not String.IsNullOrEmpty(oListItem.FilePath) Then
-						Dim sFilePath2 As String = oListItem.FilePath
-						Dim sDestination As String = IO.Path.Combine(TempFolderPath, IO.Path.GetFileName(sFilePath2))
+						Dim sFilePath As String = oListItem.FilePath
+						Dim sDestination As String = IO.Path.Combine(TempFolderPath, IO.Path.GetFileName(sFilePath))
 						Try
 							If System.IO.File.Exists(sDestination) Then
-								sDestination = IO.Path.Combine(CreateATempFolder(False), IO.Path.GetFileName(sFilePath2))
+								sDestination = IO.Path.Combine(CreateATempFolder(False), IO.Path.GetFileName(sFilePath))
 							End If
 						Catch ex As Exception
 						End Try
 
-						sFilePath2 = KHNetworkSecurity.NetworkSecurity.FileGetForOpen(oListItem.TrackReference, oListItem.CurrentVersion, sDestination)
+						sFilePath = KHNetworkSecurity.NetworkSecurity.FileGetForOpen(oListItem.TrackReference, oListItem.CurrentVersion, sDestination)
 
 						Dim oDocProps As DocumentProperties = Nothing
 						Try
-							oDocProps = (TryCast(MyBase.HostApplication, Excel.Application).Workbooks.Open(sFilePath2)).CustomDocumentProperties
+							oDocProps = (TryCast(MyBase.HostApplication, Excel.Application).Workbooks.Open(sFilePath)).CustomDocumentProperties
 						Catch ex As Exception
 						End Try
 						If oDocProps IsNot Nothing Then
@@ -1108,29 +1102,28 @@ Public Class AddinModule
 			End If
 		Next
 
-		Dim sFilePath As String = String.Empty
 		Try
 			Dim oListItem As DaldaNo.DSDocumentListItem = Nothing
 			Try
 				oListItem = DaldaNo.DocumentSelector.SelectDocument(nTopWindow, DaldaNo.DocumentSelector.DocumentType.Powerpoint)
 				If oListItem IsNot Nothing Then
 					If Not String.IsNullOrEmpty(oListItem.FilePath) Then
-						Dim sFilePath2 As String = oListItem.FilePath
-						Dim sDestination As String = IO.Path.Combine(TempFolderPath, IO.Path.GetFileName(sFilePath2))
+						Dim sFilePath As String = oListItem.FilePath
+						Dim sDestination As String = IO.Path.Combine(TempFolderPath, IO.Path.GetFileName(sFilePath))
 						Try
 							If System.IO.File.Exists(sDestination) Then
-								sDestination = IO.Path.Combine(CreateATempFolder(False), IO.Path.GetFileName(sFilePath2))
+								sDestination = IO.Path.Combine(CreateATempFolder(False), IO.Path.GetFileName(sFilePath))
 							End If
 						Catch ex As Exception
 						End Try
 
-						sFilePath2 = KHNetworkSecurity.NetworkSecurity.FileGetForOpen(oListItem.TrackReference, oListItem.CurrentVersion, sDestination)
+						sFilePath = KHNetworkSecurity.NetworkSecurity.FileGetForOpen(oListItem.TrackReference, oListItem.CurrentVersion, sDestination)
 
 						Dim oDocProps As DocumentProperties = Nothing
 						Try
 							' The arguments are ReadOnly False, Untitled False and WithWindow
 							' True.
-							oDocProps = (TryCast(MyBase.HostApplication, PowerPoint.Application).Presentations.Open(sFilePath2, MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)).CustomDocumentProperties
+							oDocProps = (TryCast(MyBase.HostApplication, PowerPoint.Application).Presentations.Open(sFilePath, MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)).CustomDocumentProperties
 						Catch ex As Exception
 						End Try
 						If oDocProps IsNot Nothing Then
@@ -1251,8 +1244,7 @@ Public Class AddinModule
 			' answers Yes, the handler closes the document itself without saving, and quits Word
 			' when it was the last document.
 			If Not CheckConnectionValid() Then
-				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
-				If res = MsgBoxResult.Yes Then
+				If MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?") = MsgBoxResult.Yes Then
 					If oHostDocument.Application.Documents.Count = 1 Then
 						oHostDocument.Close(SaveChanges:=Word.WdSaveOptions.wdDoNotSaveChanges)
 						Try
@@ -1355,8 +1347,7 @@ Public Class AddinModule
 		If Not oHostWorkbook.Saved Then
 			CheckAzureAuthentication(moCaseDoc, HostApplication)
 			If Not CheckConnectionValid() Then
-				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
-				If res = MsgBoxResult.Yes Then
+				If MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?") = MsgBoxResult.Yes Then
 					If oHostWorkbook.Application.Workbooks.Count = 1 Then
 						' Saved is set before Close so Excel does not raise its own prompt.
 						oHostWorkbook.Saved = True
@@ -1533,8 +1524,7 @@ Public Class AddinModule
 		If Not oHostPresentation.Saved Then
 			CheckAzureAuthentication(moCaseDoc, HostApplication)
 			If Not CheckConnectionValid() Then
-				Dim res As MsgBoxResult = MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?")
-				If res = MsgBoxResult.Yes Then
+				If MsgBox("Close this document without saving?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Close anyway?") = MsgBoxResult.Yes Then
 					' Nothing is closed inside this handler. A 10 ms timer does the close after
 					' the event returns, and the original close is cancelled either way.
 					tpPPClose = New System.Windows.Forms.Timer
