@@ -465,8 +465,6 @@ Public Class AddinModule
 		End Try
 		If bError Then Exit Sub
 
-		If bError Then Exit Sub
-
 		moCaseDoc.DocumentVersionInfo(False)
 
 		moCaseDoc.UpdateDocFields()
@@ -483,8 +481,6 @@ Public Class AddinModule
 			bError = (moCaseDoc Is Nothing)
 		Catch ex As Exception
 		End Try
-		If bError Then Exit Sub
-
 		If bError Then Exit Sub
 
 		moCaseDoc.DocumentVersionInfo(True)
@@ -504,8 +500,6 @@ Public Class AddinModule
 		End Try
 		If bError Then Exit Sub
 
-		If bError Then Exit Sub
-
 		moCaseDoc.UpdateDocFields()
 
 	End Sub
@@ -520,8 +514,6 @@ Public Class AddinModule
 			bError = (moCaseDoc Is Nothing)
 		Catch ex As Exception
 		End Try
-		If bError Then Exit Sub
-
 		If bError Then Exit Sub
 
 		moCaseDoc.ShowDocInfo()
@@ -611,8 +603,6 @@ Public Class AddinModule
 		End Try
 		If bError Then Exit Sub
 
-		If bError Then Exit Sub
-
 		nRet = moCaseDoc.FindInCase()
 		' Only two codes have their own message. Any other code is shown as its enum name.
 		If nRet <> KHCaseDocs.CaseDoc.FindInCaseReturnCodes.OK Then
@@ -640,8 +630,6 @@ Public Class AddinModule
 			bError = (moCaseDoc Is Nothing)
 		Catch ex As Exception
 		End Try
-		If bError Then Exit Sub
-
 		If bError Then Exit Sub
 
 		' Save As version
