@@ -1258,7 +1258,7 @@ Public Class AddinModule
 			' The dialog texts carry a "%01" placeholder, which is replaced with the application
 			' name and then the document name.
 			oWantToSave.Text = oWantToSave.Text.Replace("%01", "Word")
-			oWantToSave.Label1.Text = oWantToSave.Label1.Text.Replace("%01", sDocName)
+			oWantToSave.lblQuestion.Text = oWantToSave.lblQuestion.Text.Replace("%01", sDocName)
 			oWantToSave.ShowDialog()
 			Dim oAnswer As WantToSave.WantToSaveResult = oWantToSave.Result
 			Try
@@ -1360,7 +1360,7 @@ Public Class AddinModule
 			End Try
 			Dim oWantToSave As New WantToSave
 			oWantToSave.Text = oWantToSave.Text.Replace("%01", "Excel")
-			oWantToSave.Label1.Text = oWantToSave.Label1.Text.Replace("%01", sDocName)
+			oWantToSave.lblQuestion.Text = oWantToSave.lblQuestion.Text.Replace("%01", sDocName)
 			oWantToSave.ShowDialog()
 			Dim oAnswer As WantToSave.WantToSaveResult = oWantToSave.Result
 			Try
@@ -1530,7 +1530,7 @@ Public Class AddinModule
 
 			Dim oWantToSave As New WantToSave
 			oWantToSave.Text = oWantToSave.Text.Replace("%01", "Powerpoint")
-			oWantToSave.Label1.Text = oWantToSave.Label1.Text.Replace("%01", sDocName)
+			oWantToSave.lblQuestion.Text = oWantToSave.lblQuestion.Text.Replace("%01", sDocName)
 			oWantToSave.ShowDialog()
 			Dim oAnswer As WantToSave.WantToSaveResult = oWantToSave.Result
 			Try

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Asks whether to save a document before it closes. The title and Label1 carry "%01" for the caller to fill in.
+''' Asks whether to save a document before it closes. The title and the question (lblQuestion) carry "%01" for the caller to fill in.
 ''' </summary>
 Public Class WantToSave
 	Inherits Form
@@ -12,7 +12,7 @@ Public Class WantToSave
 
 	Public Property Result As WantToSaveResult = WantToSaveResult.Cancel
 
-	Friend WithEvents Label1 As Label
+	Friend WithEvents lblQuestion As Label
 	Friend WithEvents btnSave As Button
 	Friend WithEvents btnDoNotSave As Button
 	Friend WithEvents btnCancel As Button
@@ -37,11 +37,11 @@ Public Class WantToSave
 	End Sub
 
 	Private Sub InitializeComponent()
-		Me.Label1 = New Label With {.Location = New Drawing.Point(12, 12), .Size = New Drawing.Size(336, 40), .Text = "Do you want to save the changes you made to %01?"}
+		Me.lblQuestion = New Label With {.Location = New Drawing.Point(12, 12), .Size = New Drawing.Size(336, 40), .Text = "Do you want to save the changes you made to %01?"}
 		Me.btnSave = New Button With {.Location = New Drawing.Point(84, 60), .Size = New Drawing.Size(84, 26), .Text = "Save"}
 		Me.btnDoNotSave = New Button With {.Location = New Drawing.Point(174, 60), .Size = New Drawing.Size(84, 26), .Text = "Don't Save"}
 		Me.btnCancel = New Button With {.Location = New Drawing.Point(264, 60), .Size = New Drawing.Size(84, 26), .Text = "Cancel"}
-		Me.Controls.AddRange(New Control() {Me.Label1, Me.btnSave, Me.btnDoNotSave, Me.btnCancel})
+		Me.Controls.AddRange(New Control() {Me.lblQuestion, Me.btnSave, Me.btnDoNotSave, Me.btnCancel})
 		Me.AcceptButton = Me.btnSave
 		Me.CancelButton = Me.btnCancel
 		Me.ClientSize = New Drawing.Size(360, 98)
