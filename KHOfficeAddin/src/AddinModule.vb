@@ -1146,7 +1146,7 @@ Public Class AddinModule
 		End If
 	End Sub
 
-	Private Sub AdxRibbonCommandFileSafe_OnAction(sender As Object, control As ObroVik.MSO.IRibbonControl, pressed As Boolean, e As ObroVik.MSO.ADXCancelEventArgs) Handles AdxRibbonCommandFileSafe.OnAction
+	Private Sub AdxRibbonCommandFileSave_OnAction(sender As Object, control As ObroVik.MSO.IRibbonControl, pressed As Boolean, e As ObroVik.MSO.ADXCancelEventArgs) Handles AdxRibbonCommandFileSave.OnAction
 		Dim bOutsideEvlavelFolders As Boolean = False
 		Dim sPath As String = String.Empty
 		Dim sHostApp As String = String.Empty
@@ -1612,9 +1612,9 @@ ForceSave:
 		Me.AdxBackstageView1 = New ObroVik.MSO.ADXBackstageView(Me.components)
 		Me.btnOpenFromCase = New ObroVik.MSO.ADXBackstageFastCommandButton(Me.components)
 		''
-		'' AdxRibbonCommandFileSafe
+		'' AdxRibbonCommandFileSave
 		''
-		Me.AdxRibbonCommandFileSafe = New ObroVik.MSO.ADXRibbonCommand(Me.components)
+		Me.AdxRibbonCommandFileSave = New ObroVik.MSO.ADXRibbonCommand(Me.components)
 		''
 		'' AdxWordAppEvents1
 		''
@@ -1843,11 +1843,11 @@ ForceSave:
 		Me.btnOpenFromCase.IsDefinitive = True
 		Me.btnOpenFromCase.Ribbons = CType((ObroVik.MSO.ADXRibbons.msrWordDocument Or ObroVik.MSO.ADXRibbons.msrExcelWorkbook Or ObroVik.MSO.ADXRibbons.msrPowerPointPresentation), ObroVik.MSO.ADXRibbons)
 		'
-		' AdxRibbonCommandFileSafe
+		' AdxRibbonCommandFileSave
 		'
-		Me.AdxRibbonCommandFileSafe.Id = "adxRibbonCommand_6cf298cb795843d69894ba9680c808c2"
-		Me.AdxRibbonCommandFileSafe.IdMso = "FileSave"
-		Me.AdxRibbonCommandFileSafe.Ribbons = CType((ObroVik.MSO.ADXRibbons.msrWordDocument Or ObroVik.MSO.ADXRibbons.msrExcelWorkbook Or ObroVik.MSO.ADXRibbons.msrPowerPointPresentation), ObroVik.MSO.ADXRibbons)
+		Me.AdxRibbonCommandFileSave.Id = "adxRibbonCommand_6cf298cb795843d69894ba9680c808c2"
+		Me.AdxRibbonCommandFileSave.IdMso = "FileSave"
+		Me.AdxRibbonCommandFileSave.Ribbons = CType((ObroVik.MSO.ADXRibbons.msrWordDocument Or ObroVik.MSO.ADXRibbons.msrExcelWorkbook Or ObroVik.MSO.ADXRibbons.msrPowerPointPresentation), ObroVik.MSO.ADXRibbons)
 		'
 		' AddinModule
 		'
@@ -1880,7 +1880,7 @@ ForceSave:
 	Friend WithEvents btnOpenFromCase As ObroVik.MSO.ADXBackstageFastCommandButton
 	Friend WithEvents btnWordSaveAsPDF As ObroVik.MSO.ADXRibbonButton
 	Friend WithEvents btnExcelSaveAsPDF As ObroVik.MSO.ADXRibbonButton
-	Private WithEvents AdxRibbonCommandFileSafe As ObroVik.MSO.ADXRibbonCommand
+	Private WithEvents AdxRibbonCommandFileSave As ObroVik.MSO.ADXRibbonCommand
 	Private WithEvents AdxWordAppEvents1 As ObroVik.MSO.ADXWordAppEvents
 	Private WithEvents AdxExcelAppEvents1 As ObroVik.MSO.ADXExcelAppEvents
 	Private WithEvents AdxPowerPointAppEvents1 As ObroVik.MSO.ADXPowerPointAppEvents
